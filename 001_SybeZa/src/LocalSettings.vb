@@ -5,6 +5,18 @@ Public Class LocalSettings
     ''' </summary>
     Public Shared Sub save(ByVal path As String, ByVal valuename As String, ByVal value As Object)
         Microsoft.Win32.Registry.SetValue(path, valuename, value)
+        Reload(path)
+    End Sub
+
+    ''' <summary>
+    ''' Mono keeps a registry key in memory per process: closing it writes this process's changes at
+    ''' once and makes the next read see what other processes wrote.
+    ''' </summary>
+    Private Shared Sub Reload(ByVal path As String)
+        Dim root As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine
+        If path.StartsWith(Microsoft.Win32.Registry.CurrentUser.Name, StringComparison.OrdinalIgnoreCase) Then root = Microsoft.Win32.Registry.CurrentUser
+        Dim key As Microsoft.Win32.RegistryKey = root.OpenSubKey(path.Substring(path.IndexOf("\"c) + 1))
+        If key IsNot Nothing Then key.Close()
     End Sub
 
     ''' <summary>
@@ -12,6 +24,7 @@ Public Class LocalSettings
     ''' </summary>
     Public Shared Function loadString(ByVal path As String, ByVal valuename As String) As String
         Dim lokalval As Object
+        Reload(path)
         lokalval = Microsoft.Win32.Registry.GetValue(path, valuename, Nothing)
         If IsNothing(lokalval) = True Then
             Return ""
@@ -22,6 +35,7 @@ Public Class LocalSettings
 
     Public Shared Function loadDateTime(ByVal path As String, ByVal valuename As String) As DateTime
         Dim lokalval As Object
+        Reload(path)
         lokalval = Microsoft.Win32.Registry.GetValue(path, valuename, Nothing)
         ' Missing or unparsable dates fall back to the current time, so two reads can return
         ' different values.
@@ -38,6 +52,7 @@ Public Class LocalSettings
 
     Public Shared Function loadBool(ByVal path As String, ByVal valuename As String) As Boolean
         Dim lokalval As Object
+        Reload(path)
         lokalval = Microsoft.Win32.Registry.GetValue(path, valuename, Nothing)
         If IsNothing(lokalval) = True Then
             Return False
@@ -48,6 +63,7 @@ Public Class LocalSettings
 
     Public Shared Function loadInt(ByVal path As String, ByVal valuename As String) As Integer
         Dim lokalval As Object
+        Reload(path)
         lokalval = Microsoft.Win32.Registry.GetValue(path, valuename, Nothing)
         If IsNothing(lokalval) = True Then
             Return 0
@@ -60,6 +76,7 @@ Public Class LocalSettings
 
     Public Shared Function loadDbl(ByVal path As String, ByVal valuename As String) As Double
         Dim lokalval As Object
+        Reload(path)
         lokalval = Microsoft.Win32.Registry.GetValue(path, valuename, Nothing)
         If IsNothing(lokalval) = True Then
             Return 0

@@ -436,7 +436,7 @@ L0:
         Try
             ' Connections set as "NoSwitch <name>" are left alone. An exception stops the loop and
             ' is ignored, so the remaining connections stay as they were.
-            For Each SubKeyName In Registry.LocalMachine.OpenSubKey(dPfad, False).GetSubKeyNames()
+            For Each SubKeyName In Registry.LocalMachine.OpenSubKey(dPfad.Substring(1), False).GetSubKeyNames()
                 If LocalSettings.loadInt(rPfad, "NoSwitch " & SubKeyName) = 0 Then
                     If LocalSettings.loadInt(Registry.LocalMachine.ToString & dPfad & SubKeyName, "Enabled") = 1 Then DataInUse = True
                     LocalSettings.save(Registry.LocalMachine.ToString & dPfad & SubKeyName, "Enabled", 0)
@@ -454,7 +454,7 @@ L0:
 
         ' A failure for one connection is ignored and the loop moves on. The connections key
         ' itself must exist, or the loop throws.
-        For Each SubKeyName In Registry.LocalMachine.OpenSubKey(dPfad, False).GetSubKeyNames()
+        For Each SubKeyName In Registry.LocalMachine.OpenSubKey(dPfad.Substring(1), False).GetSubKeyNames()
             Try
                 If LocalSettings.loadInt(rPfad, "NoSwitch " & SubKeyName) = 0 Then
                     DisableLauncher("ProfileWatch_" & SubKeyName, False)
@@ -473,7 +473,7 @@ L0:
     End Sub
     Public Shared Sub DisableWatchRoaming()
         Dim SubKeyName As String
-        For Each SubKeyName In Registry.LocalMachine.OpenSubKey(dPfad, False).GetSubKeyNames()
+        For Each SubKeyName In Registry.LocalMachine.OpenSubKey(dPfad.Substring(1), False).GetSubKeyNames()
             Try
                 DisableLauncher("ProfileWatch_" & SubKeyName, False)
             Catch ex As Exception

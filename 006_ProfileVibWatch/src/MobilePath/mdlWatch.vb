@@ -9,12 +9,12 @@ Imports System.Windows.Forms
 Namespace MobilePath
 Public Class GetApplicationDirectory
    ''' <summary>
-   ''' This is the folder taken from the running assembly's CodeBase, used for the program path and
+   ''' This is the folder taken from the running assembly's Location, used for the program path and
    ''' the log file.
    ''' </summary>
    Public Shared ReadOnly Property GetAppDir() As String
       Get
-         Return System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.GetName.CodeBase)
+         Return System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location)
       End Get
    End Property
 End Class
