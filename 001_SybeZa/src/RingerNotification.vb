@@ -67,6 +67,13 @@ Public NotInheritable Class RingerNotification
         File
         Vibrate
         None
+        ' The same states under the names that the programs use.
+        Ring = [On]
+        Normal = [On]
+        Unknown = File
+        Vibration = Vibrate
+        Silent = None
+        Mute = None
     End Enum
 
     ''' <summary>
