@@ -1,6 +1,7 @@
 ' Stand-in for the item types of StedySoft.SenseSDK that a SenseListControl shows. Each item is a
-' control of its own: a mouse click (or PerformClick, which takes the same path) focuses it in its
-' list and does the item's work: raise OnClick, toggle Status, open Children, or focus its editor.
+' control of its own: a mouse click (or PerformClick, which takes the same path) makes it the list's
+' FocusedItem, then does the item's work: raise OnClick, toggle Status, open Children, or focus the
+' item's Editor.
 Imports System.Drawing
 Imports System.Windows.Forms
 
@@ -20,7 +21,7 @@ Namespace StedySoft.SenseSDK
         MultiLineOneButton
     End Enum
 
-    ''' <summary>A time of day (hours and minutes); values outside a day wrap round, so 1:-45 is 0:15.</summary>
+    ''' <summary>A time of day; values outside a day wrap round, so Time(1, -45) is 0:15.</summary>
     Public Class Time
         Private ReadOnly _minutes As Integer
 
@@ -40,7 +41,7 @@ Namespace StedySoft.SenseSDK
             End Get
         End Property
 
-        ''' <summary>True once ConvertTo24HrFormat was called: shown as 13:05 rather than 1:05 PM.</summary>
+        ''' <summary>Set by ConvertTo24HrFormat: shown as 13:05 rather than 1:05 PM.</summary>
         Public Property Is24HrFormat As Boolean
 
         Public Sub ConvertTo24HrFormat()
@@ -58,9 +59,8 @@ Namespace StedySoft.SenseSDK
         Inherits Control
         Implements SenseListControl.ISenseListItem
 
-        Friend Container As SenseItemCollection
+        Friend Level As SenseItemCollection
         Private _children As SenseItemCollection
-        Private _index As Integer = -1
         Private _primary As String = "", _secondary As String = ""
         Private _visible As Boolean = True, _enabled As Boolean = True, _pressed As Boolean
 
@@ -77,15 +77,8 @@ Namespace StedySoft.SenseSDK
             End Get
         End Property
 
-        ''' <summary>Position in the list it was added to (set when added); -1 when in none.</summary>
-        Public Property Index As Integer Implements SenseListControl.ISenseListItem.Index
-            Get
-                Return _index
-            End Get
-            Set(value As Integer)
-                _index = value
-            End Set
-        End Property
+        ''' <summary>Position in the level it was added to (set on adding); -1 while in none.</summary>
+        Public Property Index As Integer = -1 Implements SenseListControl.ISenseListItem.Index
 
         Public ReadOnly Property Children As SenseItemCollection Implements SenseListControl.ISenseListItem.Children
             Get
@@ -112,10 +105,12 @@ Namespace StedySoft.SenseSDK
             End Set
         End Property
 
+        ''' <summary>Draws a stronger line under the item.</summary>
+        Public Property ShowSeparator As Boolean
         ''' <summary>Highlights the item while the mouse button is down on it.</summary>
         Public Property ButtonAnimation As Boolean
 
-        ''' <summary>Whether the list shows the item (kept apart from whether the list itself shows).</summary>
+        ''' <summary>Whether the list shows the item (apart from whether the list itself shows).</summary>
         Public Shadows Property Visible As Boolean
             Get
                 Return _visible
@@ -126,7 +121,7 @@ Namespace StedySoft.SenseSDK
             End Set
         End Property
 
-        ''' <summary>Whether the item takes clicks (kept apart from whether the list does).</summary>
+        ''' <summary>Whether the item takes clicks (apart from whether the list does).</summary>
         Public Shadows Property Enabled As Boolean
             Get
                 Return _enabled
@@ -136,11 +131,9 @@ Namespace StedySoft.SenseSDK
             End Set
         End Property
 
-        ''' <summary>The list control this item's level belongs to, if any.</summary>
         Protected ReadOnly Property List As SenseListControl
             Get
-                If Container Is Nothing Then Return Nothing
-                Return Container.List
+                Return If(Level Is Nothing, Nothing, Level.List)
             End Get
         End Property
 
@@ -160,7 +153,6 @@ Namespace StedySoft.SenseSDK
             ItemClicked()
         End Sub
 
-        ''' <summary>The item's own work on a click.</summary>
         Protected Overridable Sub ItemClicked()
         End Sub
 
@@ -195,10 +187,9 @@ Namespace StedySoft.SenseSDK
         Protected Overrides Sub OnPaint(e As PaintEventArgs)
             Dim g As Graphics = e.Graphics
             g.Clear(If(_pressed AndAlso ButtonAnimation, Color.LightSteelBlue, BackColor))
-            Dim r As New Rectangle(6, 0, Math.Max(0, Width - 12 - SideWidth), Height)
-            PaintText(g, r)
+            PaintText(g, New Rectangle(6, 0, Math.Max(0, Width - 12 - SideWidth), Height))
             PaintSide(g, New Rectangle(Width - 6 - SideWidth, 0, SideWidth, Height))
-            g.DrawLine(Pens.Gainsboro, 0, Height - 1, Width, Height - 1)
+            g.DrawLine(If(ShowSeparator, Pens.Gray, Pens.Gainsboro), 0, Height - 1, Width, Height - 1)
         End Sub
 
         ''' <summary>Primary text, with the secondary text in a smaller grey line below it.</summary>
@@ -225,11 +216,7 @@ Namespace StedySoft.SenseSDK
 
         Public Shadows Event OnClick(Sender As Object)
 
-        Public Sub New()
-            Me("")
-        End Sub
-
-        Public Sub New(name As String)
+        Public Sub New(Optional name As String = "")
             MyBase.New(name, 40)
         End Sub
 
@@ -238,17 +225,13 @@ Namespace StedySoft.SenseSDK
         End Sub
     End Class
 
-    ''' <summary>A push button showing Text that raises OnClick.</summary>
+    ''' <summary>A push button showing its Text that raises OnClick.</summary>
     Public Class SensePanelButtonItem
         Inherits SenseListItem
 
         Public Shadows Event OnClick(Sender As Object)
 
-        Public Sub New()
-            Me("")
-        End Sub
-
-        Public Sub New(name As String)
+        Public Sub New(Optional name As String = "")
             MyBase.New(name, 40)
         End Sub
 
@@ -263,19 +246,11 @@ Namespace StedySoft.SenseSDK
         End Sub
     End Class
 
-    ''' <summary>A section title (its Text); it takes no clicks.</summary>
+    ''' <summary>A section title (its Text); a click does nothing.</summary>
     Public Class SensePanelDividerItem
         Inherits SenseListItem
 
-        Public Sub New()
-            Me("", "")
-        End Sub
-
-        Public Sub New(name As String)
-            Me(name, "")
-        End Sub
-
-        Public Sub New(name As String, text As String)
+        Public Sub New(Optional name As String = "", Optional text As String = "")
             MyBase.New(name, 24)
             Me.Text = text
             BackColor = Color.Gainsboro
@@ -288,15 +263,11 @@ Namespace StedySoft.SenseSDK
         End Sub
     End Class
 
-    ''' <summary>An item that opens its Children in place of the list when clicked.</summary>
+    ''' <summary>A click opens its Children in place of the list (SenseListControl.ShowChildren).</summary>
     Public Class SensePanelMoreItem
         Inherits SenseListItem
 
-        Public Sub New()
-            Me("")
-        End Sub
-
-        Public Sub New(name As String)
+        Public Sub New(Optional name As String = "")
             MyBase.New(name, 40)
         End Sub
 
@@ -315,8 +286,8 @@ Namespace StedySoft.SenseSDK
         End Sub
     End Class
 
-    ''' <summary>An item with an on/off Status; OnStatusChanged is raised whenever Status changes,
-    ''' by a click or by code.</summary>
+    ''' <summary>An item with a Status; a click toggles it. OnStatusChanged is raised whenever Status
+    ''' changes, by a click or by code.</summary>
     Public MustInherit Class SenseStatusItem
         Inherits SenseListItem
 
@@ -349,16 +320,18 @@ Namespace StedySoft.SenseSDK
                 Return 40
             End Get
         End Property
+
+        Protected ReadOnly Property Mark As ButtonState
+            Get
+                Return If(_status = ItemStatus.On, ButtonState.Checked, ButtonState.Normal)
+            End Get
+        End Property
     End Class
 
     Public Class SensePanelOnOffItem
         Inherits SenseStatusItem
 
-        Public Sub New()
-            Me("")
-        End Sub
-
-        Public Sub New(name As String)
+        Public Sub New(Optional name As String = "")
             MyBase.New(name)
         End Sub
 
@@ -375,32 +348,23 @@ Namespace StedySoft.SenseSDK
     Public Class SensePanelCheckboxItem
         Inherits SenseStatusItem
 
-        Public Sub New()
-            Me("")
-        End Sub
-
-        Public Sub New(name As String)
+        Public Sub New(Optional name As String = "")
             MyBase.New(name)
         End Sub
 
         Protected Overrides Sub PaintSide(g As Graphics, r As Rectangle)
-            ControlPaint.DrawCheckBox(g, r.X + r.Width - 20, r.Y + r.Height \ 2 - 8, 16, 16,
-                                      If(Status = ItemStatus.On, ButtonState.Checked, ButtonState.Normal))
+            ControlPaint.DrawCheckBox(g, r.Right - 20, r.Y + r.Height \ 2 - 8, 16, 16, Mark)
         End Sub
     End Class
 
-    ''' <summary>A choice of a group: a click checks it, and checking it unchecks the other radio
-    ''' items with the same GroupName in the same level.</summary>
+    ''' <summary>A choice of a group: a click checks it; checking it (by click or code) first unchecks
+    ''' the other radio items with the same GroupName in the same level.</summary>
     Public Class SensePanelRadioItem
         Inherits SenseStatusItem
 
         Public Property GroupName As String = ""
 
-        Public Sub New()
-            Me("")
-        End Sub
-
-        Public Sub New(name As String)
+        Public Sub New(Optional name As String = "")
             MyBase.New(name)
         End Sub
 
@@ -409,8 +373,8 @@ Namespace StedySoft.SenseSDK
                 Return MyBase.Status
             End Get
             Set(value As ItemStatus)
-                If value = ItemStatus.On AndAlso Container IsNot Nothing Then
-                    For Each it As SenseListItem In Container
+                If value = ItemStatus.On AndAlso Level IsNot Nothing Then
+                    For Each it As SenseListItem In Level
                         Dim r As SensePanelRadioItem = TryCast(it, SensePanelRadioItem)
                         If r IsNot Nothing AndAlso r IsNot Me AndAlso r.GroupName = GroupName Then r.Status = ItemStatus.Off
                     Next
@@ -424,18 +388,16 @@ Namespace StedySoft.SenseSDK
         End Sub
 
         Protected Overrides Sub PaintSide(g As Graphics, r As Rectangle)
-            ControlPaint.DrawRadioButton(g, r.X + r.Width - 20, r.Y + r.Height \ 2 - 8, 16, 16,
-                                         If(Status = ItemStatus.On, ButtonState.Checked, ButtonState.Normal))
+            ControlPaint.DrawRadioButton(g, r.Right - 20, r.Y + r.Height \ 2 - 8, 16, 16, Mark)
         End Sub
     End Class
 
-    ''' <summary>An item with an editor at its right (the Editor control); a click focuses the editor.</summary>
+    ''' <summary>An item with an editor control at its right (Editor); a click focuses the editor.
+    ''' On the device these items open a picker dialog (AutoShowDialog); here the editor is in the row.</summary>
     Public MustInherit Class SenseEditItem
         Inherits SenseListItem
 
         Public ReadOnly Editor As Control
-
-        ''' <summary>On the device these open a picker dialog; here the editor sits in the row.</summary>
         Public Property AutoShowDialog As Boolean
         Public Property AutoShowDialogText As String = ""
 
@@ -447,6 +409,16 @@ Namespace StedySoft.SenseSDK
             AddHandler editor.GotFocus, Sub() If List IsNot Nothing Then List.FocusedItem = Me
         End Sub
 
+        ''' <summary>The text before the editor (the same as PrimaryText).</summary>
+        Public Property LabelText As String
+            Get
+                Return PrimaryText
+            End Get
+            Set(value As String)
+                PrimaryText = value
+            End Set
+        End Property
+
         Protected Overrides ReadOnly Property SideWidth As Integer
             Get
                 Return Editor.Width
@@ -455,29 +427,31 @@ Namespace StedySoft.SenseSDK
 
         Protected Overrides Sub OnLayout(levent As LayoutEventArgs)
             MyBase.OnLayout(levent)
-            Editor.Location = New Point(Width - 6 - Editor.Width, Math.Max(0, (Height - Editor.Height) \ 2))
+            If Editor IsNot Nothing Then Editor.Location = New Point(Width - 6 - Editor.Width, Math.Max(0, (Height - Editor.Height) \ 2))
         End Sub
 
         Protected Overrides Sub ItemClicked()
             Editor.Focus()
         End Sub
+
+        ''' <summary>Wires the editor so Enter or leaving it hands its text to take.</summary>
+        Protected Sub OnEdited(take As Action)
+            AddHandler Editor.Validated, Sub() take()
+            AddHandler Editor.KeyDown, Sub(s As Object, e As KeyEventArgs) If e.KeyCode = Keys.Enter Then take()
+        End Sub
     End Class
 
-    ''' <summary>A whole number from Minimum to Maximum. Code may set any Value; the editor keeps
-    ''' to the range and sets Value when the user changes it.</summary>
+    ''' <summary>A whole number. Code may set any Value; the editor keeps to Minimum..Maximum and
+    ''' sets Value when the user changes it.</summary>
     Public Class SensePanelNumericItem
         Inherits SenseEditItem
 
         Private _value As Integer
         Private _sync As Boolean
 
-        Public Sub New()
-            Me("")
-        End Sub
-
-        Public Sub New(name As String)
+        Public Sub New(Optional name As String = "")
             MyBase.New(name, New NumericUpDown(), 70)
-            AddHandler Box.ValueChanged, AddressOf EditorChanged
+            AddHandler Box.ValueChanged, Sub() If Not _sync Then _value = CInt(Box.Value)
         End Sub
 
         Private ReadOnly Property Box As NumericUpDown
@@ -491,7 +465,7 @@ Namespace StedySoft.SenseSDK
                 Return CInt(Box.Minimum)
             End Get
             Set(value As Integer)
-                _sync = True : Box.Minimum = value : _sync = False : ShowValue()
+                _sync = True : Box.Minimum = value : ShowValue()
             End Set
         End Property
 
@@ -500,7 +474,7 @@ Namespace StedySoft.SenseSDK
                 Return CInt(Box.Maximum)
             End Get
             Set(value As Integer)
-                _sync = True : Box.Maximum = value : _sync = False : ShowValue()
+                _sync = True : Box.Maximum = value : ShowValue()
             End Set
         End Property
 
@@ -518,14 +492,10 @@ Namespace StedySoft.SenseSDK
             Box.Value = Math.Min(Box.Maximum, Math.Max(Box.Minimum, _value))
             _sync = False
         End Sub
-
-        Private Sub EditorChanged(sender As Object, e As EventArgs)
-            If Not _sync Then _value = CInt(Box.Value)
-        End Sub
     End Class
 
-    ''' <summary>A time typed as hh:mm; OnTimeChanged is raised whenever Time changes, by the
-    ''' editor or by code.</summary>
+    ''' <summary>A time typed as h:mm. OnTimeChanged is raised whenever Time changes, by the editor
+    ''' or by code.</summary>
     Public Class SensePanelTimeItem
         Inherits SenseEditItem
 
@@ -533,17 +503,12 @@ Namespace StedySoft.SenseSDK
 
         Public Event OnTimeChanged(Sender As Object, Time As Time)
 
-        Public Sub New()
-            Me("")
-        End Sub
-
-        Public Sub New(name As String)
+        Public Sub New(Optional name As String = "")
             MyBase.New(name, New TextBox(), 80)
-            Editor.Text = _time.ToString()
-            AddHandler Editor.Validated, Sub() TakeEditor()
-            AddHandler Editor.KeyDown, Sub(s As Object, e As KeyEventArgs) If e.KeyCode = Keys.Enter Then TakeEditor()
+            OnEdited(AddressOf TakeEditor)
         End Sub
 
+        ''' <summary>A new Time keeps the item's 24-hour format.</summary>
         Public Property Time As Time
             Get
                 Return _time
@@ -569,8 +534,8 @@ Namespace StedySoft.SenseSDK
         End Sub
     End Class
 
-    ''' <summary>A date and time typed in the editor, under LabelText; OnDateTimeChanged is raised
-    ''' whenever DateTime changes, by the editor or by code.</summary>
+    ''' <summary>A date and time typed in the editor. OnDateTimeChanged is raised whenever DateTime
+    ''' changes, by the editor or by code.</summary>
     Public Class SensePanelDateTimeItem
         Inherits SenseEditItem
 
@@ -578,25 +543,11 @@ Namespace StedySoft.SenseSDK
 
         Public Event OnDateTimeChanged(Sender As Object, DateTime As Date)
 
-        Public Sub New()
-            Me("")
-        End Sub
-
-        Public Sub New(name As String)
+        Public Sub New(Optional name As String = "")
             MyBase.New(name, New TextBox(), 140)
             Editor.Text = _value.ToString("g")
-            AddHandler Editor.Validated, Sub() TakeEditor()
-            AddHandler Editor.KeyDown, Sub(s As Object, e As KeyEventArgs) If e.KeyCode = Keys.Enter Then TakeEditor()
+            OnEdited(AddressOf TakeEditor)
         End Sub
-
-        Public Property LabelText As String
-            Get
-                Return PrimaryText
-            End Get
-            Set(value As String)
-                PrimaryText = value
-            End Set
-        End Property
 
         Public Property DateTime As Date
             Get
@@ -616,18 +567,16 @@ Namespace StedySoft.SenseSDK
         End Sub
     End Class
 
-    ''' <summary>A text field under a label; Text, TextLength and KeyUp are the field's.</summary>
+    ''' <summary>A text field after (or, in a multi-line layout, under) LabelText; Text, TextLength,
+    ''' TextAlign and KeyUp are the field's.</summary>
     Public Class SensePanelTextboxItem
         Inherits SenseEditItem
 
-        Private _labelWidth As Integer = 40
-        Private _layout As SenseTexboxLayoutStyle = SenseTexboxLayoutStyle.SingleLine
+        ''' <summary>Percent of the row's width the label takes in the single-line layout.</summary>
+        Public Property LabelWidth As Integer = 40
+        Public Property LayoutSytle As SenseTexboxLayoutStyle = SenseTexboxLayoutStyle.SingleLine
 
-        Public Sub New()
-            Me("")
-        End Sub
-
-        Public Sub New(name As String)
+        Public Sub New(Optional name As String = "")
             MyBase.New(name, New TextBox(), 100)
             AddHandler Editor.KeyUp, Sub(s As Object, e As KeyEventArgs) OnKeyUp(e)
             AddHandler Editor.TextChanged, Sub() OnTextChanged(EventArgs.Empty)
@@ -641,8 +590,7 @@ Namespace StedySoft.SenseSDK
 
         Public Overrides Property Text As String
             Get
-                If Editor Is Nothing Then Return MyBase.Text
-                Return Box.Text
+                Return If(Editor Is Nothing, MyBase.Text, Box.Text)
             End Get
             Set(value As String)
                 Box.Text = value
@@ -664,43 +612,15 @@ Namespace StedySoft.SenseSDK
             End Set
         End Property
 
-        Public Property LabelText As String
-            Get
-                Return PrimaryText
-            End Get
-            Set(value As String)
-                PrimaryText = value
-            End Set
-        End Property
-
-        ''' <summary>Share of the row's width (percent) the label takes in the single-line layout.</summary>
-        Public Property LabelWidth As Integer
-            Get
-                Return _labelWidth
-            End Get
-            Set(value As Integer)
-                _labelWidth = Math.Max(0, Math.Min(90, value)) : PerformLayout()
-            End Set
-        End Property
-
-        ''' <summary>SingleLine: label and field side by side; otherwise the field sits under the label.</summary>
-        Public Property LayoutSytle As SenseTexboxLayoutStyle
-            Get
-                Return _layout
-            End Get
-            Set(value As SenseTexboxLayoutStyle)
-                _layout = value : PerformLayout()
-            End Set
-        End Property
-
         Friend Overrides Function RowHeight(width As Integer) As Integer
-            If _layout = SenseTexboxLayoutStyle.SingleLine Then Return Height
+            If LayoutSytle = SenseTexboxLayoutStyle.SingleLine Then Return Height
             Return Math.Max(Height, Font.Height + Box.Height + 12)
         End Function
 
         Protected Overrides Sub OnLayout(levent As LayoutEventArgs)
-            If _layout = SenseTexboxLayoutStyle.SingleLine Then
-                Box.Width = Math.Max(20, Width * (100 - _labelWidth) \ 100 - 12)
+            If Editor Is Nothing Then Return
+            If LayoutSytle = SenseTexboxLayoutStyle.SingleLine Then
+                Box.Width = Math.Max(20, Width * (100 - Math.Min(90, LabelWidth)) \ 100 - 12)
                 MyBase.OnLayout(levent)
             Else
                 Box.Width = Math.Max(20, Width - 12)
@@ -710,7 +630,7 @@ Namespace StedySoft.SenseSDK
         End Sub
 
         Protected Overrides Sub PaintText(g As Graphics, r As Rectangle)
-            If _layout <> SenseTexboxLayoutStyle.SingleLine Then r = New Rectangle(6, 2, Width - 12, Box.Top - 2)
+            If LayoutSytle <> SenseTexboxLayoutStyle.SingleLine Then r = New Rectangle(6, 2, Width - 12, Box.Top - 2)
             TextRenderer.DrawText(g, PrimaryText, Font, r, TextColor, TextFormatFlags.VerticalCenter Or TextFormatFlags.EndEllipsis)
         End Sub
     End Class

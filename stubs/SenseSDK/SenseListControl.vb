@@ -23,21 +23,14 @@ Namespace StedySoft.SenseSDK
         Friend ReadOnly Property List As SenseListControl
             Get
                 If _list IsNot Nothing Then Return _list
-                If _owner IsNot Nothing AndAlso _owner.Container IsNot Nothing Then Return _owner.Container.List
+                If _owner IsNot Nothing AndAlso _owner.Level IsNot Nothing Then Return _owner.Level.List
                 Return Nothing
             End Get
         End Property
 
         Protected Overrides Sub InsertItem(index As Integer, item As SenseListItem)
             MyBase.InsertItem(index, item)
-            item.Container = Me
-            Changed()
-        End Sub
-
-        Protected Overrides Sub SetItem(index As Integer, item As SenseListItem)
-            Release(Me(index))
-            MyBase.SetItem(index, item)
-            item.Container = Me
+            item.Level = Me
             Changed()
         End Sub
 
@@ -57,7 +50,7 @@ Namespace StedySoft.SenseSDK
         End Sub
 
         Private Sub Release(item As SenseListItem)
-            If item.Container Is Me Then item.Container = Nothing : item.Index = -1
+            If item.Level Is Me Then item.Level = Nothing : item.Index = -1
         End Sub
 
         Private Sub Changed()
@@ -84,6 +77,8 @@ Namespace StedySoft.SenseSDK
 
         Private ReadOnly _root As SenseItemCollection
         Private ReadOnly _opened As New List(Of SenseListItem)  ' items whose children are shown, outermost first
+        Private ReadOnly _bar As New VScrollBar() With {.Dock = DockStyle.Right, .SmallChange = 20, .Visible = False}
+        Private _offset As Integer                               ' pixels scrolled down
         Private _focused As SenseListItem
         Private _updating As Integer
         Private _topIndex As Integer
@@ -98,8 +93,9 @@ Namespace StedySoft.SenseSDK
 
         Public Sub New()
             _root = New SenseItemCollection(Me, Nothing)
-            AutoScroll = True
             BackColor = Color.White
+            Controls.Add(_bar)
+            AddHandler _bar.ValueChanged, Sub() ScrollTo(_bar.Value)
         End Sub
 
         ''' <summary>The items of the level now shown.</summary>
@@ -162,7 +158,7 @@ Namespace StedySoft.SenseSDK
             End Get
             Set(value As Integer)
                 _topIndex = value
-                If value >= 0 AndAlso value < Shown.Count Then AutoScrollPosition = New Point(0, Shown(value).Top - AutoScrollPosition.Y)
+                If value >= 0 AndAlso value < Shown.Count Then ScrollTo(Shown(value).Top + _offset)
             End Set
         End Property
 
@@ -176,8 +172,8 @@ Namespace StedySoft.SenseSDK
             If cancel Then Return
             _opened.Add(item)
             _focused = Nothing
+            _offset = 0
             Rebuild()
-            AutoScrollPosition = Point.Empty
             RaiseEvent OnShowItemChildren(item)
         End Sub
 
@@ -188,18 +184,36 @@ Namespace StedySoft.SenseSDK
             Dim item As SenseListItem = _opened(_opened.Count - 1)
             _opened.RemoveAt(_opened.Count - 1)
             _focused = item
+            _offset = 0
             Rebuild()
-            If Controls.Contains(item) Then ScrollIntoView(item)
+            ScrollIntoView(item)
             RaiseEvent OnHideItemChildren(item)
         End Sub
 
         ''' <summary>Moves the content by this many pixels (negative moves it up).</summary>
         Public Sub ScrollList(pixels As Integer)
-            AutoScrollPosition = New Point(0, -AutoScrollPosition.Y - pixels)
+            ScrollTo(_offset - pixels)
         End Sub
 
         Public Sub ScrollIntoView(item As SenseListItem)
-            If Controls.Contains(item) Then ScrollControlIntoView(item)
+            If Not Controls.Contains(item) Then Return
+            Dim top As Integer = item.Top + _offset
+            If top < _offset Then
+                ScrollTo(top)
+            ElseIf top + item.Height > _offset + ClientSize.Height Then
+                ScrollTo(top + item.Height - ClientSize.Height)
+            End If
+        End Sub
+
+        Private Sub ScrollTo(offset As Integer)
+            If offset = _offset Then Return
+            _offset = offset
+            PerformLayout()
+        End Sub
+
+        Protected Overrides Sub OnMouseWheel(e As MouseEventArgs)
+            MyBase.OnMouseWheel(e)
+            ScrollList(e.Delta \ 3)
         End Sub
 
         Friend Sub LevelChanged(level As SenseItemCollection)
@@ -208,9 +222,9 @@ Namespace StedySoft.SenseSDK
 
         ''' <summary>Puts the items of the shown level in the control.</summary>
         Private Sub Rebuild()
-            If _updating > 0 Then Return
+            If _updating > 0 OrElse IsDisposed Then Return
             SuspendLayout()
-            Dim wanted As New List(Of Control)
+            Dim wanted As New List(Of Control) From {_bar}
             For Each it As SenseListItem In Shown
                 If Not wanted.Contains(it) Then wanted.Add(it)
             Next
@@ -224,26 +238,30 @@ Namespace StedySoft.SenseSDK
             Invalidate()
         End Sub
 
-        ''' <summary>Stacks the visible items of the shown level top to bottom, full width.</summary>
+        ''' <summary>Stacks the visible items of the shown level top to bottom, full width, from the
+        ''' scroll offset; the scroll bar shows when they are taller than the control.</summary>
         Protected Overrides Sub OnLayout(levent As LayoutEventArgs)
-            If _updating = 0 Then
-                Dim y As Integer = AutoScrollPosition.Y
-                Dim w As Integer = ClientSize.Width
-                Dim placed As New List(Of SenseListItem)
-                For Each it As SenseListItem In Shown
-                    If it.Visible AndAlso Not placed.Contains(it) Then
-                        it.SetBounds(0, y, w, it.RowHeight(w))
-                        y += it.Height
-                        placed.Add(it)
-                    End If
-                Next
-            End If
             MyBase.OnLayout(levent)
-        End Sub
-
-        Protected Overrides Sub OnResize(e As EventArgs)
-            MyBase.OnResize(e)
-            PerformLayout()
+            If _updating > 0 OrElse _root Is Nothing Then Return
+            Dim rows As New List(Of SenseListItem)
+            For Each it As SenseListItem In Shown
+                If it.Visible AndAlso Not rows.Contains(it) Then rows.Add(it)
+            Next
+            Dim view As Integer = ClientSize.Height, total As Integer = 0
+            For Each it As SenseListItem In rows
+                total += it.RowHeight(ClientSize.Width - _bar.Width)
+            Next
+            _bar.Visible = total > view
+            Dim w As Integer = ClientSize.Width - If(_bar.Visible, _bar.Width, 0)
+            _offset = Math.Max(0, Math.Min(_offset, total - view))
+            If _bar.Visible Then
+                _bar.Maximum = total - 1 : _bar.LargeChange = Math.Max(1, view) : _bar.Value = _offset
+            End If
+            Dim y As Integer = -_offset
+            For Each it As SenseListItem In rows
+                it.SetBounds(0, y, w, it.RowHeight(w))
+                y += it.Height
+            Next
         End Sub
     End Class
 
