@@ -80,12 +80,13 @@ Public Module Phone
         Return names
     End Function
 
-    ''' <summary>Starts a program of the suite under Mono and waits for its end; returns its exit code.</summary>
+    ''' <summary>Starts a program of the suite under Mono and waits for its end; returns its exit code
+    ''' (137 where the program ends by killing itself, as several do).</summary>
     Public Function Run(program As String, Optional arguments As String = "", Optional timeoutMs As Integer = 60000) As Integer
         Using p As Process = Start(program, arguments)
             Dim errors As String = p.StandardError.ReadToEnd()
             If Not p.WaitForExit(timeoutMs) Then p.Kill() : Throw New TimeoutException(program & " " & arguments)
-            If p.ExitCode <> 0 Then Throw New Exception(program & " " & arguments & " ended with " & p.ExitCode & ": " & errors)
+            If p.ExitCode <> 0 AndAlso p.ExitCode <> 137 Then Throw New Exception(program & " " & arguments & " ended with " & p.ExitCode & ": " & errors)
             Return p.ExitCode
         End Using
     End Function

@@ -4,8 +4,13 @@ Public Class LocalSettings
     ''' The path must begin with a root key name; SetValue creates the key when it is missing.
     ''' </summary>
     Public Shared Sub save(ByVal path As String, ByVal valuename As String, ByVal value As Object)
-        Microsoft.Win32.Registry.SetValue(path, valuename, value)
-        Reload(path)
+        ' Mono's Registry.SetValue leaves its key open, and an open key keeps this process from
+        ' seeing later writes of other processes to it: the key is opened and closed here instead.
+        Dim root As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine
+        If path.StartsWith(Microsoft.Win32.Registry.CurrentUser.Name, StringComparison.OrdinalIgnoreCase) Then root = Microsoft.Win32.Registry.CurrentUser
+        Dim key As Microsoft.Win32.RegistryKey = root.CreateSubKey(path.Substring(path.IndexOf("\"c) + 1))
+        key.SetValue(valuename, value)
+        key.Close()
     End Sub
 
     ''' <summary>

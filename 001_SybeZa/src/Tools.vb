@@ -446,7 +446,7 @@ L0:
 
         End Try
         ' The helper runs only if some connection was on, and the call waits for it to exit.
-        If DataInUse Then Shell(Chr(34) & SybeZa.MobilePath.GetApplicationDirectory.GetAppDir & "\CaltaNia.exe" & Chr(34), AppWinStyle.MinimizedFocus, True)
+        If DataInUse Then Shell(Chr(34) & SybeZa.MobilePath.GetApplicationDirectory.GetAppDir & "/CaltaNia.exe" & Chr(34), AppWinStyle.MinimizedFocus, True)
     End Sub
     Public Shared Sub EnableWatchRoaming()
         Dim SubKeyName As String
@@ -493,7 +493,7 @@ L0:
             ' Launcher ids carry a time suffix, so a prefix match removes every launcher ever
             ' registered under AppId. An AppId that is the start of another id removes that one
             ' too.
-            If Launcher.StartsWith(AppId) Then
+            If Launcher.StartsWith(AppId, StringComparison.OrdinalIgnoreCase) Then
                 NumberOfLaunchers = SubKey.SubKeyCount
                 If IsRegistry Then
                     If IsLauncherEnabled(Launcher) Then
@@ -529,7 +529,7 @@ L0:
         Dim SubKey As RegistryKey = Registry.LocalMachine.OpenSubKey("System\Notifications", True)
         Launchers = SubKey.GetSubKeyNames()
         For Each Launcher In Launchers
-            If Launcher.StartsWith(AppId) Then
+            If Launcher.StartsWith(AppId, StringComparison.OrdinalIgnoreCase) Then
                 If IsRegistry Then
                     If Microsoft.WindowsMobile.Status.RegistryState.IsApplicationLauncherEnabled(Launcher) Then
                         DisableRet = True

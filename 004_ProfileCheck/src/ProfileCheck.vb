@@ -354,7 +354,7 @@ Module ProfileCheck
                         Tools.WriteToLog("ProfileCheck Enabled but systemtime error")
                         ' Reached when the stored time is more than the window ahead of the clock.
                         LocalSettings.save(Tools.rPfad, "RunAtTime", 0)
-                        Shell("""" & GetAppDir & "\Profile Switch.exe"" RunSystemTime")
+                        Shell("""" & GetAppDir & "/Profile Switch.exe"" RunSystemTime")
                     End If
                 Else
                     Tools.WriteToLog("ProfileCheck should not switch profile from flightmode")
@@ -661,10 +661,10 @@ Module ProfileCheck
                 Select Case s
                     Case RingerNotification.SoundType.Vibrate
                         RingerNotification.SetRingerOn()
-                        RingerNotification.SetRingerOff()
-                    Case RingerNotification.SoundType.Silent
-                        RingerNotification.SetRingerOff()
                         RingerNotification.SetRingerVibrate()
+                    Case RingerNotification.SoundType.Silent
+                        RingerNotification.SetRingerVibrate()
+                        RingerNotification.SetRingerOff()
                     Case RingerNotification.SoundType.Unknown
                         RingerNotification.SetRingerOff()
                         RingerNotification.SetRingerOn()
@@ -899,7 +899,7 @@ Module ProfileCheck
         Try
             ' If the provider key is missing, the exception is swallowed and no connection is
             ' changed.
-            For Each Key In Registry.LocalMachine.OpenSubKey(dPfad, False).GetSubKeyNames()
+            For Each Key In Registry.LocalMachine.OpenSubKey(dPfad.Substring(1), False).GetSubKeyNames()
                 If LocalSettings.loadInt(Tools.rPfad, "NoSwitch " & Key) = 0 Then
                     r1 = LocalSettings.loadInt(Tools.rPfad, "ProfData" & t & Key)
 
@@ -930,7 +930,7 @@ Module ProfileCheck
         ' for it to exit before going on.
         If TurnoffData Then
             If IO.File.Exists(GetAppDir & "\CaltaNia.exe") Then
-                Shell("""" & GetAppDir & "\CaltaNia.exe""", AppWinStyle.MinimizedFocus, True)
+                Shell("""" & GetAppDir & "/CaltaNia.exe""", AppWinStyle.MinimizedFocus, True)
             End If
         End If
         ' Connecting every described destination is done only for manual switches, with a 30
@@ -1131,7 +1131,7 @@ Module ProfileCheck
     Private Function SetDevicePower(ByVal pvDevice As String, ByVal dwDeviceFlags As Integer, ByVal DeviceState As DevicePowerState) As Integer
     End Function
 
-    Public Declare Function SetSystemPowerState Lib "Coredll" (ByVal psState As String, _
+    Public Declare Function SetSystemPowerState Lib "Coredll" (<MarshalAs(UnmanagedType.LPStr)> ByVal psState As String, _
                                             ByVal StateFlags As Integer, ByVal Options As Integer) As Integer
 
     ''' <summary>
