@@ -59,7 +59,7 @@ Partial Public Class Verbindungen
         ' catch then leaves Num at 0. If the loop fails partway, the connections counted so far
         ' are kept.
         Try
-            For Each Verb As String In Microsoft.Win32.Registry.LocalMachine.OpenSubKey(dPfad, False).GetSubKeyNames
+            For Each Verb As String In Microsoft.Win32.Registry.LocalMachine.OpenSubKey(dPfad.Substring(1), False).GetSubKeyNames
                 ' Connections flagged "NoSwitch " are never counted. The others count only when
                 ' this profile stores exactly 1 for them.
                 If LocalSettings.loadInt(Tools.rPfad, "NoSwitch " & Verb) = 0 Then
@@ -220,7 +220,7 @@ Partial Public Class Verbindungen
 
     End Function
 
-    Private Sub DataSwitchOn()
+    Private Sub OpenAll()
 
         Dim BtD As SensePanelMoreItem
         ' The last four children are never touched. With fewer than five children the loop does
@@ -233,7 +233,7 @@ Partial Public Class Verbindungen
 
     End Sub
 
-    Private Sub DataSwitchOff()
+    Private Sub CloseAll()
 
         Dim BtD As SensePanelMoreItem
         For i% = 0 To BtProfileData.Children.Count - 5
@@ -283,7 +283,7 @@ Partial Public Class Verbindungen
             Next
         End If
         Try
-            For Each Verb As String In Microsoft.Win32.Registry.LocalMachine.OpenSubKey(dPfad, False).GetSubKeyNames
+            For Each Verb As String In Microsoft.Win32.Registry.LocalMachine.OpenSubKey(dPfad.Substring(1), False).GetSubKeyNames
                 btD = New SensePanelOnOffItem(Verb)
                 btD.ButtonAnimation = True
                 btD.PrimaryText = Verb
@@ -359,7 +359,7 @@ Partial Public Class Verbindungen
 
     End Sub
 
-    Private Sub NoMaximizeChange()
+    Private Sub BtMaximizeStatusChanged()
 
         If BtMaximize.Status = ItemStatus.Off Then
             Me.WindowState = FormWindowState.Normal
@@ -507,7 +507,7 @@ Partial Public Class Verbindungen
         End If
     End Sub
 
-    Private Sub SwitchAtTimeBackDelete()
+    Private Sub BtSwitchAtTimeBackDeleteClick()
 
         BtSwitchAtTimeBackDelete.Visible = False
         BtSwitchAtTimeBack.Visible = False

@@ -10,16 +10,6 @@ Partial Public Class Verbindungen
     Inherits System.Windows.Forms.Form
 
 
-    '⌕Sound
-    <DllImport("aygshell.dll", EntryPoint:="SndOpen")> _
-    Private Shared Function SndOpen(ByVal pszSoundFile As String, ByRef phSound As IntPtr) As Integer
-    End Function
-
-    '⌕Sound
-    <DllImport("aygshell.dll", EntryPoint:="SndPlayAsync")> _
-    Private Shared Function SndPlayAsync(ByVal hSound As IntPtr, ByVal dwFlags As UInt32) As Integer
-    End Function
-
     '⌕SHOW/HIDE (RADIO) CHILDREN ITEMS
     Private Sub HideRadioChildren(pItem As StedySoft.SenseSDK.SensePanelMoreItem)
         senseHeaderCtrl.Text = OldSenderName
@@ -231,7 +221,7 @@ Partial Public Class Verbindungen
         Try
             ' A missing key or any registry error is swallowed, so the radio, ringer, volume and
             ' backlight values below are still saved.
-            strThisSubKeyArray = Registry.LocalMachine.OpenSubKey(dPfad, False).GetSubKeyNames()
+            strThisSubKeyArray = Registry.LocalMachine.OpenSubKey(dPfad.Substring(1), False).GetSubKeyNames()
             For Each strThisSubKey In strThisSubKeyArray
                 If LocalSettings.loadInt(Tools.rPfad, "NoSwitch " & strThisSubKey) = 0 Then
                     ' Only an Enabled value of 1 is copied. Disabled entries are not written, and
@@ -449,7 +439,7 @@ Partial Public Class Verbindungen
         BtStartProgram.Enabled = True
     End Sub
 
-    Private Sub TestSound()
+    Private Sub btSensePanelButtonTestSound()
         Dim hSound As IntPtr
         ' The sound is the name shown in btVibSearchSound, looked up as a .wma file under
         ' \Windows. Return codes are not checked.

@@ -9,11 +9,9 @@ Imports OpenNETCF
 Partial Public Class Verbindungen
     Inherits System.Windows.Forms.Form
 
-    <Runtime.InteropServices.DllImport("coredll.dll", EntryPoint:="CreateMutex", SetLastError:=True)> _
-    Private Shared Function CreateMutex(ByVal Attr As IntPtr, ByVal Own As Boolean, ByVal Name As String) As IntPtr
-    End Function
-    <Runtime.InteropServices.DllImport("coredll.dll", EntryPoint:="ReleaseMutex", SetLastError:=True)> _
-   Private Shared Function ReleaseMutex(ByVal hMutex As IntPtr) As Boolean
+    ' Inside the form, Right alone names the form's Right edge; the reset code below means the string function.
+    Private Shadows Function Right(ByVal s As String, ByVal n As Integer) As String
+        Return Strings.Right(s, n)
     End Function
 
     Private Sub MenuItem2_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles MenuItem2.Click
@@ -54,7 +52,7 @@ Partial Public Class Verbindungen
         ElseIf MenuItem2.Text = Lang.nReset Then
 
             ' Called before any registry value of the chosen profiles is deleted.
-            BackupReg(Nothing)
+            BackupSelect(Nothing)
 
             Dim RegKey As Microsoft.Win32.RegistryKey
             Dim ValueNamesArr() As String
@@ -213,7 +211,7 @@ Partial Public Class Verbindungen
         End If
     End Sub
 
-    Private Sub VibratorTest()
+    Private Sub btSensePanelButtonClick()
         Dim myLedSel As Integer
         Dim myLed As New OpenNETCF.WindowsCE.Notification.Led
 
@@ -296,11 +294,11 @@ Partial Public Class Verbindungen
         StopVib = True
     End Sub
 
-    Private Sub VibratorTestCall()
+    Private Sub btSensePanelButtonCall()
         Vibrate(btVibSetCall)
     End Sub
 
-    Private Sub VibratorTestSet()
+    Private Sub btSensePanelButtonSmsCall()
         Vibrate(btVibSet)
     End Sub
 

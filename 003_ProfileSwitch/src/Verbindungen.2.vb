@@ -46,7 +46,7 @@ Partial Public Class Verbindungen
             BtSwitchAll.Text = Lang.nOpenAll
             ' The button reads "close all" as soon as any enabled system that NoSwitch does not
             ' exclude is found.
-            For Each System1 As String In Microsoft.Win32.Registry.LocalMachine.OpenSubKey(dPfad, False).GetSubKeyNames()
+            For Each System1 As String In Microsoft.Win32.Registry.LocalMachine.OpenSubKey(dPfad.Substring(1), False).GetSubKeyNames()
                 If LocalSettings.loadInt(Registry.LocalMachine.ToString & dPfad & System1, "Enabled") = 1 _
                     AndAlso LocalSettings.loadInt(rPfad, "NoSwitch " & System1) = 0 Then
                     BtSwitchAll.Text = Lang.nCloseAll
@@ -62,7 +62,7 @@ Partial Public Class Verbindungen
             ' Both this string and the per-profile TempResult2 are built from the same
             ' GetSubKeyNames enumeration. The names therefore appear in the same order on both
             ' sides.
-            For Each Profil As String In Microsoft.Win32.Registry.LocalMachine.OpenSubKey(dPfad, False).GetSubKeyNames()
+            For Each Profil As String In Microsoft.Win32.Registry.LocalMachine.OpenSubKey(dPfad.Substring(1), False).GetSubKeyNames()
                 If LocalSettings.loadInt(rPfad, "NoSwitch " & Profil) = 0 AndAlso LocalSettings.loadInt(Registry.LocalMachine.ToString & dPfad & Profil, "Enabled") = 1 Then
                     TempResult4 = TempResult4 + Profil
                 End If
@@ -177,7 +177,7 @@ Partial Public Class Verbindungen
             For ProfileNumber As Integer = 0 To ProfileMax
                 TempResult2 = ""
 
-                For Each System1 As String In Microsoft.Win32.Registry.LocalMachine.OpenSubKey(dPfad, False).GetSubKeyNames()
+                For Each System1 As String In Microsoft.Win32.Registry.LocalMachine.OpenSubKey(dPfad.Substring(1), False).GetSubKeyNames()
                     If LocalSettings.loadInt(rPfad, "NoSwitch " & System1) = 0 Then
                         ' A value of 1 always includes the system and counts toward MaxProf. A
                         ' value of -1 includes it only while it is enabled, and does not count.

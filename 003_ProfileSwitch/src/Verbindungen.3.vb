@@ -134,7 +134,7 @@ Partial Public Class Verbindungen
             End If
             If runUpdate < 9 Then
                 ' From 2 upward the registry is backed up before the updater runs.
-                If runUpdate > 1 Then BackupReg(Nothing)
+                If runUpdate > 1 Then BackupSelect(Nothing)
                 Shell("""" + MobilePath.GetApplicationDirectory.GetAppDir + "\RunUpdate.exe""", AppWinStyle.MinimizedFocus, True)
             End If
 

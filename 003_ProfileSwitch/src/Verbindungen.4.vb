@@ -1066,8 +1066,8 @@ Partial Public Class Verbindungen
                 ' The hour and minute of the stored switch-back time are shown. If that time does
                 ' not parse, 0:00 is shown.
                 If IsDate(LocalSettings.loadString(rPfad, "ProfSwitchBackTime" & PNum3)) Then
-                    .Time = New Time(DatePart(DateInterval.Hour, LocalSettings.loadString(rPfad, "ProfSwitchBackTime" & PNum3)), _
-                                     DatePart(DateInterval.Minute, LocalSettings.loadString(rPfad, "ProfSwitchBackTime" & PNum3)))
+                    .Time = New Time(DatePart(DateInterval.Hour, CDate(LocalSettings.loadString(rPfad, "ProfSwitchBackTime" & PNum3))), _
+                                     DatePart(DateInterval.Minute, CDate(LocalSettings.loadString(rPfad, "ProfSwitchBackTime" & PNum3))))
                 Else
                     .Time = New Time(0, 0)
                 End If

@@ -13,7 +13,7 @@ Partial Public Class Verbindungen
 
     'My Connections
 
-    Private Sub ToggleBt()
+    Private Sub BtOnOff_OnStatusChanged()
         If isUpdate Then Exit Sub
         If BtOnOff.Status = ItemStatus.On Then
             SwitchAll(1, , , )
@@ -21,7 +21,7 @@ Partial Public Class Verbindungen
             SwitchAll(0, , , )
         End If
     End Sub
-    Private Sub TogglePhone()
+    Private Sub PhoneOnOff_OnStatusChanged()
         If isUpdate Then Exit Sub
         If PhoneOnOff.Status = ItemStatus.On Then
             SwitchAll(, , 1, )
@@ -29,7 +29,7 @@ Partial Public Class Verbindungen
             SwitchAll(, , 0, )
         End If
     End Sub
-    Private Sub ToggleWiFi()
+    Private Sub WiFiOnOff_OnStatusChanged()
         If isUpdate Then Exit Sub
         If WiFiOnOff.Status = ItemStatus.On Then
             SwitchAll(, 1, , )
@@ -37,7 +37,7 @@ Partial Public Class Verbindungen
             SwitchAll(, 0, , )
         End If
     End Sub
-    Private Sub ToggleData()
+    Private Sub DataStatusChange()
         If isUpdate Then Exit Sub
         ' The focused item must be a SensePanelOnOffItem, otherwise CType throws.
         Dim BT1 As SensePanelOnOffItem = CType(senseListCtrl.FocusedItem, SensePanelOnOffItem)
@@ -67,8 +67,8 @@ Partial Public Class Verbindungen
         senseHeaderCtrl.Text = HeaderText
         senseHeaderCtrl.Refresh()
     End Sub
-    Private Sub SwitchAllData()
-        ' Setting Status below must not re-enter ToggleData, so isUpdate stays set for the whole
+    Private Sub SwitchAll(ByVal Sender As Object)
+        ' Setting Status below must not re-enter DataStatusChange, so isUpdate stays set for the whole
         ' loop.
         isUpdate = True
         Dim BT1 As SensePanelOnOffItem
@@ -112,7 +112,7 @@ Partial Public Class Verbindungen
         UpdateStatus()
         Me.Refresh()
     End Sub
-    Private Sub StopAllData()
+    Private Sub StopAll()
         Dim HeaderText As String
 
         HeaderText = senseHeaderCtrl.Text
@@ -153,7 +153,7 @@ Partial Public Class Verbindungen
         Next
         Return result
     End Function
-    Private Sub ToggleFlight()
+    Private Sub FlightModeOnOff_OnStatusChanged()
         If isUpdate Then Exit Sub
         senseHeaderCtrl.Text = Lang.nWait
         senseHeaderCtrl.Refresh()
@@ -235,7 +235,7 @@ Partial Public Class Verbindungen
             'Fehler ignorieren...
         End Try
     End Sub
-    Private Sub ProfileClick(ByVal Sender As SenseListControl.ISenseListItem)
+    Private Sub onProfileNameClick(ByVal Sender As SenseListControl.ISenseListItem)
         ' The last two characters of the item name are passed to the app start as the profile
         ' argument. A name ending in 07 passes 07.
         Dim BtTemp As String = Strings.Right(Sender.Name, 2)
@@ -469,7 +469,7 @@ Partial Public Class Verbindungen
             End Try
         End If
     End Sub
-    Private Sub ChangeLang(ByVal Sender As SenseListControl.ISenseListItem)
+    Private Sub Language(ByVal Sender As SenseListControl.ISenseListItem)
         LocalSettings.save(Tools.rPfad, "Language", Sender.Name)
         SaveSettings()
         ' The helper is started with /Neu without waiting, and then this form closes.

@@ -181,7 +181,7 @@ Partial Public Class Verbindungen
     If LocalSettings.loadInt(rPfad, "ProfileMax") <> BtProfileMax.Value - 1 Then
       If LocalSettings.loadInt(rPfad, "ProfileMax") > BtProfileMax.Value - 1 Then
         ' The backup is taken before any value is deleted.
-        BackupReg(Nothing)
+        BackupSelect(Nothing)
         otReg = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\DALVEREX GmbH\SwitchProfile", True)
         ' Two-digit suffix of the last kept profile, e.g. 4 gives "04". The suffix tests below
         ' compare strings, which orders correctly only while both sides have two digits, so "05"
@@ -278,7 +278,7 @@ Partial Public Class Verbindungen
     Return bOK
 
   End Function
-  Private Sub StartLink()
+  Private Sub LinkClick()
 
     ' The Tag of BtProfileEditName holds the profile index.
     SetStartLink(CInt(Val(BtProfileEditName.Tag)), BtProfileEditName.Text, False)

@@ -171,7 +171,7 @@ Partial Public Class Verbindungen
 
 #End Region
 
-    Private Sub CheckProfilName()
+    Private Sub BtProfileEditNameKeyUp()
         BtLink.Enabled = (BtProfileEditName.TextLength > 0)
         BtRunAtTime.Enabled = BtLink.Enabled
         BtRunAt2Time.Enabled = BtLink.Enabled
@@ -188,8 +188,8 @@ Partial Public Class Verbindungen
     End Sub
 
 #Region "Switch at time"
-    Private Sub SetAllTimes()
-        ' Skipped while ResetAllTimes runs, so resetting one item does not copy over the others.
+    Private Sub BtAllDaysChanged()
+        ' Skipped while ResetAllTime runs, so resetting one item does not copy over the others.
         If Not isUpdate Then
             Dim _firstTime As SensePanelTimeItem
             Dim timeItem As SensePanelTimeItem
@@ -209,7 +209,7 @@ Partial Public Class Verbindungen
         End If
     End Sub
 
-    Private Sub ResetAllTimes()
+    Private Sub ResetAllTime()
         ' Set first so that the change handlers fired by the assignments below do nothing.
         isUpdate = True
 
@@ -229,7 +229,7 @@ Partial Public Class Verbindungen
         isUpdate = False
     End Sub
 
-    Private Sub SetAllTimes1()
+    Private Sub BtAll2DaysChanged()
         If Not isUpdate Then
             Dim _firstTime As SensePanelTimeItem
             Dim timeItem As SensePanelTimeItem
@@ -248,7 +248,7 @@ Partial Public Class Verbindungen
         End If
     End Sub
 
-    Private Sub ResetAllTimes1()
+    Private Sub Reset2AllTime()
         isUpdate = True
 
         Dim _firstTime As SensePanelTimeItem
@@ -297,7 +297,7 @@ Partial Public Class Verbindungen
 #End Region
 
 #Region "Autosave"
-    Private Sub BackupReg(sender As StedySoft.SenseSDK.SensePanelItem)
+    Private Sub BackupSelect(sender As StedySoft.SenseSDK.SensePanelItem)
         Dim txtWriter As IO.StreamWriter
         ' The file name has no extension, e.g. Backup_2024_01_31_18_05_09, and overwrites a file
         ' with the same name.
@@ -330,7 +330,7 @@ Partial Public Class Verbindungen
         If Not (IsNothing(sender)) Then MsgBox(nBackupOk, MsgBoxStyle.ApplicationModal Or MsgBoxStyle.Information, Nothing)
     End Sub
 
-    Private Sub RestoreReg()
+    Private Sub BackupRestoreSelect()
         Dim txtRead As IO.StreamReader
         Dim datei As String
         Dim line() As String
@@ -390,7 +390,7 @@ Partial Public Class Verbindungen
 #End Region
 
 #Region "Switch"
-    Private Sub SwitchAtTime()
+    Private Sub BtSwitchTimeChanged()
         Dim nWert As DateTime
 
         ' BtSwitchTime is an offset from now, e.g. 14:20:37 plus 1:15 gives 15:35:00.
@@ -405,7 +405,7 @@ Partial Public Class Verbindungen
         End If
     End Sub
 
-    Private Sub SwitchAtTimeDate()
+    Private Sub BtSwitchTimeDateChanged()
         Dim newTime As DateTime
         Dim Diff As Double
 
@@ -428,7 +428,7 @@ Partial Public Class Verbindungen
         End If
     End Sub
 
-    Private Sub SwitchAtApplyDelete()
+    Private Sub BtSwitchAtApplyDeleteClick()
         BtSwitchTime.Time = New Time(0, 0)
         BtSwitchTimeDate.DateTime = DateAdd(DateInterval.Second, -Now.Second, Now)
 
@@ -441,7 +441,7 @@ Partial Public Class Verbindungen
         SetAutorun()
     End Sub
 
-    Private Sub SwitchAtApplyDeleteBack()
+    Private Sub BtSwitchProfileBackDeleteClick()
         BtSwitchTime.Time = New Time(0, 0)
         BtSwitchProfileBack.SecondaryText = ""
     End Sub

@@ -245,8 +245,6 @@ Partial Public Class Verbindungen
     Private Shared Function ReleaseMutex(ByVal hMutex As IntPtr) As Boolean
     End Function
 
-    Public Declare Ansi Function SetSystemPowerState Lib "Coredll" (ByRef psState As String, ByVal StateFlags As Integer, ByVal Options As Integer) As Integer
-
     Private Const POWER_FORCE As Integer = &H1000 ' 4096
     Private Const SW_MINIMIZED As Integer = 6
 

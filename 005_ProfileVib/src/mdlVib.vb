@@ -182,7 +182,7 @@ Module mdlVib
                     ' and silence for the missed call.
                     iscallmissed = CheckCallCategories(SystemState.PhoneLastIncomingCallerContact)
 
-                    If LocalSettings.loadInt(Tools.rPfad, "VibSoundSms") > 0 Then
+                    If LocalSettings.loadInt(Tools.rPfad, "VibSoundCallMissed") > 0 Then
 
                         ' Sound plays only when the filter result is 2. Vibration also accepts a
                         ' result of 1.

@@ -1,0 +1,316 @@
+' Profile Switch.exe, the window: each job is run from the program's start and driven through the
+' real form as its user does (see Gui.vb); the license is accepted through its dialog.
+Imports System.Windows.Forms
+Imports StedySoft.SenseSDK
+
+Public Class ProfileSwitchTests
+    Private Const Radios As String = "HKEY_LOCAL_MACHINE\System\State\Radios"
+
+    ''' <summary>Sets the phone's radios (1 on, 0 off).</summary>
+    Private Sub SetRadios(phone As Integer, wifi As Integer, bt As Integer)
+        SetValue(Radios, "Phone", phone) : SetValue(Radios, "WiFi", wifi) : SetValue(Radios, "Bluetooth", bt)
+    End Sub
+
+    ''' <summary>"phone,wifi,bluetooth", each 1 on or 0 off.</summary>
+    Private Function RadioStates() As String
+        Return String.Join(",", {"Phone", "WiFi", "Bluetooth"}.Select(Function(r) CStr(GetValue(Radios, r))))
+    End Function
+
+    ''' <summary>Sets the ringer (the native stand-in's state): 0 ring, 2 vibrate, 3 silent.</summary>
+    Private Sub SetRinger(type As Integer)
+        File.WriteAllText(Path.Combine(StateDir, "ringer"), type & vbLf & vbLf & vbLf)
+    End Sub
+
+    ''' <summary>A phone whose settings RunUpdate.exe laid out (profile 00 has every radio on), with
+    ''' the profiles 01 Office (phone alone) and 02 Night (no radio).</summary>
+    Private Sub PhoneWithProfiles(ParamArray connections As String())
+        Phone.Fresh(connections)
+        Run("RunUpdate.exe")
+        For Each p As String() In {New String() {"01", "Office", "1"}, New String() {"02", "Night", "0"}}
+            SetValue(Settings, "ProfName" & p(0), p(1))
+            SetValue(Settings, "ProfPhone" & p(0), CInt(p(2))) : SetValue(Settings, "ProfWiFi" & p(0), 0) : SetValue(Settings, "ProfBt" & p(0), 0)
+        Next
+    End Sub
+
+    ''' <summary>Starts the program (on the first start accepting the license) and returns the main page.</summary>
+    Private Function Open(Optional firstStart As Boolean = True) As Form
+        Gui.Start()
+        If firstStart Then Gui.AcceptLicense()
+        Return Gui.MainPage()
+    End Function
+
+    ''' <summary>When the program is scheduled to start ProfileCheck.exe (the notification database).</summary>
+    Private Function Scheduled() As String()
+        Const Database As String = "HKEY_LOCAL_MACHINE\System\UserNotifications"
+        Return SubKeyNames(Database).Where(Function(h) CStr(GetValue(Database & "\" & h, "Application")).EndsWith("ProfileCheck.exe") AndAlso
+                                               CStr(GetValue(Database & "\" & h, "Type")) = "Time").
+                                     Select(Function(h) CStr(GetValue(Database & "\" & h, "StartTime"))).ToArray()
+    End Function
+
+    Private Function Stamp(d As Date) As String
+        Return d.ToString("yyyy-MM-dd HH:mm:ss")
+    End Function
+
+    Private Function Secondary(main As Form, item As String) As String
+        Dim it As SenseListItem = Gui.Item(main, item)
+        Return Gui.OnUi(main, Function() it.SecondaryText)
+    End Function
+
+    <Fact>
+    Public Sub FirstStartShowsLicenseThenMigratesAndShowsTheMainPage()
+        Phone.Fresh("GPRS")
+        SetRadios(1, 0, 1)
+        ' Settings of an older layout (version 1), with the next switch an earlier run scheduled.
+        SetValue(Settings, "RunUpdate", "1") : SetValue(Settings, "WaitOther", 2000) : SetValue(Settings, "WaitPhone", 20000)
+        SetValue(Settings, "ProfName3", "Office") : SetValue(Settings, "ProfBt3", "1")
+        SetValue(Settings, "ProfPhone3", "1") : SetValue(Settings, "ProfWiFi3", "0")
+        Dim nextRun As Date = Now.Date.AddDays(2).AddHours(7)
+        SetValue(Settings, "TimeRunAtTime", FormatDateTime(nextRun)) : SetValue(Settings, "ProfRunAtTime", "03")
+        Try
+            ' Cancel ends the program and stores nothing.
+            Gui.Start()
+            Dim license As Form = Gui.Window("license")
+            Assert.Equal({"Accept", "Cancel"}, {Gui.SoftKeyText(license, 0), Gui.SoftKeyText(license, 1)})
+            Gui.SoftKey(license, 1)
+            Assert.True(Gui.Ended())
+            Assert.Null(Setting("AcceptLicense"))
+            Assert.Equal("1", Setting("RunUpdate"))
+
+            ' Accept stores the date, RunUpdate.exe migrates the settings, the main page shows.
+            Dim main As Form = Open()
+            Assert.True(IsDate(Setting("AcceptLicense")))
+            Assert.Equal("9", Setting("RunUpdate"))
+            Assert.Equal("Office", Setting("ProfName03"))
+            Dim items As String() = Gui.Shown(main)
+            For Each wanted As String In {"Phone", "WiFi", "Bluetooth", "Flightmode", "Connections", "Switch Profile", "Profile switch once", "Settings"}
+                Assert.Contains(wanted, items)
+            Next
+            ' The current profile is the one whose settings the phone has; then the next switch.
+            Assert.Equal({"Current Profile", "Office"}, items.Take(2).ToArray())
+            Assert.Equal("next check: " & FormatDateTime(nextRun, DateFormat.ShortDate) & "   " & FormatDateTime(nextRun, DateFormat.ShortTime) & " (04)", items(2))
+            Assert.Equal({"Close", "About"}, {Gui.SoftKeyText(main, 0), Gui.SoftKeyText(main, 1)})
+
+            ' About shows the license text with OK alone.
+            Gui.SoftKey(main, 1)
+            Dim about As Form = Gui.Window("license")
+            Assert.StartsWith("This program is freeware", Gui.Shown(about)(0))
+            Assert.Equal({"", "OK"}, {Gui.SoftKeyText(about, 0), Gui.SoftKeyText(about, 1)})
+            Gui.SoftKey(about, 1)
+            Gui.WaitFor(Function() about.IsDisposed, "the license dialog to close")
+            Assert.False(Gui.Ended(0))
+        Finally
+            Gui.Finish()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub RadioSwitchesAndFlightModeRememberingTheRadios()
+        Phone.Fresh()
+        SetRadios(1, 1, 0)
+        Try
+            Dim main As Form = Open()
+            Gui.Tap(main, "Bluetooth")
+            Gui.WaitFor(Function() RadioStates() = "1,1,1", "Bluetooth on")
+            Gui.Tap(main, "WiFi")
+            Gui.WaitFor(Function() RadioStates() = "1,0,1", "WiFi off")
+            Gui.Tap(main, "Phone")
+            Gui.WaitFor(Function() RadioStates() = "0,0,1", "the phone off")
+            Gui.Tap(main, "Phone")
+            Gui.WaitFor(Function() RadioStates() = "1,0,1", "the phone on")
+
+            ' Flight mode remembers which radios were on and switches all off ...
+            Gui.Tap(main, "Flightmode")
+            Gui.WaitFor(Function() RadioStates() = "0,0,0", "flight mode")
+            Assert.Equal({"1", "0", "1"}, {Setting("StatusPhone"), Setting("StatusWiFi"), Setting("StatusBt")})
+            Gui.WaitFor(Function() Secondary(main, "Flightmode") = "Phone + Bluetooth", "flight mode to show the radios")
+            ' ... and off again brings them back.
+            Gui.Tap(main, "Flightmode")
+            Gui.WaitFor(Function() RadioStates() = "1,0,1", "flight mode off")
+        Finally
+            Gui.Finish()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ConnectionsSwitchedOneByOneOrAllAndClosed()
+        Phone.Fresh("GPRS", "WLAN")
+        Dim ras As String = Path.Combine(StateDir, "ras")
+        Dim enabled As Func(Of String) = Function() String.Join(",", {"GPRS", "WLAN"}.Select(Function(c) CStr(GetValue(Connections & "\" & c, "Enabled"))))
+        Try
+            Dim main As Form = Open()
+            Gui.Tap(main, "Connections")
+            Gui.WaitFor(Function() Gui.Header(main) = "Connections", "the connections page")
+            Assert.Equal({"gprs", "wlan", "Allow all connections", "Close all connections"}, Gui.Shown(main))
+
+            Gui.Tap(main, "gprs")
+            Gui.WaitFor(Function() enabled() = "1,0", "gprs enabled")
+            ' Switching one off first hangs up the open dial-up connections (CaltaNia.exe).
+            File.WriteAllLines(ras, {"GPRS"})
+            Gui.Tap(main, "gprs")
+            Gui.WaitFor(Function() enabled() = "0,0", "gprs disabled")
+            Assert.Empty(StateLines("ras"))
+
+            Gui.Tap(main, "Allow all connections")
+            Gui.WaitFor(Function() enabled() = "1,1", "all enabled")
+            File.WriteAllLines(ras, {"GPRS", "WLAN"})
+            Gui.Tap(main, "Block all connections")
+            Gui.WaitFor(Function() enabled() = "0,0", "all disabled")
+            Assert.Empty(StateLines("ras"))
+
+            File.WriteAllLines(ras, {"GPRS"})
+            Gui.Tap(main, "Close all connections")
+            Gui.WaitFor(Function() StateLines("ras").Length = 0, "the connections closed")
+            Assert.Equal("0,0", enabled())
+        Finally
+            Gui.Finish()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub SwitchProfileRunsProfileCheckAndCanSwitchBack()
+        PhoneWithProfiles()
+        SetRadios(1, 1, 1)
+        Try
+            Dim main As Form = Open()
+            Gui.Tap(main, "Switch Profile")
+            Gui.WaitFor(Function() Gui.Header(main) = "Switch Profile", "the profile list")
+            Dim shown As String() = Gui.Shown(main)
+            Assert.Equal({"Name of profile 1", "Office", "Night"}, shown.Skip(Array.IndexOf(shown, "Switch back to current settings") + 1).ToArray())
+
+            ' "Switch back" ticked: the current settings become profile 100, switched back to in an hour.
+            Gui.Tap(main, "Switch back to current settings")
+            Gui.Tap(main, "Office")
+            Gui.WaitFor(Function() RadioStates() = "1,0,0", "the phone in Office")
+            Assert.Equal({"Other user settings", "1", "1", "1"}, {Setting("ProfName100"), CStr(Setting("ProfPhone100")), CStr(Setting("ProfWiFi100")), CStr(Setting("ProfBt100"))})
+            Assert.Equal({"100", "3"}, {CStr(Setting("SwitchAtTimeProfile")), CStr(Setting("SwitchOtherAutostarts"))})
+            Dim back As Date = CDate(Setting("SwitchAtTime"))
+            Assert.InRange((back - Now).TotalMinutes, 58, 61)
+            Assert.Contains(Stamp(back), Scheduled())
+
+            ' A pending switch once is asked about first: Cancel switches nothing, Yes deletes it.
+            Gui.Tap(main, "Night")
+            Assert.StartsWith(CStr(Setting("SwitchAtTime")) & "-", Gui.Answer("Cancel"))
+            Gui.Tap(main, "Night")
+            Gui.Answer("Yes")
+            Gui.WaitFor(Function() RadioStates() = "0,0,0", "the phone in Night")
+            Assert.Equal("", Setting("SwitchAtTime"))
+            Assert.False(Gui.Ended(0))
+            Gui.Finish()
+
+            ' With Exit set the program ends after the switch.
+            SetValue(Settings, "Exit", "1")
+            main = Open(firstStart:=False)
+            Gui.Tap(main, "Switch Profile")
+            Gui.Tap(main, "Office")
+            Assert.True(Gui.Ended())
+            Assert.Equal("1,0,0", RadioStates())
+        Finally
+            Gui.Finish()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ProfileSwitchOnceIsStoredScheduledAndReset()
+        PhoneWithProfiles()
+        SetValue(Settings, "RunAtTime", 1)
+        Dim backAt As Date = Now.Date.AddDays(1).AddHours(20)
+        SetValue(Settings, "SwitchAtTimeBack", backAt.ToString()) : SetValue(Settings, "SwitchAtTimeBackProfile", "00")
+        Try
+            Dim main As Form = Open()
+            Gui.Tap(main, "Profile switch once")
+            Gui.WaitFor(Function() Gui.Header(main) = "Profile switch once", "the switch once page")
+            ' Two hours from now, to Office, keeping other autostarts from switching meanwhile.
+            Gui.TypeIn(main, "BtSwitchTime", "2:00")
+            Dim at As Date = Now.AddHours(2)
+            Gui.Tap(main, "Switch to profile:")
+            Gui.Tap(main, "Office")
+            Gui.SoftKey(main, 0)
+            Gui.WaitFor(Function() Secondary(main, "Switch to profile:") = "Office", "Office chosen")
+            Gui.Tap(main, "Other autostart profiles")
+            Gui.Tap(main, "Prevent switch by autorun")
+            Gui.SoftKey(main, 0)
+            Gui.WaitFor(Function() Secondary(main, "Other autostart profiles") = "Prevent switch by autorun", "the autostarts chosen")
+            Gui.SoftKey(main, 0)
+            Gui.WaitFor(Function() CStr(Setting("SwitchAtTime")) > "", "the switch once stored")
+            Dim stored As Date = CDate(Setting("SwitchAtTime"))
+            Assert.InRange((at - stored).TotalSeconds, 0, 61)
+            Assert.Equal({"1", "1"}, {CStr(Setting("SwitchAtTimeProfile")), CStr(Setting("SwitchOtherAutostarts"))})
+            Assert.Equal({Stamp(stored)}, Scheduled())
+
+            ' Reset clears it; the pending switch back is then what is scheduled, and can be deleted.
+            Gui.Tap(main, "Profile switch once")
+            Gui.Tap(main, "BtSwitchAtApplyDelete")
+            Gui.WaitFor(Function() CStr(Setting("SwitchAtTime")) = "", "the switch once reset")
+            Assert.Equal({"0", "0"}, {CStr(Setting("SwitchAtTimeProfile")), CStr(Setting("SwitchOtherAutostarts"))})
+            Assert.Equal({Stamp(backAt)}, Scheduled())
+            Dim back As SenseListItem = Gui.Item(main, "BtSwitchAtTimeBack")
+            Assert.Equal("Name of profile 1", Gui.OnUi(main, Function() back.PrimaryText))
+            Gui.Tap(main, "BtSwitchAtTimeBackDelete")
+            Gui.WaitFor(Function() CStr(Setting("SwitchAtTimeBack")) = "", "the switch back deleted")
+            Assert.Empty(Scheduled())
+            Assert.DoesNotContain("Name of profile 1", Gui.Shown(main))
+        Finally
+            Gui.Finish()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub CloseEndsTheProgramAProfileNumberSwitchesWithoutWindowAndNeuRestarts()
+        PhoneWithProfiles()
+        SetRadios(1, 1, 1)
+        Try
+            Dim main As Form = Open()
+            Gui.SoftKey(main, 0)
+            Assert.True(Gui.Ended())
+
+            ' "Profile Switch.exe" 2 hands profile 02 to ProfileCheck.exe and ends by itself.
+            Using p As Process = Phone.Start("Profile Switch.exe", "2")
+                Assert.True(p.WaitForExit(Gui.Timeout))
+            End Using
+            Gui.WaitFor(Function() RadioStates() = "0,0,0", "the phone in Night")
+
+            ' CaltaNia.exe /Neu starts the program again.
+            Run("CaltaNia.exe", "/Neu")
+            Using p As Process = Gui.Running("Profile Switch.exe")
+                p.Kill()
+            End Using
+        Finally
+            Gui.Finish()
+        End Try
+    End Sub
+
+    ' Rules the jobs rest on.
+
+    <Fact>
+    Public Sub TheCurrentProfileMatchesTheRingerAsProfilesStoreIt()
+        PhoneWithProfiles()
+        SetRadios(1, 0, 0)
+        SetValue(Settings, "ProfRinger01", 3)
+        SetRinger(3)
+        Try
+            Dim main As Form = Open()
+            ' 3 is silent for a profile (1 ring, 2 vibrate), so the silent phone is in Office.
+            Assert.Equal({"Current Profile", "Office"}, Gui.Shown(main).Take(2).ToArray())
+        Finally
+            Gui.Finish()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub SwitchBackKeepsTheRingerAsProfilesStoreIt()
+        PhoneWithProfiles()
+        SetRadios(1, 1, 1)
+        SetRinger(2)
+        Try
+            Dim main As Form = Open()
+            Gui.Tap(main, "Switch Profile")
+            Gui.Tap(main, "Switch back to current settings")
+            Gui.Tap(main, "Office")
+            Gui.WaitFor(Function() CStr(Setting("SwitchAtTimeProfile")) = "100", "the switch back stored")
+            ' The vibrating phone is kept as 2 (vibrate), what ProfileCheck.exe switches back to.
+            Assert.Equal(2, Setting("ProfRinger100"))
+        Finally
+            Gui.Finish()
+        End Try
+    End Sub
+End Class
