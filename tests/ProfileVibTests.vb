@@ -145,6 +145,8 @@ Public Class ProfileVibTests
         SetValue(Settings, "VibUseSms", 1)
         SetValue(Settings, "VibUseCall", 1)
         SetValue(Settings, "WriteLog", 1)
+        SetValue(Settings, "VibSetSms", "100,50,1")
+        SetValue(Settings, "VibSelectVibrator", "1")
         SetValue(SmsUnread, "Count", 1)
         Using watch As Process = Phone.Start("ProfileVibWatch.exe")
             Try
@@ -162,6 +164,7 @@ Public Class ProfileVibTests
                 Assert.True(watch.WaitForExit(20000), "the watcher did not end")
                 Assert.True(WaitFor(Function() LogLines("End: Sms") > 0), "ProfileVib Sms did not run")
                 Assert.Equal(1, LogLines("starts: Sms"))
+                Assert.Equal({"1 On", "1 Off", "1 Off"}, StateLines("vibrator"))
                 Assert.Equal(2, CInt(Setting("VibCountSms")))
             Finally
                 If Not watch.HasExited Then watch.Kill()

@@ -159,8 +159,8 @@ Module mdlWatch
       End If
       If Not IsBusy Then
          IsBusy = True
-         save(rPfad, "VibCountEmail", loadInt(Registry.CurrentUser.ToString & "\System\State\Messages\TotalEmail\Unread", "Count"))
-         save(rPfad, "VibCountSms", OldSms)
+         save(rPfad, "VibCountSms", loadInt(Registry.CurrentUser.ToString & "\System\State\Messages\sms\Unread", "Count"))
+         save(rPfad, "VibCountEmail", OldEmail)
          Shell("""" & aPath & """ Email", AppWinStyle.MinimizedFocus, False)
          tWait.Set()
       End If
@@ -184,8 +184,8 @@ Module mdlWatch
       End If
       If Not IsBusy Then
          IsBusy = True
-         save(rPfad, "VibCountSms", loadInt(Registry.CurrentUser.ToString & "\System\State\Messages\sms\Unread", "Count"))
-         save(rPfad, "VibCountEmail", OldEmail)
+         save(rPfad, "VibCountEmail", loadInt(Registry.CurrentUser.ToString & "\System\State\Messages\TotalEmail\Unread", "Count"))
+         save(rPfad, "VibCountSms", OldSms)
          Shell("""" & aPath & """ Sms", AppWinStyle.MinimizedFocus, False)
          tWait.Set()
       End If
