@@ -263,16 +263,16 @@ Partial Public Class Verbindungen
             LocalSettings.save(Tools.rPfad, "ProfWiFi" & pNumber, 0)
         End If
 
-        ' Saved codes are 1 on, 2 mute and 3 vibrate. -1 is kept when the query fails or the type
+        ' Saved codes are 1 on, 2 vibrate and 3 mute. -1 is kept when the query fails or the type
         ' is not one of these.
         Dim iMode As Integer = -1
         Dim theMode As RingerNotification.SoundType
         If RingerNotification.GetCurrentSoundType(theMode) Then
             Select Case theMode
                 Case RingerNotification.SoundType.Vibrate
-                    iMode = 3
-                Case RingerNotification.SoundType.Mute
                     iMode = 2
+                Case RingerNotification.SoundType.Mute
+                    iMode = 3
                 Case RingerNotification.SoundType.On
                     iMode = 1
 

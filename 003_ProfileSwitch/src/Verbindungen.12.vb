@@ -130,7 +130,7 @@ Partial Public Class Verbindungen
                                     RegKey.DeleteValue(ValueNames)
                                 End If
                             ElseIf ValueNames Like "ProfShowInList??" Then
-                                If Mid(ValueNames, 8, 2) = ProfileStr Then
+                                If Right(ValueNames, 2) = ProfileStr Then
                                     RegKey.DeleteValue(ValueNames)
                                 End If
                             ElseIf ValueNames Like "ProfSuspendAcTimeout??" Then

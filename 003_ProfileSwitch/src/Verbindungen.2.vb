@@ -135,11 +135,11 @@ Partial Public Class Verbindungen
         If RingerNotification.GetCurrentSoundType(useSound) = True Then
             Select Case useSound
                 Case RingerNotification.SoundType.Normal
-                    val6 = 3    'RingerNotification.SoundType.Normal
+                    val6 = 1    'RingerNotification.SoundType.Normal
                 Case RingerNotification.SoundType.Vibrate
                     val6 = 2    'RingerNotification.SoundType.Vibrate
                 Case RingerNotification.SoundType.Silent
-                    val6 = 1    'RingerNotification.SoundType.Silent
+                    val6 = 3    'RingerNotification.SoundType.Silent
                 Case Else
                     val6 = -1  'None
             End Select

@@ -412,7 +412,7 @@ Partial Public Class Verbindungen
             ' switches.
             Try
                 Dim regKey As RegistryKey
-                regKey = Registry.LocalMachine.OpenSubKey(dPfad, False)
+                regKey = Registry.LocalMachine.OpenSubKey(dPfad.Substring(1), False)
                 For Each tREG As String In regKey.GetSubKeyNames
                     Dim tSwitch As SensePanelOnOffItem = New SensePanelOnOffItem(tREG)
                     tSwitch.PrimaryText = tREG
@@ -552,7 +552,7 @@ Partial Public Class Verbindungen
             Array.Sort(dirs)
             For Each File As String In dirs
                 'Dateinamen extrahieren
-                File = Mid(File, InStrRev(File, "\") + 1)
+                File = Mid(File, InStrRev(File, IO.Path.DirectorySeparatorChar) + 1)
                 'Buttons und Child-Buttons erstellen
                 Dim BtBackup As SensePanelItem = New SensePanelItem(File) : BtBackup.Height *= HeightLabel
                 BtBackup.PrimaryText = File
@@ -570,7 +570,7 @@ Partial Public Class Verbindungen
             Array.Sort(dirs)
             For Each File As String In dirs
                 'Dateinamen extrahieren
-                File = Mid(File, InStrRev(File, "\") + 1)
+                File = Mid(File, InStrRev(File, IO.Path.DirectorySeparatorChar) + 1)
                 'Buttons und Child-Buttons erstellen
                 Dim BtBackup As SensePanelCheckboxItem = New SensePanelCheckboxItem(File) : BtBackup.Height *= HeightLabel
                 BtBackup.PrimaryText = File
@@ -585,7 +585,7 @@ Partial Public Class Verbindungen
             ' characters ".lng" are cut off, so Deutsch.lng is shown as Deutsch.
             For Each File As String In dirs
                 'Dateinamen extrahieren
-                File = Mid(File, InStrRev(File, "\") + 1)
+                File = Mid(File, InStrRev(File, IO.Path.DirectorySeparatorChar) + 1)
                 'Punkt abschneiden
                 File = Microsoft.VisualBasic.Left(File, Len(File) - 4)
                 'Buttons und Child-Buttons erstellen
@@ -650,7 +650,7 @@ Partial Public Class Verbindungen
             ' the exception is swallowed and the item stays hidden.
             Try
                 Dim regKey As RegistryKey
-                regKey = Registry.LocalMachine.OpenSubKey(dPfad, False)
+                regKey = Registry.LocalMachine.OpenSubKey(dPfad.Substring(1), False)
                 Dim Progname2 As String
                 For Each Progname2 In regKey.GetSubKeyNames
                     If LocalSettings.loadInt(rPfad, "NoSwitch " & Progname2) = 0 Then BtProfileData.Visible = True : Exit Try
@@ -922,7 +922,7 @@ Partial Public Class Verbindungen
             OldSenderName = senseHeaderCtrl.Text
             senseHeaderCtrl.Text = nStartProgram & " " & Microsoft.VisualBasic.Right$(OldSenderName, 2)
 
-            Dim fpath As String = Environment.GetFolderPath(Environment.SpecialFolder.Programs)
+            Dim fpath As String = IO.Directory.CreateDirectory(Environment.GetEnvironmentVariable("HOME") & "/Start Menu/Programs").FullName
             Dim PNum As String = Format(Convert.ToInt32(Microsoft.VisualBasic.Right$(OldSenderName, 2)) - 1, "00")
 
             Dim sFile As String = ""
@@ -948,7 +948,7 @@ Partial Public Class Verbindungen
                         ReDim Preserve sFiles(tCount)
                         ReDim Preserve sPaths(tCount)
                         'Dateiname extrahieren
-                        sFiles(tCount) = Mid(sFile, InStrRev(sFile, "\") + 1)
+                        sFiles(tCount) = Mid(sFile, InStrRev(sFile, IO.Path.DirectorySeparatorChar) + 1)
                         'Endung abschneiden
                         sFiles(tCount) = Microsoft.VisualBasic.Left(sFiles(tCount), InStrRev(sFiles(tCount), ".") - 1)
                         ' The path part starts right after the Programs folder path. When the
@@ -965,7 +965,7 @@ Partial Public Class Verbindungen
                             ReDim Preserve sPaths(tCount)
 
                             'Dateiname extrahieren
-                            sFiles(tCount) = Mid(sFile, InStrRev(sFile, "\") + 1)
+                            sFiles(tCount) = Mid(sFile, InStrRev(sFile, IO.Path.DirectorySeparatorChar) + 1)
                             'Endung abschneiden
                             sFiles(tCount) = Microsoft.VisualBasic.Left(sFiles(tCount), InStrRev(sFiles(tCount), ".") - 1)
                             sPaths(tCount) = Microsoft.VisualBasic.Mid(sFile, Len(fpath) + 1, Len(sFile) - Len(sFiles(tCount)))
@@ -1274,7 +1274,7 @@ Partial Public Class Verbindungen
 
             Try
                 Dim regKey As RegistryKey
-                regKey = Registry.LocalMachine.OpenSubKey(dPfad, False)
+                regKey = Registry.LocalMachine.OpenSubKey(dPfad.Substring(1), False)
                 Dim Progname2 As String
                 For Each Progname2 In regKey.GetSubKeyNames
                     ' Only entries whose NoSwitch flag is 0 get a setting for this profile.
@@ -1502,6 +1502,7 @@ Partial Public Class Verbindungen
 
         ElseIf Sender.Name = "BtSwitchPtProfil" Then
 
+            OldSenderName1 = OldSenderName
             ShowProfileRadioChildren(Sender)
 
         ElseIf Sender.Name = "BtProfCradleOn" Then
@@ -1776,7 +1777,7 @@ Partial Public Class Verbindungen
                 For Each sFile In Directory.GetFiles("\Windows", "*.wma")
                     tCount += 1
                     ReDim Preserve sFiles(tCount)
-                    sFiles(tCount) = Mid(sFile, InStrRev(sFile, "\") + 1)
+                    sFiles(tCount) = Mid(sFile, InStrRev(sFile, IO.Path.DirectorySeparatorChar) + 1)
                     sFiles(tCount) = Microsoft.VisualBasic.Left(sFiles(tCount), InStrRev(sFiles(tCount), ".") - 1)
                 Next
                 Array.Sort(sFiles)

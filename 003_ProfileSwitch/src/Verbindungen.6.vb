@@ -94,7 +94,7 @@ Partial Public Class Verbindungen
                         ProgNames = ProgNames & ", " & i.PrimaryText
                         ' Names are joined with ", " and paths with ",". Each path is the Programs
                         ' folder with SecondaryText appended directly, with no separator added.
-                        ProgPaths = ProgPaths & "," & System.Environment.GetFolderPath(System.Environment.SpecialFolder.Programs) & i.SecondaryText
+                        ProgPaths = ProgPaths & "," & System.Environment.GetEnvironmentVariable("HOME") & "/Start Menu/Programs" & i.SecondaryText
                     End If
                 End If
             Next
@@ -308,6 +308,7 @@ Partial Public Class Verbindungen
 
         ElseIf Sender.Name = "BtSwitchPtProfil" Then
             HideRadioChildren(Sender)
+            OldSenderName = OldSenderName1
 
         ElseIf Sender.Name = "BtProfCradleOn" Then
             HideRadioChildren(Sender)

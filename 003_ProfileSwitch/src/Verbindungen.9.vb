@@ -33,7 +33,7 @@ Partial Public Class Verbindungen
 #Region "Subroutines"
 #Region "SetLink"
     Private Sub SetStartLink(pNummer As Integer, fName As String, Optional OnlyUpdate As Boolean = False)
-        Dim dirName As String = Environment.GetFolderPath(Environment.SpecialFolder.StartMenu) & "\ProfileSwitch"
+        Dim dirName As String = Environment.GetEnvironmentVariable("HOME") & "/Start Menu" & "\ProfileSwitch"
         Dim shortcutLines As String
         Dim Linktext As String
         Dim cmdExists As Boolean
@@ -106,9 +106,9 @@ Partial Public Class Verbindungen
     Private Sub SetLinkText(i As Integer)
         With Me
 
-            ' Uses the list item's name, not the edit box, so it finds the link made under the
-            ' saved name.
-            Dim Lnk As String = Environment.GetFolderPath(Environment.SpecialFolder.StartMenu) & "\ProfileSwitch\" & TestFileName(.BtProfileName(i).PrimaryText) & ".lnk"
+            ' Uses the edit box, as SetStartLink does, so it finds the link made under the name
+            ' typed.
+            Dim Lnk As String = Environment.GetEnvironmentVariable("HOME") & "/Start Menu" & "\ProfileSwitch\" & TestFileName(.BtProfileEditName.Text) & ".lnk"
 
             If IO.File.Exists(Lnk) Then
                 .BtProfileEditName.Enabled = False
