@@ -1,44 +1,39 @@
 ' Test helper: drives the real window of Profile Switch in the test process, as its user does.
-'
-' Start(args) runs the program's own Sub Main (Verbindungen.Main) on an STA thread of its own, so
-' the test process is the program: it shares the registry and the program folder (GetAppDir is the
-' output folder, where the other programs are). Forms are found through Application.OpenForms and
-' are worked only on their own thread (Control.BeginInvoke), with every wait bounded:
-'   Start("3")                    start as "Profile Switch.exe" 3 (no argument: the user's start)
-'   Window("license")             the open form of that Name (waits for it), e.g. "Verbindungen"
+' Start(args) runs the program's own Sub Main (Verbindungen.Main) on an STA thread of its own: the
+' test process shares the registry and the program folder (GetAppDir is the output folder, where
+' the other programs are). Forms are found through Application.OpenForms and worked on their own
+' thread (Control.BeginInvoke); every wait is bounded (Timeout).
+'   Start("3")                    start as "Profile Switch.exe" 3 (none: the user's start); one
+'                                 program at a time (one still running is finished first)
+'   Window("license")             the open form of that Name, e.g. "Verbindungen" (waits for it)
 '   AcceptLicense() / MainPage()  click Accept in the license dialog / wait for the main page
 '   SoftKey(f, 0) / SoftKey(f, 1) click the left / right soft key (the MainMenu's two entries)
-'   SoftKeyText(f, i), Header(f), Shown(f)   the soft key's text, the page title, the texts of the
-'                                 items the list shows now (PrimaryText, else Text)
-'   Item(f, text)                 the shown item with that PrimaryText, Text or Name; Tap(f, text)
-'                                 clicks it as the mouse does (the stand-in's PerformClick)
+'   SoftKeyText(f, i), Header(f), Shown(f)   a soft key's text, the page title, the texts of the
+'                                 items the list shows now
+'   Item(f, text), Tap(f, text)   the shown item with that PrimaryText, Text or Name; a click on
+'                                 it as the mouse does (the stand-in's PerformClick)
 '   TypeIn(f, text, "2:00")       types into the item's editor (time, date, number, text) + Enter
-'   Answer("Yes")                 clicks that button of the message box that is open
+'   Answer("Yes")                 clicks that button of the open message box (returns its caption)
 '   OnUi(f, Function() ...)       reads or does anything else on the form's thread
-'   WaitFor(Function() ..., what) waits until the condition holds (it is evaluated on the test's
-'                                 thread: read the form through OnUi)
-'   Ended()                       True once the program has ended; Finish() ends it if it still runs
-'                                 (for a test's Finally) so that the next test starts clean.
-'   Running("Profile Switch.exe") a process of the suite on this test's phone (e.g. the one that
-'                                 CaltaNia.exe /Neu starts), to check and then end (Kill).
-'
-' What differs from a process of its own, and how it is made the same:
-' - The form's Closed handler (Verbindungen_Closed) ends its process with Process.Kill, which here
-'   would end the test run: Start detaches that one handler from the default instance that Main
-'   then runs (the program's My.Forms default instance is per thread, so every Start has a fresh
-'   form) and notes instead that the program is killed there. The closed form then ends
-'   Application.Run; what the program does after the kill point is not held against it (e.g. Mono
-'   trips over a main form closed during its Load), as its process would be gone. What only a real
-'   process shows is tested by starting the program as a process (Phone.Start).
-' - The shared fields of Lang (the texts) and Tools (rPfad, AppStart, ProfileMax) are set by their
-'   type initializers, once a process: Start runs those initializers again, as a new process would.
-' - A program that the program starts by a "folder\program.exe" path (Shell, Process.Start) does
-'   not find the native stand-in (libcoredll.so): Mono looks for it beside the path up to its last
-'   "/", one folder too high. Start puts the program folder on LD_LIBRARY_PATH, which the programs
-'   started from here inherit; a user's start needs the same (see the README).
-' - The named mutex of the ended program stays held while the test process lives: once Main has
-'   returned, its lock file (the native stand-in's state "mutex/Profile Switch") is removed, as the
-'   end of the process frees the name, so that a later start (in or out of process) runs.
+'   Read(Function() Setting(..))  reads the registry or phone state while the program runs (see
+'                                 below); WaitFor(condition, what) waits until it holds
+'   Ended()                       True once the program has ended (an exception it left unhandled
+'                                 fails the test here and in WaitFor); Finish() ends it, for a
+'                                 test's Finally
+'   Processes("ProfileCheck.exe") the processes of a suite program on this test's phone; wait for
+'                                 the ones a test caused to end (they write the settings) or Kill
+'                                 them; Running(program) waits for one (e.g. after CaltaNia /Neu)
+' How the test process is made to act as the program's own process:
+' - Verbindungen_Closed ends the process with Process.Kill: Start detaches that handler from the
+'   default instance that Main runs (My.Forms is per thread, so each Start has a fresh form) and
+'   notes the kill instead; what the program does after that point is not held against it (Mono
+'   trips over a main form closed in Load). Real processes are tested with Phone.Start.
+' - Lang's texts and Tools' fields (rPfad, AppStart, ProfileMax) are set once a process: Start
+'   runs their type initializers again.
+' - The ended program's named mutex stays held: its lock file (state "mutex/Profile Switch") is
+'   removed once Main returns, as a process's end frees the name.
+' - Mono's registry is not safe for a second thread of the program's process: a read may load a
+'   key's file half written by the program, which then saves that back. Read through Read.
 Imports System.Reflection
 Imports System.Threading
 Imports System.Windows.Forms
@@ -49,13 +44,11 @@ Public Module Gui
     Public Const Timeout As Integer = 30000
     Private mThread As Thread
     Private mFailure As Exception
-    Private mWatching As Boolean
     Private mKilled As Boolean
+    Private mMain As Form
 
     Public Sub Start(ParamArray args As String())
-        If mThread IsNot Nothing AndAlso mThread.IsAlive Then Throw New InvalidOperationException("the program still runs")
-        Dim libs As String = Environment.GetEnvironmentVariable("LD_LIBRARY_PATH")
-        If libs Is Nothing OrElse Not libs.Split(":"c).Contains(Phone.Bin) Then Environment.SetEnvironmentVariable("LD_LIBRARY_PATH", Phone.Bin & If(libs > "", ":" & libs, ""))
+        Finish()
         mFailure = Nothing
         mKilled = False
         mThread = New Thread(Sub() RunProgram(args)) With {.IsBackground = True, .Name = "Profile Switch"}
@@ -66,13 +59,14 @@ Public Module Gui
     Private Sub RunProgram(args As String())
         ' An exception the program leaves unhandled in a window's event fails the test (a process
         ' of its own would show it in a dialog).
-        If Not mWatching Then AddHandler Application.ThreadException, Sub(s, e) If mFailure Is Nothing AndAlso Not mKilled Then mFailure = e.Exception
-        mWatching = True
+        Dim unhandled As ThreadExceptionEventHandler = Sub(s, e) If mFailure Is Nothing AndAlso Not mKilled Then mFailure = e.Exception
+        AddHandler Application.ThreadException, unhandled
         Try
             For Each t As Type In {GetType(ProfileSwitch.Lang), GetType(SybeZa.Tools)}
                 t.TypeInitializer.Invoke(Nothing, Nothing)
             Next
             Dim form As Form = DefaultInstance()
+            mMain = form
             Dim closed As MethodInfo = form.GetType().GetMethod("Verbindungen_Closed", BindingFlags.Instance Or BindingFlags.NonPublic)
             RemoveHandler form.Closed, CType([Delegate].CreateDelegate(GetType(EventHandler), form, closed), EventHandler)
             AddHandler form.Closed, Sub() mKilled = True
@@ -80,6 +74,7 @@ Public Module Gui
         Catch ex As Exception
             If Not mKilled Then mFailure = ex
         Finally
+            RemoveHandler Application.ThreadException, unhandled
             For Each f As Form In Forms()
                 If Not f.IsDisposed AndAlso Not f.InvokeRequired Then f.Dispose()
             Next
@@ -104,14 +99,30 @@ Public Module Gui
         Return False
     End Function
 
-    ''' <summary>Ends the program if it still runs: closes its forms, dialogs first.</summary>
+    ''' <summary>Ends the program if it still runs, as its user would: closes its open forms, the
+    ''' last opened (a dialog) first, until it has ended; as a last resort its thread is
+    ''' aborted. For a test's Finally, so that the next test starts clean (Start calls it too).</summary>
     Public Sub Finish()
-        If mThread Is Nothing OrElse Not mThread.IsAlive Then Return
-        For Each f As Form In Forms()
-            If f.IsHandleCreated Then f.BeginInvoke(New MethodInvoker(AddressOf f.Close))
-        Next
-        If Not mThread.Join(Timeout) Then Throw New TimeoutException("the program did not end")
+        If mThread Is Nothing Then Return
+        Dim watch As Stopwatch = Stopwatch.StartNew()
+        Do While mThread.IsAlive AndAlso watch.ElapsedMilliseconds < Timeout
+            Dim top As Form = Forms().FirstOrDefault(Function(f) f.IsHandleCreated AndAlso Not f.IsDisposed)
+            If top IsNot Nothing Then top.BeginInvoke(New MethodInvoker(AddressOf top.Close))
+            mThread.Join(500)
+        Loop
+        If mThread.IsAlive Then mThread.Abort() : mThread.Join(Timeout)
     End Sub
+
+    ''' <summary>Reads on the running program's thread, or directly when it does not run.</summary>
+    Public Function Read(Of T)(work As Func(Of T)) As T
+        Dim main As Form = mMain
+        If main Is Nothing OrElse Not mThread.IsAlive OrElse main.IsDisposed OrElse Not main.IsHandleCreated Then Return work()
+        Try
+            Return OnUi(main, work)
+        Catch ex As InvalidOperationException  ' the window went meanwhile
+            Return work()
+        End Try
+    End Function
 
     ''' <summary>The open forms, last opened first.</summary>
     Public Function Forms() As Form()
@@ -231,44 +242,43 @@ Public Module Gui
         Return OnUi(form, Function() form.Menu.MenuItems(index).Text)
     End Function
 
-    ''' <summary>Clicks the button with this text in the message box that is open (waits for it);
-    ''' returns the message box's caption and text.</summary>
+    ''' <summary>Clicks the button with this text in the open message box (waits for it); returns its caption.</summary>
     Public Function Answer(button As String) As String
         Dim box As Form = Nothing, target As Button = Nothing
         WaitFor(Function()
                     box = Forms().FirstOrDefault(Function(f) f.GetType().Name = "MessageBoxForm")
                     Return box IsNot Nothing AndAlso box.IsHandleCreated
                 End Function, "a message box")
-        Dim said As String = OnUi(box, Function()
-                                           target = box.Controls.OfType(Of Button)().First(Function(b) b.Text.Replace("&", "") = button)
-                                           Return box.Text & ": " & String.Join(" ", box.Controls.OfType(Of Control)().Where(Function(c) Not TypeOf c Is Button).Select(Function(c) c.Text))
-                                       End Function)
+        target = OnUi(box, Function() box.Controls.OfType(Of Button)().First(Function(b) b.Text.Replace("&", "") = button))
+        Dim caption As String = OnUi(box, Function() box.Text)
         Post(box, AddressOf target.PerformClick)
-        Return said
+        Return caption
     End Function
 
-    ''' <summary>A process of a program of the suite, started (by whatever) from the test's program
-    ''' folder on this test's phone (its HOME), once it runs; e.g. "Profile Switch.exe" that
-    ''' CaltaNia.exe /Neu starts. End it with its Kill (it is the test's).</summary>
-    Public Function Running(program As String) As Process
-        Dim found As Process = Nothing
+    ''' <summary>The processes of the program from the program folder on this test's phone (HOME).</summary>
+    Public Function Processes(program As String) As Process()
+        Dim found As New List(Of Process)
         Dim wanted As String = Path.Combine(Phone.Bin, program), home As String = "HOME=" & Environment.GetEnvironmentVariable("HOME")
+        For Each dir As String In Directory.GetDirectories("/proc")
+            Try
+                Dim id As Integer
+                If Not Integer.TryParse(Path.GetFileName(dir), id) OrElse id = Process.GetCurrentProcess().Id Then Continue For
+                If File.ReadAllText(Path.Combine(dir, "cmdline")).Split(ChrW(0)).Any(Function(a) a.Replace("\", "/") = wanted) AndAlso
+                   File.ReadAllText(Path.Combine(dir, "environ")).Split(ChrW(0)).Contains(home) Then found.Add(Process.GetProcessById(id))
+            Catch ex As Exception  ' the process ended meanwhile
+            End Try
+        Next
+        Return found.ToArray()
+    End Function
+
+    ''' <summary>The first process of the program (see Processes), once one runs.</summary>
+    Public Function Running(program As String) As Process
+        Dim found As Process() = Nothing
         WaitFor(Function()
-                    For Each dir As String In Directory.GetDirectories("/proc")
-                        Try
-                            Dim id As Integer
-                            If Not Integer.TryParse(Path.GetFileName(dir), id) OrElse id = Process.GetCurrentProcess().Id Then Continue For
-                            If File.ReadAllText(Path.Combine(dir, "cmdline")).Split(ChrW(0)).Any(Function(a) a.Replace("\", "/") = wanted) AndAlso
-                               File.ReadAllText(Path.Combine(dir, "environ")).Split(ChrW(0)).Contains(home) Then
-                                found = Process.GetProcessById(id)
-                                Return True
-                            End If
-                        Catch ex As Exception  ' the process ended meanwhile
-                        End Try
-                    Next
-                    Return False
+                    found = Processes(program)
+                    Return found.Length > 0
                 End Function, program & " to run")
-        Return found
+        Return found(0)
     End Function
 
     ''' <summary>Accepts the license in its dialog, as the user does on the first start.</summary>

@@ -154,6 +154,17 @@ Public Class ProfileCheckTests
     End Sub
 
     <Fact>
+    Public Sub RoamingLockChecksTheNetworkWhenTheProfileTurnsThePhoneOn()
+        Phone.Fresh()
+        SetRadios(0, 0, 0)
+        SetValue(PhoneState, "Home Service", 1)
+        Settings("LockRoaming", 1, "LockRoamingTime", 3000)
+        Profile("01", "Road", 0, 0, 1)
+        Check("01")
+        Assert.Equal(1, Radio("Phone"))
+    End Sub
+
+    <Fact>
     Public Sub NoArgumentRearmsWatchersAndSchedulesTheNextStart()
         Phone.Fresh("internet")
         SetRadios(0, 0, 1)

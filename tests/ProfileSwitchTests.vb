@@ -13,7 +13,7 @@ Public Class ProfileSwitchTests
 
     ''' <summary>"phone,wifi,bluetooth", each 1 on or 0 off.</summary>
     Private Function RadioStates() As String
-        Return String.Join(",", {"Phone", "WiFi", "Bluetooth"}.Select(Function(r) CStr(GetValue(Radios, r))))
+        Return Gui.Read(Function() String.Join(",", {"Phone", "WiFi", "Bluetooth"}.Select(Function(r) CStr(GetValue(Radios, r)))))
     End Function
 
     ''' <summary>Sets the ringer (the native stand-in's state): 0 ring, 2 vibrate, 3 silent.</summary>
@@ -42,9 +42,14 @@ Public Class ProfileSwitchTests
     ''' <summary>When the program is scheduled to start ProfileCheck.exe (the notification database).</summary>
     Private Function Scheduled() As String()
         Const Database As String = "HKEY_LOCAL_MACHINE\System\UserNotifications"
-        Return SubKeyNames(Database).Where(Function(h) CStr(GetValue(Database & "\" & h, "Application")).EndsWith("ProfileCheck.exe") AndAlso
-                                               CStr(GetValue(Database & "\" & h, "Type")) = "Time").
-                                     Select(Function(h) CStr(GetValue(Database & "\" & h, "StartTime"))).ToArray()
+        Return Gui.Read(Function() SubKeyNames(Database).Where(Function(h) CStr(GetValue(Database & "\" & h, "Application")) Like "*ProfileCheck.exe" AndAlso
+                                                           CStr(GetValue(Database & "\" & h, "Type")) = "Time").
+                                                Select(Function(h) CStr(GetValue(Database & "\" & h, "StartTime"))).ToArray())
+    End Function
+
+    ''' <summary>A stored setting as text ("" when missing), read safely while the program runs.</summary>
+    Private Function Stored(name As String) As String
+        Return If(CStr(Gui.Read(Function() Setting(name))), "")
     End Function
 
     Private Function Stamp(d As Date) As String
@@ -73,14 +78,14 @@ Public Class ProfileSwitchTests
             Assert.Equal({"Accept", "Cancel"}, {Gui.SoftKeyText(license, 0), Gui.SoftKeyText(license, 1)})
             Gui.SoftKey(license, 1)
             Assert.True(Gui.Ended())
-            Assert.Null(Setting("AcceptLicense"))
-            Assert.Equal("1", Setting("RunUpdate"))
+            Assert.Equal("", Stored("AcceptLicense"))
+            Assert.Equal("1", Stored("RunUpdate"))
 
             ' Accept stores the date, RunUpdate.exe migrates the settings, the main page shows.
             Dim main As Form = Open()
-            Assert.True(IsDate(Setting("AcceptLicense")))
-            Assert.Equal("9", Setting("RunUpdate"))
-            Assert.Equal("Office", Setting("ProfName03"))
+            Assert.True(IsDate(Stored("AcceptLicense")))
+            Assert.Equal("9", Stored("RunUpdate"))
+            Assert.Equal("Office", Stored("ProfName03"))
             Dim items As String() = Gui.Shown(main)
             For Each wanted As String In {"Phone", "WiFi", "Bluetooth", "Flightmode", "Connections", "Switch Profile", "Profile switch once", "Settings"}
                 Assert.Contains(wanted, items)
@@ -121,7 +126,7 @@ Public Class ProfileSwitchTests
             ' Flight mode remembers which radios were on and switches all off ...
             Gui.Tap(main, "Flightmode")
             Gui.WaitFor(Function() RadioStates() = "0,0,0", "flight mode")
-            Assert.Equal({"1", "0", "1"}, {Setting("StatusPhone"), Setting("StatusWiFi"), Setting("StatusBt")})
+            Assert.Equal({"1", "0", "1"}, {Stored("StatusPhone"), Stored("StatusWiFi"), Stored("StatusBt")})
             Gui.WaitFor(Function() Secondary(main, "Flightmode") = "Phone + Bluetooth", "flight mode to show the radios")
             ' ... and off again brings them back.
             Gui.Tap(main, "Flightmode")
@@ -135,7 +140,7 @@ Public Class ProfileSwitchTests
     Public Sub ConnectionsSwitchedOneByOneOrAllAndClosed()
         Phone.Fresh("GPRS", "WLAN")
         Dim ras As String = Path.Combine(StateDir, "ras")
-        Dim enabled As Func(Of String) = Function() String.Join(",", {"GPRS", "WLAN"}.Select(Function(c) CStr(GetValue(Connections & "\" & c, "Enabled"))))
+        Dim enabled As Func(Of String) = Function() String.Join(",", {"GPRS", "WLAN"}.Select(Function(c) CStr(Gui.Read(Function() GetValue(Connections & "\" & c, "Enabled")))))
         Try
             Dim main As Form = Open()
             Gui.Tap(main, "Connections")
@@ -181,19 +186,20 @@ Public Class ProfileSwitchTests
             Gui.Tap(main, "Switch back to current settings")
             Gui.Tap(main, "Office")
             Gui.WaitFor(Function() RadioStates() = "1,0,0", "the phone in Office")
-            Assert.Equal({"Other user settings", "1", "1", "1"}, {Setting("ProfName100"), CStr(Setting("ProfPhone100")), CStr(Setting("ProfWiFi100")), CStr(Setting("ProfBt100"))})
-            Assert.Equal({"100", "3"}, {CStr(Setting("SwitchAtTimeProfile")), CStr(Setting("SwitchOtherAutostarts"))})
-            Dim back As Date = CDate(Setting("SwitchAtTime"))
+            Assert.Equal({"Other user settings", "1", "1", "1"}, {Stored("ProfName100"), Stored("ProfPhone100"), Stored("ProfWiFi100"), Stored("ProfBt100")})
+            Assert.Equal({"100", "3"}, {Stored("SwitchAtTimeProfile"), Stored("SwitchOtherAutostarts")})
+            Dim back As Date = CDate(Stored("SwitchAtTime"))
             Assert.InRange((back - Now).TotalMinutes, 58, 61)
-            Assert.Contains(Stamp(back), Scheduled())
+            Gui.WaitFor(Function() Scheduled().Contains(Stamp(back)), "the switch back scheduled")
 
             ' A pending switch once is asked about first: Cancel switches nothing, Yes deletes it.
+            Gui.Tap(main, "Switch back to current settings")
             Gui.Tap(main, "Night")
-            Assert.StartsWith(CStr(Setting("SwitchAtTime")) & "-", Gui.Answer("Cancel"))
+            Assert.StartsWith(Stored("SwitchAtTime") & "-", Gui.Answer("Cancel"))
             Gui.Tap(main, "Night")
             Gui.Answer("Yes")
             Gui.WaitFor(Function() RadioStates() = "0,0,0", "the phone in Night")
-            Assert.Equal("", Setting("SwitchAtTime"))
+            Assert.Equal("", Stored("SwitchAtTime"))
             Assert.False(Gui.Ended(0))
             Gui.Finish()
 
@@ -231,23 +237,22 @@ Public Class ProfileSwitchTests
             Gui.SoftKey(main, 0)
             Gui.WaitFor(Function() Secondary(main, "Other autostart profiles") = "Prevent switch by autorun", "the autostarts chosen")
             Gui.SoftKey(main, 0)
-            Gui.WaitFor(Function() CStr(Setting("SwitchAtTime")) > "", "the switch once stored")
-            Dim stored As Date = CDate(Setting("SwitchAtTime"))
-            Assert.InRange((at - stored).TotalSeconds, 0, 61)
-            Assert.Equal({"1", "1"}, {CStr(Setting("SwitchAtTimeProfile")), CStr(Setting("SwitchOtherAutostarts"))})
-            Assert.Equal({Stamp(stored)}, Scheduled())
+            Gui.WaitFor(Function() Stored("SwitchAtTime") > "", "the switch once stored")
+            Dim due As Date = CDate(Stored("SwitchAtTime"))
+            Assert.InRange((at - due).TotalSeconds, 0, 61)
+            Assert.Equal({"1", "1"}, {Stored("SwitchAtTimeProfile"), Stored("SwitchOtherAutostarts")})
+            Gui.WaitFor(Function() Scheduled().SequenceEqual({Stamp(due)}), "the switch once scheduled")
 
             ' Reset clears it; the pending switch back is then what is scheduled, and can be deleted.
             Gui.Tap(main, "Profile switch once")
             Gui.Tap(main, "BtSwitchAtApplyDelete")
-            Gui.WaitFor(Function() CStr(Setting("SwitchAtTime")) = "", "the switch once reset")
-            Assert.Equal({"0", "0"}, {CStr(Setting("SwitchAtTimeProfile")), CStr(Setting("SwitchOtherAutostarts"))})
-            Assert.Equal({Stamp(backAt)}, Scheduled())
+            Gui.WaitFor(Function() Stored("SwitchAtTime") = "", "the switch once reset")
+            Assert.Equal({"0", "0"}, {Stored("SwitchAtTimeProfile"), Stored("SwitchOtherAutostarts")})
+            Gui.WaitFor(Function() Scheduled().SequenceEqual({Stamp(backAt)}), "the switch back scheduled")
             Dim back As SenseListItem = Gui.Item(main, "BtSwitchAtTimeBack")
             Assert.Equal("Name of profile 1", Gui.OnUi(main, Function() back.PrimaryText))
             Gui.Tap(main, "BtSwitchAtTimeBackDelete")
-            Gui.WaitFor(Function() CStr(Setting("SwitchAtTimeBack")) = "", "the switch back deleted")
-            Assert.Empty(Scheduled())
+            Gui.WaitFor(Function() Stored("SwitchAtTimeBack") = "" AndAlso Scheduled().Length = 0, "the switch back deleted")
             Assert.DoesNotContain("Name of profile 1", Gui.Shown(main))
         Finally
             Gui.Finish()
@@ -267,10 +272,12 @@ Public Class ProfileSwitchTests
             Using p As Process = Phone.Start("Profile Switch.exe", "2")
                 Assert.True(p.WaitForExit(Gui.Timeout))
             End Using
-            Gui.WaitFor(Function() RadioStates() = "0,0,0", "the phone in Night")
+            Gui.WaitFor(Function() RadioStates() = "0,0,0" AndAlso Gui.Processes("ProfileCheck.exe").Length = 0, "the phone in Night")
 
             ' CaltaNia.exe /Neu starts the program again.
-            Run("CaltaNia.exe", "/Neu")
+            Using p As Process = Phone.Start("CaltaNia.exe", "/Neu")
+                Assert.True(p.WaitForExit(Gui.Timeout))
+            End Using
             Using p As Process = Gui.Running("Profile Switch.exe")
                 p.Kill()
             End Using
@@ -306,9 +313,9 @@ Public Class ProfileSwitchTests
             Gui.Tap(main, "Switch Profile")
             Gui.Tap(main, "Switch back to current settings")
             Gui.Tap(main, "Office")
-            Gui.WaitFor(Function() CStr(Setting("SwitchAtTimeProfile")) = "100", "the switch back stored")
+            Gui.WaitFor(Function() Stored("SwitchAtTimeProfile") = "100", "the switch back stored")
             ' The vibrating phone is kept as 2 (vibrate), what ProfileCheck.exe switches back to.
-            Assert.Equal(2, Setting("ProfRinger100"))
+            Assert.Equal("2", Stored("ProfRinger100"))
         Finally
             Gui.Finish()
         End Try

@@ -446,7 +446,7 @@ L0:
 
         End Try
         ' The helper runs only if some connection was on, and the call waits for it to exit.
-        If DataInUse Then Shell(Chr(34) & SybeZa.MobilePath.GetApplicationDirectory.GetAppDir & "/CaltaNia.exe" & Chr(34), AppWinStyle.MinimizedFocus, True)
+        If DataInUse Then Shell(Chr(34) & SybeZa.MobilePath.GetApplicationDirectory.GetAppDir & "\CaltaNia.exe" & Chr(34), AppWinStyle.MinimizedFocus, True)
     End Sub
     Public Shared Sub EnableWatchRoaming()
         Dim SubKeyName As String

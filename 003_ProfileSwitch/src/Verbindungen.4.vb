@@ -1801,9 +1801,8 @@ Partial Public Class Verbindungen
             ' Both bounds are inclusive, as in the start-program list.
             For zz As Integer = sFilesStart To sFilesEnd
                 BtProg = New SensePanelRadioItem("BtProg") : BtProg.Height *= HeightLabel : BtProg.PrimaryText = sFiles(zz)
-                ' The entry that matches the sound name currently shown is preselected, and its
-                ' index is kept on the parent.
-                If sFiles(zz) = btVibSearchSound.SecondaryText Then BtProg.Status = ItemStatus.Checked : btVibSearchSound.Index = BtProg.Index
+                ' The entry that matches the sound name currently shown is preselected.
+                If sFiles(zz) = btVibSearchSound.SecondaryText Then BtProg.Status = ItemStatus.Checked
                 btVibSearchSound.Children.Add(BtProg)
             Next
             ' A forward button appears only when paging is on and the page does not end at the

@@ -178,8 +178,8 @@ Partial Public Class Verbindungen
     End Sub
 
     Private Sub ChangeStartPage(Sender As Object, Status As ItemStatus)
-        ' With this off, exiting the profile is forced on and cannot be changed.
-        If Status = ItemStatus.Off Then
+        ' With this on, exiting the profile is forced on and cannot be changed.
+        If Status = ItemStatus.On Then
             BtExitProfile.Status = StedySoft.SenseSDK.ItemStatus.On
             BtExitProfile.Enabled = False
         Else

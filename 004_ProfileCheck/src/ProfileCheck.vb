@@ -354,7 +354,7 @@ Module ProfileCheck
                         Tools.WriteToLog("ProfileCheck Enabled but systemtime error")
                         ' Reached when the stored time is more than the window ahead of the clock.
                         LocalSettings.save(Tools.rPfad, "RunAtTime", 0)
-                        Shell("""" & GetAppDir & "/Profile Switch.exe"" RunSystemTime")
+                        Shell("""" & GetAppDir & "\Profile Switch.exe"" RunSystemTime")
                     End If
                 Else
                     Tools.WriteToLog("ProfileCheck should not switch profile from flightmode")
@@ -380,8 +380,8 @@ Module ProfileCheck
 
                         Dim td As New Thread(AddressOf CheckRoaming)
                         ' Startup path: re-arms every watcher from the current settings.
-                        td.Start()
                         td.IsBackground = True
+                        td.Start()
                         ' Waits at most LockRoamingTime milliseconds for CheckRoaming. If the wait
                         ' runs out, the phone is treated as roaming. With a value of 0 the wait
                         ' returns at once, so roaming is assumed unless the check had already
@@ -607,8 +607,8 @@ Module ProfileCheck
                 LocalSettings.loadInt(Tools.rPfad, "ProfRinger" & t))
         If LocalSettings.loadInt(Tools.rPfad, "LockRoaming") > 0 And LocalSettings.loadInt(Tools.rPfad, "ProfPhone" & t) = 1 Then
             Dim tr As New Thread(AddressOf CheckRoaming)
-            tr.Start()
             tr.IsBackground = True
+            tr.Start()
             If Not tr.Join(LocalSettings.loadInt(Tools.rPfad, "LockRoamingTime")) Then
                 tr.Abort()
                 PhoneIsRoaming = True
@@ -930,7 +930,7 @@ Module ProfileCheck
         ' for it to exit before going on.
         If TurnoffData Then
             If IO.File.Exists(GetAppDir & "\CaltaNia.exe") Then
-                Shell("""" & GetAppDir & "/CaltaNia.exe""", AppWinStyle.MinimizedFocus, True)
+                Shell("""" & GetAppDir & "\CaltaNia.exe""", AppWinStyle.MinimizedFocus, True)
             End If
         End If
         ' Connecting every described destination is done only for manual switches, with a 30
@@ -1016,8 +1016,8 @@ Module ProfileCheck
                         ' Turning the phone radio on re-runs the roaming check, bounded by
                         ' LockRoamingTime. Its result is left in PhoneIsRoaming for CheckData.
                         th = New Thread(AddressOf CheckRoaming)
-                        th.Start()
                         th.IsBackground = True
+                        th.Start()
                         If Not th.Join(LocalSettings.loadInt(Tools.rPfad, "LockRoamingTime")) Then
                             th.Abort()
                         End If

@@ -15,7 +15,7 @@ namespace CaltaNia
             else
             {
                 System.Threading.Thread.Sleep(300);
-                System.Diagnostics.Process.Start(GetApplicationDirectory.GetAppDir + "/Profile Switch.exe", "");
+                System.Diagnostics.Process.Start(GetApplicationDirectory.GetAppDir + @"\Profile Switch.exe", "");
             }
         }
         #endregion

@@ -42,7 +42,7 @@ Module mdlWatch
    Private CheckEmailScript As RegistryState
    Private CheckReminderScript As RegistryState
    Private tWait As New EventWaitHandle(False, EventResetMode.ManualReset)
-   Private aPath As String = System.IO.Path.Combine(MobilePath.GetApplicationDirectory.GetAppDir, "ProfileVib.exe")
+   Private aPath As String = MobilePath.GetApplicationDirectory.GetAppDir & "\ProfileVib.exe"
    Private OldId As Integer
    ''' <summary>
    ''' IsBusy is set once and never cleared, so at most one launch happens per run.
