@@ -453,13 +453,17 @@ Public Class SettingsTests
             Assert.Contains("String|ProfName01|Office", File.ReadAllLines(backup))
             Assert.Contains("Int|ProfileMax|9", File.ReadAllLines(backup))
 
-            ' Restore brings back the stored settings, and only those, and restarts.
+            ' Restore brings back the stored settings, and only those, removes the profiles' start-menu
+            ' links and restarts.
             Write(Settings, "ProfName01", "Changed", Settings, "Extra", "x")
+            Dim links As String = Path.Combine(Environment.GetEnvironmentVariable("HOME"), "Start Menu", "ProfileSwitch")
+            Directory.CreateDirectory(links)
             Go(main, "Restore settings")
             Gui.Tap(main, name)
             Gui.Answer("OK")
             Restarted()
             Assert.Equal({"Office", Nothing, "9"}, Values("ProfName01", "Extra", "ProfileMax"))
+            Assert.False(Directory.Exists(links))
 
             ' Delete Backup removes the ticked files.
             main = Open(firstStart:=False)

@@ -369,7 +369,7 @@ Partial Public Class Verbindungen
             Exit Sub
         End Try
 
-        Profilordner = Environment.GetFolderPath(Environment.SpecialFolder.StartMenu) & "\ProfileSwitch"
+        Profilordner = Environment.GetEnvironmentVariable("HOME") & "/Start Menu" & "\ProfileSwitch"
         If IO.Directory.Exists(Profilordner) Then
             ' Links are removed because the restored profile names may not match them.
             IO.Directory.Delete(Profilordner, True)
