@@ -19,13 +19,6 @@ Public Class EditProfileTests
         If Directory.Exists(StartMenu) Then Directory.Delete(StartMenu, True)
     End Sub
 
-    ''' <summary>Starts the program (accepting the license on the first start); the main page.</summary>
-    Private Function Start(Optional firstStart As Boolean = True) As Form
-        Gui.Start()
-        If firstStart Then Gui.AcceptLicense()
-        Return Gui.MainPage()
-    End Function
-
     ''' <summary>The item whose children the list shows (Nothing on the main page).</summary>
     Private Function Page(main As Form) As SenseListItem
         Dim l As SenseListControl = Gui.List(main)
@@ -63,7 +56,7 @@ Public Class EditProfileTests
         Loop
         Gui.SoftKey(main, 0)
         Assert.True(Gui.Ended())
-        main = Start(firstStart:=False)
+        main = Gui.Open(firstStart:=False)
         If n > 0 Then EditProfile(main, n)
         Return main
     End Function
@@ -118,7 +111,7 @@ Public Class EditProfileTests
     Public Sub NameEnablesLinkAndAutorunAndShowInListKeepsTheProfileForAutorunOnly()
         NewPhone()
         Try
-            Dim main As Form = Start()
+            Dim main As Form = Gui.Open()
             EditProfile(main, 3)
             Dim needName As String() = {"Create link in startmenue", "Autorun at time 1", "Autorun at time 2"}
             Assert.Equal("", Read(main, "Profilename", Function(i) i.Text))
@@ -160,7 +153,7 @@ Public Class EditProfileTests
         Next
         Try
             ' Edit Profile on the main page.
-            Dim main As Form = Start()
+            Dim main As Form = Gui.Open()
             EditProfile(main, 1)
             Assert.Equal({"Switch On", "Switch On", "Switch On"}, {"Phone", "WiFi", "Bluetooth"}.Select(Function(r) Secondary(main, r)))
             Choose(main, "Phone", "Switch Off")
@@ -187,7 +180,7 @@ Public Class EditProfileTests
     Public Sub DataConnectionsEachAllOnAllOffAndAlwaysConnect()
         NewPhone("GPRS", "WLAN")
         Try
-            Dim main As Form = Start()
+            Dim main As Form = Gui.Open()
             EditProfile(main, 1)
             Enter(main, "Connections")
             Assert.Equal("Connections 01", Gui.Header(main))
@@ -221,7 +214,7 @@ Public Class EditProfileTests
         NewPhone()
         SetValue(Settings, "RunAtTime", 1)
         Try
-            Dim main As Form = Start()
+            Dim main As Form = Gui.Open()
             EditProfile(main, 1)
             ' Time 1: every day at 7:30, then the weekend back to 00:00 (no autorun).
             Enter(main, "Autorun at time 1")
@@ -265,7 +258,7 @@ Public Class EditProfileTests
         SetValue("HKEY_CURRENT_USER\PIM\Appointments\1", "Categories", "Work, Holiday")
         SetValue("HKEY_CURRENT_USER\PIM\Appointments\2", "Categories", "Private,Travel")
         Try
-            Dim main As Form = Start()
+            Dim main As Form = Gui.Open()
             EditProfile(main, 1)
             Enter(main, "Autorun can check categories")
             Gui.Tap(main, "Only run if all day event is found")
@@ -325,7 +318,7 @@ Public Class EditProfileTests
     Public Sub SwitchBackAfterATimeToAChosenProfileAndItsReset()
         NewPhone()
         Try
-            Dim main As Form = Start()
+            Dim main As Form = Gui.Open()
             EditProfile(main, 1)
             Enter(main, "Switch back to profile")
             Gui.TypeIn(main, "Switch after hour/minutes", "1:30")
@@ -373,7 +366,7 @@ Public Class EditProfileTests
             running.Add(Process.Start(Path.Combine(StartMenu, p), "60"))
         Next
         Try
-            Dim main As Form = Start()
+            Dim main As Form = Gui.Open()
             EditProfile(main, 1)
             Enter(main, "Start program with profile")
             Assert.Equal("Uncheck", Gui.SoftKeyText(main, 1))
@@ -427,7 +420,7 @@ Public Class EditProfileTests
     Public Sub BacklightAndSuspendTimeoutsOnBatteryAndOnAc()
         NewPhone()
         Try
-            Dim main As Form = Start()
+            Dim main As Form = Gui.Open()
             EditProfile(main, 1)
             Enter(main, "Backlight settings")
             Dim battery As String() = {"Backlight Battery timeout", "Suspend Battery timeout"}, ac As String() = {"Backlight AC timeout", "Suspend AC timeout"}
@@ -476,7 +469,7 @@ Public Class EditProfileTests
         SetValue(Settings, "RingProfName1", "Meeting") : SetValue(Settings, "RingProfScript1", "v1w2")
         SetValue(Settings, "RingProfName2", "Car")
         Try
-            Dim main As Form = Start()
+            Dim main As Form = Gui.Open()
             EditProfile(main, 1)
             ' A ring tone only goes with Do not switch or Ring and Vibrate; Vibrate resets it.
             Choose(main, "Sound", "Ring and Vibrate")
@@ -514,7 +507,7 @@ Public Class EditProfileTests
         NewPhone()
         Dim link As String = Path.Combine(StartMenu, "ProfileSwitch", "Office.lnk")
         Try
-            Dim main As Form = Start()
+            Dim main As Form = Gui.Open()
             EditProfile(main, 2)
             Assert.True(Takes(main, "Profilename"))
             Gui.Tap(main, "Create link in startmenue")
@@ -549,7 +542,7 @@ Public Class EditProfileTests
         Dim names As String() = {"ProfBt01", "ProfShowInList01", "ProfRinger01", "ProfVolRinger01", "ProfBklBattTimeout01", "ProfRun010", "ProfRunA013", "ProfData01gprs", "ProfStartProgName01"}
         Dim before As String() = Directory.GetFiles(Phone.Bin, "Backup_*")
         Try
-            Dim main As Form = Start()
+            Dim main As Form = Gui.Open()
             Enter(main, "Settings")
             Enter(main, "Reset profile")
             Assert.Equal({"Name of profile 1", "Office", "Profile 03"}, Gui.Shown(main).Take(3))
@@ -584,7 +577,7 @@ Public Class EditProfileTests
     Public Sub LinkFollowsTheNameTypedBeforeItIsSaved()
         NewPhone()
         Try
-            Dim main As Form = Start()
+            Dim main As Form = Gui.Open()
             EditProfile(main, 4)
             Gui.TypeIn(main, "Profilename", "Car: day")
             Gui.Tap(main, "Create link in startmenue")
@@ -605,7 +598,7 @@ Public Class EditProfileTests
         SetValue(Settings, "NoSwitch gprs", 1)
         Dim gprs As Object = Setting("ProfData00gprs")
         Try
-            Dim main As Form = Start()
+            Dim main As Form = Gui.Open()
             EditProfile(main, 1)
             Enter(main, "Connections")
             Assert.Equal("wlan", Gui.Shown(main).First())

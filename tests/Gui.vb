@@ -47,6 +47,24 @@ Public Module Gui
     Private mKilled As Boolean
     Private mMain As Form
 
+    ''' <summary>A phone whose settings RunUpdate.exe laid out (profile 00 has every radio on), with
+    ''' the profiles 01 Office (phone alone) and 02 Night (no radio).</summary>
+    Public Sub PhoneWithProfiles(ParamArray connections As String())
+        Phone.Fresh(connections)
+        Run("RunUpdate.exe")
+        For Each p As String() In {New String() {"01", "Office", "1"}, New String() {"02", "Night", "0"}}
+            SetValue(Settings, "ProfName" & p(0), p(1))
+            SetValue(Settings, "ProfPhone" & p(0), CInt(p(2))) : SetValue(Settings, "ProfWiFi" & p(0), 0) : SetValue(Settings, "ProfBt" & p(0), 0)
+        Next
+    End Sub
+
+    ''' <summary>Starts the program (on the first start accepting the license) and returns the main page.</summary>
+    Public Function Open(Optional firstStart As Boolean = True) As Form
+        Gui.Start()
+        If firstStart Then Gui.AcceptLicense()
+        Return Gui.MainPage()
+    End Function
+
     Public Sub Start(ParamArray args As String())
         Finish()
         mFailure = Nothing

@@ -27,14 +27,9 @@ Public Class SettingsTests
     ''' with 01 Office (the phone radio alone) and 02 Night (no radio). The phone's notifications for
     ''' e-mail, SMS, missed calls and reminders have their sounds, as a phone's have.</summary>
     Private Sub PhoneWithProfiles(ParamArray connections As String())
-        Phone.Fresh(connections)
+        Gui.PhoneWithProfiles(connections)
         For Each note As String In {"{A877D65A-239C-47a7-9304-0D347F580408}", "{A877D65B-239C-47a7-9304-0D347F580408}", "{A877D660-239C-47a7-9304-0D347F580408}", "{15F11F90-8A5F-454c-89FC-BA9B7AAB0CAD}"}
             SetValue(Notes & note, "Wave", "\Windows\Alarm1.wma")
-        Next
-        Run("RunUpdate.exe")
-        For Each p As String() In {New String() {"01", "Office", "1"}, New String() {"02", "Night", "0"}}
-            SetValue(Settings, "ProfName" & p(0), p(1))
-            SetValue(Settings, "ProfPhone" & p(0), CInt(p(2))) : SetValue(Settings, "ProfWiFi" & p(0), 0) : SetValue(Settings, "ProfBt" & p(0), 0)
         Next
     End Sub
 
@@ -47,14 +42,6 @@ Public Class SettingsTests
             Next
         End If
         Return Read(Function() String.Join(",", names.Select(Function(r) CStr(GetValue(Radios, r)))))
-    End Function
-
-    ''' <summary>Starts the program (on the first start accepting the license) and returns the main page.</summary>
-    Private Function Open(Optional firstStart As Boolean = True) As Form
-        Gui.Start()
-        If firstStart Then Gui.AcceptLicense()
-        mMain = Gui.MainPage()
-        Return mMain
     End Function
 
     ''' <summary>Reads or writes the registry on the program's thread while it runs: Mono's registry

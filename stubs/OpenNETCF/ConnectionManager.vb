@@ -27,11 +27,11 @@ Namespace OpenNETCF.Net
 
         Public Function EnumDestinations() As DestinationInfoCollection
             Dim all As New DestinationInfoCollection
-            For Each name As String In StateRegistry.SubKeys(Destinations)
+            For Each name As String In Microsoft.WindowsMobile.PhoneRegistry.SubKeys(Destinations)
                 Dim key As String = Destinations & "\" & name
                 Dim id As Guid
-                Guid.TryParse(CStr(StateRegistry.Read(key, "Guid", "")), id)
-                all.Add(New DestinationInfo With {.Description = CStr(StateRegistry.Read(key, "Description", "")), .Guid = id, .Key = key})
+                Guid.TryParse(CStr(Microsoft.WindowsMobile.PhoneRegistry.Read(key, "Guid", "")), id)
+                all.Add(New DestinationInfo With {.Description = CStr(Microsoft.WindowsMobile.PhoneRegistry.Read(key, "Description", "")), .Guid = id, .Key = key})
             Next
             Return all
         End Function
@@ -40,7 +40,7 @@ Namespace OpenNETCF.Net
         Public Sub Connect(ByVal destination As Guid, ByVal exclusive As Boolean, ByVal mode As ConnectionMode)
             For Each d As DestinationInfo In EnumDestinations()
                 If d.Guid = destination Then
-                    StateRegistry.Write(d.Key, "Connected", 1)
+                    Microsoft.WindowsMobile.PhoneRegistry.Write(d.Key, "Connected", 1)
                     Return
                 End If
             Next

@@ -79,20 +79,20 @@ Namespace OpenNETCF.WindowsCE.Notification
 
         ''' <summary>Adds a notification; returns its handle.</summary>
         Public Shared Function SetUserNotification(ByVal trigger As UserNotificationTrigger, ByVal notification As UserNotification) As Integer
-            Dim handle As Integer = CInt(Val(StateRegistry.Read(Database, "LastHandle", 0))) + 1
-            StateRegistry.Write(Database, "LastHandle", handle)
+            Dim handle As Integer = CInt(Val(Microsoft.WindowsMobile.PhoneRegistry.Read(Database, "LastHandle", 0))) + 1
+            Microsoft.WindowsMobile.PhoneRegistry.Write(Database, "LastHandle", handle)
             Dim key As String = Database & "\" & handle
-            StateRegistry.Write(key, "Type", trigger.Type.ToString())
-            StateRegistry.Write(key, "Event", trigger.Event.ToString())
-            StateRegistry.Write(key, "Application", If(trigger.Application, ""))
-            StateRegistry.Write(key, "Arguments", If(trigger.Arguments, ""))
-            StateRegistry.Write(key, "StartTime", trigger.StartTime.ToString(TimeFormat, CultureInfo.InvariantCulture))
-            StateRegistry.Write(key, "EndTime", trigger.EndTime.ToString(TimeFormat, CultureInfo.InvariantCulture))
+            Microsoft.WindowsMobile.PhoneRegistry.Write(key, "Type", trigger.Type.ToString())
+            Microsoft.WindowsMobile.PhoneRegistry.Write(key, "Event", trigger.Event.ToString())
+            Microsoft.WindowsMobile.PhoneRegistry.Write(key, "Application", If(trigger.Application, ""))
+            Microsoft.WindowsMobile.PhoneRegistry.Write(key, "Arguments", If(trigger.Arguments, ""))
+            Microsoft.WindowsMobile.PhoneRegistry.Write(key, "StartTime", trigger.StartTime.ToString(TimeFormat, CultureInfo.InvariantCulture))
+            Microsoft.WindowsMobile.PhoneRegistry.Write(key, "EndTime", trigger.EndTime.ToString(TimeFormat, CultureInfo.InvariantCulture))
             If notification IsNot Nothing Then
-                StateRegistry.Write(key, "Action", notification.Action.ToString())
-                StateRegistry.Write(key, "Title", If(notification.Title, ""))
-                StateRegistry.Write(key, "Text", If(notification.Text, ""))
-                StateRegistry.Write(key, "Sound", If(notification.Sound, ""))
+                Microsoft.WindowsMobile.PhoneRegistry.Write(key, "Action", notification.Action.ToString())
+                Microsoft.WindowsMobile.PhoneRegistry.Write(key, "Title", If(notification.Title, ""))
+                Microsoft.WindowsMobile.PhoneRegistry.Write(key, "Text", If(notification.Text, ""))
+                Microsoft.WindowsMobile.PhoneRegistry.Write(key, "Sound", If(notification.Sound, ""))
             End If
             Return handle
         End Function
@@ -124,7 +124,7 @@ Namespace OpenNETCF.WindowsCE.Notification
 
         Public Shared Function GetUserNotificationHandles() As Integer()
             Dim found As New List(Of Integer)
-            For Each name As String In StateRegistry.SubKeys(Database)
+            For Each name As String In Microsoft.WindowsMobile.PhoneRegistry.SubKeys(Database)
                 If IsNumeric(name) Then found.Add(CInt(name))
             Next
             found.Sort()
@@ -134,28 +134,28 @@ Namespace OpenNETCF.WindowsCE.Notification
         ''' <summary>The stored notification, or Nothing when the handle is unknown.</summary>
         Public Shared Function GetUserNotification(ByVal handle As Integer) As UserNotificationInfoHeader
             Dim key As String = Database & "\" & handle
-            If StateRegistry.Read(key, "Type") Is Nothing Then Return Nothing
+            If Microsoft.WindowsMobile.PhoneRegistry.Read(key, "Type") Is Nothing Then Return Nothing
             Dim header As New UserNotificationInfoHeader With {.hNotification = handle}
             header.pcent = New UserNotificationTrigger With {
-                .Type = CType([Enum].Parse(GetType(NotificationType), CStr(StateRegistry.Read(key, "Type"))), NotificationType),
-                .[Event] = CType([Enum].Parse(GetType(NotificationEvent), CStr(StateRegistry.Read(key, "Event", "None"))), NotificationEvent),
-                .Application = CStr(StateRegistry.Read(key, "Application", "")),
-                .Arguments = CStr(StateRegistry.Read(key, "Arguments", "")),
+                .Type = CType([Enum].Parse(GetType(NotificationType), CStr(Microsoft.WindowsMobile.PhoneRegistry.Read(key, "Type"))), NotificationType),
+                .[Event] = CType([Enum].Parse(GetType(NotificationEvent), CStr(Microsoft.WindowsMobile.PhoneRegistry.Read(key, "Event", "None"))), NotificationEvent),
+                .Application = CStr(Microsoft.WindowsMobile.PhoneRegistry.Read(key, "Application", "")),
+                .Arguments = CStr(Microsoft.WindowsMobile.PhoneRegistry.Read(key, "Arguments", "")),
                 .StartTime = ReadTime(key, "StartTime"),
                 .EndTime = ReadTime(key, "EndTime")}
-            If StateRegistry.Read(key, "Action") IsNot Nothing Then
+            If Microsoft.WindowsMobile.PhoneRegistry.Read(key, "Action") IsNot Nothing Then
                 header.pceun = New UserNotification With {
-                    .Action = CType([Enum].Parse(GetType(NotificationAction), CStr(StateRegistry.Read(key, "Action"))), NotificationAction),
-                    .Title = CStr(StateRegistry.Read(key, "Title", "")),
-                    .Text = CStr(StateRegistry.Read(key, "Text", "")),
-                    .Sound = CStr(StateRegistry.Read(key, "Sound", ""))}
+                    .Action = CType([Enum].Parse(GetType(NotificationAction), CStr(Microsoft.WindowsMobile.PhoneRegistry.Read(key, "Action"))), NotificationAction),
+                    .Title = CStr(Microsoft.WindowsMobile.PhoneRegistry.Read(key, "Title", "")),
+                    .Text = CStr(Microsoft.WindowsMobile.PhoneRegistry.Read(key, "Text", "")),
+                    .Sound = CStr(Microsoft.WindowsMobile.PhoneRegistry.Read(key, "Sound", ""))}
             End If
             Return header
         End Function
 
         Private Shared Function ReadTime(ByVal key As String, ByVal name As String) As DateTime
             Dim value As DateTime
-            DateTime.TryParseExact(CStr(StateRegistry.Read(key, name, "")), TimeFormat, CultureInfo.InvariantCulture, DateTimeStyles.None, value)
+            DateTime.TryParseExact(CStr(Microsoft.WindowsMobile.PhoneRegistry.Read(key, name, "")), TimeFormat, CultureInfo.InvariantCulture, DateTimeStyles.None, value)
             Return value
         End Function
 
@@ -167,7 +167,7 @@ Namespace OpenNETCF.WindowsCE.Notification
                 If n Is Nothing Then Continue For
                 Dim isKind As Boolean = (n.pcent.Type = NotificationType.Event) = (kind = NotificationType.Event)
                 If isKind AndAlso String.Equals(n.pcent.Application.Trim(""""c), wanted, StringComparison.OrdinalIgnoreCase) Then
-                    StateRegistry.DeleteKey(Database & "\" & handle)
+                    Microsoft.WindowsMobile.PhoneRegistry.DeleteKey(Database & "\" & handle)
                 End If
             Next
         End Sub

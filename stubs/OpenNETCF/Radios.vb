@@ -44,10 +44,10 @@ Namespace OpenNETCF.WindowsMobile
 
         Public Property RadioState() As RadioState Implements IRadio.RadioState
             Get
-                Return If(Val(StateRegistry.Read(StateKey, mType.ToString(), 0)) <> 0, RadioState.On, RadioState.Off)
+                Return If(Val(Microsoft.WindowsMobile.PhoneRegistry.Read(StateKey, mType.ToString(), 0)) <> 0, RadioState.On, RadioState.Off)
             End Get
             Set(ByVal value As RadioState)
-                StateRegistry.Write(StateKey, mType.ToString(), If(value = RadioState.Off, 0, 1))
+                Microsoft.WindowsMobile.PhoneRegistry.Write(StateKey, mType.ToString(), If(value = RadioState.Off, 0, 1))
             End Set
         End Property
     End Class
@@ -68,7 +68,7 @@ Namespace OpenNETCF.WindowsMobile
         Public Sub Refresh()
             mRadios.Clear()
             For Each t As RadioType In [Enum].GetValues(GetType(RadioType))
-                If Val(StateRegistry.Read(Radio.StateKey, t.ToString() & "Present", 1)) <> 0 Then mRadios.Add(New Radio(t))
+                If Val(Microsoft.WindowsMobile.PhoneRegistry.Read(Radio.StateKey, t.ToString() & "Present", 1)) <> 0 Then mRadios.Add(New Radio(t))
             Next
         End Sub
 

@@ -5,11 +5,11 @@ Namespace OpenNETCF.Media
         Private Const VolumeKey As String = "HKEY_CURRENT_USER\ControlPanel\Volume"
 
         Public Shared Function GetVolume() As Integer
-            Return CInt(Val(StateRegistry.Read(VolumeKey, "Volume", -1)))
+            Return CInt(Val(Microsoft.WindowsMobile.PhoneRegistry.Read(VolumeKey, "Volume", -1)))
         End Function
 
         Public Shared Sub SetVolume(ByVal volume As Integer)
-            StateRegistry.Write(VolumeKey, "Volume", volume)
+            Microsoft.WindowsMobile.PhoneRegistry.Write(VolumeKey, "Volume", volume)
         End Sub
     End Class
 End Namespace

@@ -1,11 +1,11 @@
 ' Stand-in helper for the phone's registry-backed state: Mono keeps each registry key cached per
 ' process, so every read and write here opens the key and closes it again, which writes pending
-' changes at once and reads what other processes wrote.
+' changes at once and reads what other processes wrote. The OpenNETCF stand-in keeps its state here too.
 Imports Microsoft.Win32
 
 Namespace Microsoft.WindowsMobile
-    Friend Module PhoneRegistry
-        Private Function Open(ByVal fullPath As String, ByVal writable As Boolean) As RegistryKey
+    Public NotInheritable Class PhoneRegistry
+        Private Shared Function Open(ByVal fullPath As String, ByVal writable As Boolean) As RegistryKey
             Dim i As Integer = fullPath.IndexOf("\"c)
             Dim root As RegistryKey = If(fullPath.StartsWith(Registry.CurrentUser.Name, StringComparison.OrdinalIgnoreCase), Registry.CurrentUser, Registry.LocalMachine)
             Dim subPath As String = If(i < 0, "", fullPath.Substring(i + 1))
@@ -13,7 +13,7 @@ Namespace Microsoft.WindowsMobile
             Return root.OpenSubKey(subPath, False)
         End Function
 
-        Public Function Read(ByVal fullPath As String, ByVal name As String, Optional ByVal fallback As Object = Nothing) As Object
+        Public Shared Function Read(ByVal fullPath As String, ByVal name As String, Optional ByVal fallback As Object = Nothing) As Object
             Dim key As RegistryKey = Open(fullPath, False)
             If key Is Nothing Then Return fallback
             Dim value As Object = key.GetValue(name, fallback)
@@ -21,13 +21,13 @@ Namespace Microsoft.WindowsMobile
             Return value
         End Function
 
-        Public Sub Write(ByVal fullPath As String, ByVal name As String, ByVal value As Object)
+        Public Shared Sub Write(ByVal fullPath As String, ByVal name As String, ByVal value As Object)
             Dim key As RegistryKey = Open(fullPath, True)
             key.SetValue(name, value)
             key.Close()
         End Sub
 
-        Public Function SubKeys(ByVal fullPath As String) As String()
+        Public Shared Function SubKeys(ByVal fullPath As String) As String()
             Dim key As RegistryKey = Open(fullPath, False)
             If key Is Nothing Then Return New String() {}
             Dim names As String() = key.GetSubKeyNames()
@@ -35,20 +35,20 @@ Namespace Microsoft.WindowsMobile
             Return names
         End Function
 
-        Public Sub DeleteKey(ByVal fullPath As String)
+        Public Shared Sub DeleteKey(ByVal fullPath As String)
             Dim i As Integer = fullPath.IndexOf("\"c)
             Dim root As RegistryKey = If(fullPath.StartsWith(Registry.CurrentUser.Name, StringComparison.OrdinalIgnoreCase), Registry.CurrentUser, Registry.LocalMachine)
             root.DeleteSubKeyTree(fullPath.Substring(i + 1), False)
         End Sub
 
-        Public Function ReadInt(ByVal fullPath As String, ByVal name As String, Optional ByVal fallback As Integer = 0) As Integer
+        Public Shared Function ReadInt(ByVal fullPath As String, ByVal name As String, Optional ByVal fallback As Integer = 0) As Integer
             Return CInt(Val(Read(fullPath, name, fallback)))
         End Function
 
-        Public Function ReadDate(ByVal fullPath As String, ByVal name As String) As DateTime
+        Public Shared Function ReadDate(ByVal fullPath As String, ByVal name As String) As DateTime
             Dim value As Object = Read(fullPath, name)
             If value Is Nothing OrElse Not IsDate(value) Then Return DateTime.MaxValue
             Return CDate(value)
         End Function
-    End Module
+    End Class
 End Namespace
