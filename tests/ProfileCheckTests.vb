@@ -192,6 +192,16 @@ Public Class ProfileCheckTests
     End Sub
 
     <Fact>
+    Public Sub SwitchOnceInALaterMonthStaysScheduled()
+        Phone.Fresh()
+        Dim later As DateTime = Now.Date.AddYears(1).AddDays(-1).AddHours(9)
+        Settings("ProfName01", "Home", "SwitchAtTime", FormatDateTime(later), "SwitchAtTimeProfile", "01")
+        Check()
+        Assert.Equal(FormatDateTime(later), Setting("SwitchAtTime"))
+        Assert.Equal(later, StartOf("ProfileCheck.exe", "AppRunAtTime"))
+    End Sub
+
+    <Fact>
     Public Sub RunAtTimeSwitchesOnlyWithinItsWindow()
         Phone.Fresh()
         SetRadios(1, 1, 1)

@@ -44,9 +44,9 @@ Public Class Tools
         Dim sRunAtTime As String = ""
         Dim SwitchOtherAutostarts As Boolean = False
         If IsDate(LocalSettings.loadString(rPfad, "SwitchAtTime")) Then
-            ' GetDate returns text, so this compares second-less date strings as text. A one-off
-            ' date that is due or past is cleared.
-            If GetDate(LocalSettings.loadString(rPfad, "SwitchAtTime")) <= GetDate(Now) Then
+            ' GetDate drops the seconds, so the dates compare to the minute. A one-off date that is
+            ' due or past is cleared.
+            If CDate(GetDate(LocalSettings.loadString(rPfad, "SwitchAtTime"))) <= CDate(GetDate(Now)) Then
                 LocalSettings.save(rPfad, "SwitchAtTime", "")
                 LocalSettings.save(rPfad, "SwitchAtTimeProfile", "")
                 LocalSettings.save(rPfad, "SwitchOtherAutostarts", 0)
@@ -135,7 +135,7 @@ Public Class Tools
         ' The switch-back is cleared only after it has been offered as a candidate above, and only
         ' once it is due.
         If IsDate(LocalSettings.loadString(rPfad, "SwitchAtTimeBack")) Then
-            If GetDate(LocalSettings.loadString(rPfad, "SwitchAtTimeBack")) <= GetDate(Now) Then
+            If CDate(GetDate(LocalSettings.loadString(rPfad, "SwitchAtTimeBack"))) <= CDate(GetDate(Now)) Then
                 LocalSettings.save(rPfad, "SwitchAtTimeBack", "")
                 LocalSettings.save(rPfad, "SwitchAtTimeBackProfile", "")
                 WriteToLog("Settings for 'Switch back' deleted")
