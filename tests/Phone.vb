@@ -45,15 +45,20 @@ Public Module Phone
         key.Close()
     End Sub
 
-    ''' <summary>Reads what a program wrote (the key is read anew from its file).</summary>
-    Public Function GetValue(fullPath As String, name As String) As Object
+    ''' <summary>Reads from a key what a program wrote: the key is closed once, so that it is read
+    ''' anew from its file; the fallback where the key is missing.</summary>
+    Private Function ReadKey(Of T)(fullPath As String, read As Func(Of RegistryKey, T), fallback As T) As T
         Dim key As RegistryKey = Open(fullPath, False)
-        If key Is Nothing Then Return Nothing
+        If key Is Nothing Then Return fallback
         key.Close()
         key = Open(fullPath, False)
-        Dim value As Object = key.GetValue(name)
+        Dim result As T = read(key)
         key.Close()
-        Return value
+        Return result
+    End Function
+
+    Public Function GetValue(fullPath As String, name As String) As Object
+        Return ReadKey(fullPath, Function(k) k.GetValue(name), Nothing)
     End Function
 
     Public Function Setting(name As String) As Object
@@ -61,23 +66,11 @@ Public Module Phone
     End Function
 
     Public Function ValueNames(fullPath As String) As String()
-        Dim key As RegistryKey = Open(fullPath, False)
-        If key Is Nothing Then Return New String() {}
-        key.Close()
-        key = Open(fullPath, False)
-        Dim names As String() = key.GetValueNames()
-        key.Close()
-        Return names
+        Return ReadKey(fullPath, Function(k) k.GetValueNames(), New String() {})
     End Function
 
     Public Function SubKeyNames(fullPath As String) As String()
-        Dim key As RegistryKey = Open(fullPath, False)
-        If key Is Nothing Then Return New String() {}
-        key.Close()
-        key = Open(fullPath, False)
-        Dim names As String() = key.GetSubKeyNames()
-        key.Close()
-        Return names
+        Return ReadKey(fullPath, Function(k) k.GetSubKeyNames(), New String() {})
     End Function
 
     ''' <summary>Starts a program of the suite under Mono and waits for its end; returns its exit code
