@@ -6,21 +6,27 @@ Public Class LocalSettings
     Public Shared Sub save(ByVal path As String, ByVal valuename As String, ByVal value As Object)
         ' Mono's Registry.SetValue leaves its key open, and an open key keeps this process from
         ' seeing later writes of other processes to it: the key is opened and closed here instead.
-        Dim root As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine
-        If path.StartsWith(Microsoft.Win32.Registry.CurrentUser.Name, StringComparison.OrdinalIgnoreCase) Then root = Microsoft.Win32.Registry.CurrentUser
-        Dim key As Microsoft.Win32.RegistryKey = root.CreateSubKey(path.Substring(path.IndexOf("\"c) + 1))
+        Dim key As Microsoft.Win32.RegistryKey = OpenKey(path, True)
         key.SetValue(valuename, value)
         key.Close()
     End Sub
+
+    ''' <summary>
+    ''' The key that a full path names (HKEY_CURRENT_USER or HKEY_LOCAL_MACHINE); writable creates it.
+    ''' </summary>
+    Private Shared Function OpenKey(ByVal path As String, ByVal writable As Boolean) As Microsoft.Win32.RegistryKey
+        Dim root As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine
+        If path.StartsWith(Microsoft.Win32.Registry.CurrentUser.Name, StringComparison.OrdinalIgnoreCase) Then root = Microsoft.Win32.Registry.CurrentUser
+        If writable Then Return root.CreateSubKey(path.Substring(path.IndexOf("\"c) + 1))
+        Return root.OpenSubKey(path.Substring(path.IndexOf("\"c) + 1))
+    End Function
 
     ''' <summary>
     ''' Mono keeps a registry key in memory per process: closing it writes this process's changes at
     ''' once and makes the next read see what other processes wrote.
     ''' </summary>
     Private Shared Sub Reload(ByVal path As String)
-        Dim root As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine
-        If path.StartsWith(Microsoft.Win32.Registry.CurrentUser.Name, StringComparison.OrdinalIgnoreCase) Then root = Microsoft.Win32.Registry.CurrentUser
-        Dim key As Microsoft.Win32.RegistryKey = root.OpenSubKey(path.Substring(path.IndexOf("\"c) + 1))
+        Dim key As Microsoft.Win32.RegistryKey = OpenKey(path, False)
         If key IsNot Nothing Then key.Close()
     End Sub
 
