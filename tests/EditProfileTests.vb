@@ -95,14 +95,6 @@ Public Class EditProfileTests
         Return WeekdayName(i, False, FirstDayOfWeek.Monday)
     End Function
 
-    ''' <summary>When ProfileCheck.exe is scheduled to start (the notification database).</summary>
-    Private Function Scheduled() As String()
-        Const Database As String = "HKEY_LOCAL_MACHINE\System\UserNotifications"
-        Return SubKeyNames(Database).Where(Function(h) CStr(GetValue(Database & "\" & h, "Application")).EndsWith("ProfileCheck.exe") AndAlso
-                                               CStr(GetValue(Database & "\" & h, "Type")) = "Time").
-                                     Select(Function(h) CStr(GetValue(Database & "\" & h, "StartTime"))).ToArray()
-    End Function
-
     Private Function Values(ParamArray names As String()) As String()
         Return names.Select(Function(n) CStr(Setting(n))).ToArray()
     End Function
@@ -240,7 +232,7 @@ Public Class EditProfileTests
             ' Going back rescheduled ProfileCheck.exe for the next of these times.
             Dim nextRun As Date = Enumerable.Range(0, 8).SelectMany(Function(d) {Now.Date.AddDays(d).AddHours(7.5), Now.Date.AddDays(d).AddHours(18.25)}).
                 Where(Function(t) t > Now AndAlso If(t.Hour = 7, t.DayOfWeek <> DayOfWeek.Saturday AndAlso t.DayOfWeek <> DayOfWeek.Sunday, t.DayOfWeek = DayOfWeek.Wednesday)).Min()
-            Assert.Equal({nextRun.ToString("yyyy-MM-dd HH:mm:ss")}, Scheduled())
+            Assert.Equal({nextRun.ToString("yyyy-MM-dd HH:mm:ss")}, ProfileCheckStarts())
             Assert.Equal({"00", FormatDateTime(nextRun)}, Values("ProfRunAtTime", "TimeRunAtTime"))
 
             main = Restart(main, 1)

@@ -142,6 +142,13 @@ Public Module Gui
         End Try
     End Function
 
+    ''' <summary>When ProfileCheck.exe is scheduled to start at a time (the notification database).</summary>
+    Public Function ProfileCheckStarts() As String()
+        Return Read(Function() SubKeyNames(Phone.Scheduled).Where(Function(h) CStr(GetValue(Phone.Scheduled & "\" & h, "Application")).EndsWith("ProfileCheck.exe") AndAlso
+                                                                CStr(GetValue(Phone.Scheduled & "\" & h, "Type")) = "Time").
+                                     Select(Function(h) CStr(GetValue(Phone.Scheduled & "\" & h, "StartTime"))).ToArray())
+    End Function
+
     ''' <summary>The open forms, last opened first.</summary>
     Public Function Forms() As Form()
         For tries As Integer = 1 To 10

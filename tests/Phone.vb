@@ -6,6 +6,15 @@ Public Module Phone
     Public ReadOnly Bin As String = Path.GetDirectoryName(GetType(Phone).Assembly.Location)
     Public Const Settings As String = "HKEY_LOCAL_MACHINE\Software\DALVEREX GmbH\SwitchProfile"
     Public Const Connections As String = "HKEY_LOCAL_MACHINE\Comm\ConnMgr\Providers\{7C4B7A38-5FF7-4bc1-80F6-5DA7870BB1AA}\Connections"
+    ' Where the stand-ins keep the phone's state, its launchers and its scheduled starts.
+    Public Const Radios As String = "HKEY_LOCAL_MACHINE\System\State\Radios"
+    Public Const Hardware As String = "HKEY_LOCAL_MACHINE\System\State\Hardware"
+    Public Const PhoneState As String = "HKEY_LOCAL_MACHINE\System\State\Phone"
+    Public Const Launchers As String = "HKEY_LOCAL_MACHINE\System\Notifications"
+    Public Const Scheduled As String = "HKEY_LOCAL_MACHINE\System\UserNotifications"
+    Public Const RingTone As String = "HKEY_CURRENT_USER\ControlPanel\Sounds\RingTone0"
+    Public Const SmsNote As String = "HKEY_CURRENT_USER\ControlPanel\Notifications\{A877D65B-239C-47a7-9304-0D347F580408}"
+    Public Const Contacts As String = "HKEY_CURRENT_USER\PIM\Contacts"
 
     ''' <summary>The native stand-in's state folder.</summary>
     Public ReadOnly Property StateDir As String

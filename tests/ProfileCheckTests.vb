@@ -1,11 +1,6 @@
 ' ProfileCheck.exe: each start argument switches a profile or schedules the next start, on a fresh
 ' phone. Connection names are lower case, as Mono's registry gives subkey names back.
 Public Class ProfileCheckTests
-    Private Const Radios As String = "HKEY_LOCAL_MACHINE\System\State\Radios"
-    Private Const Hardware As String = "HKEY_LOCAL_MACHINE\System\State\Hardware"
-    Private Const PhoneState As String = "HKEY_LOCAL_MACHINE\System\State\Phone"
-    Private Const Scheduled As String = "HKEY_LOCAL_MACHINE\System\UserNotifications"
-    Private Const Launchers As String = "HKEY_LOCAL_MACHINE\System\Notifications"
     Private Const Backlight As String = "HKEY_CURRENT_USER\ControlPanel\BackLight"
     Private Const Timeouts As String = "HKEY_LOCAL_MACHINE\System\CurrentControlSet\Control\Power\Timeouts"
 

@@ -4,7 +4,6 @@ Imports System.Windows.Forms
 Imports StedySoft.SenseSDK
 
 Public Class ProfileSwitchTests
-    Private Const Radios As String = "HKEY_LOCAL_MACHINE\System\State\Radios"
 
     ''' <summary>Sets the phone's radios (1 on, 0 off).</summary>
     Private Sub SetRadios(phone As Integer, wifi As Integer, bt As Integer)
@@ -20,14 +19,6 @@ Public Class ProfileSwitchTests
     Private Sub SetRinger(type As Integer)
         File.WriteAllText(Path.Combine(StateDir, "ringer"), type & vbLf & vbLf & vbLf)
     End Sub
-
-    ''' <summary>When the program is scheduled to start ProfileCheck.exe (the notification database).</summary>
-    Private Function Scheduled() As String()
-        Const Database As String = "HKEY_LOCAL_MACHINE\System\UserNotifications"
-        Return Gui.Read(Function() SubKeyNames(Database).Where(Function(h) CStr(GetValue(Database & "\" & h, "Application")) Like "*ProfileCheck.exe" AndAlso
-                                                           CStr(GetValue(Database & "\" & h, "Type")) = "Time").
-                                                Select(Function(h) CStr(GetValue(Database & "\" & h, "StartTime"))).ToArray())
-    End Function
 
     ''' <summary>A stored setting as text ("" when missing), read safely while the program runs.</summary>
     Private Function Stored(name As String) As String
@@ -172,7 +163,7 @@ Public Class ProfileSwitchTests
             Assert.Equal({"100", "3"}, {Stored("SwitchAtTimeProfile"), Stored("SwitchOtherAutostarts")})
             Dim back As Date = CDate(Stored("SwitchAtTime"))
             Assert.InRange((back - Now).TotalMinutes, 58, 61)
-            Gui.WaitFor(Function() Scheduled().Contains(Stamp(back)), "the switch back scheduled")
+            Gui.WaitFor(Function() ProfileCheckStarts().Contains(Stamp(back)), "the switch back scheduled")
 
             ' A pending switch once is asked about first: Cancel switches nothing, Yes deletes it.
             Gui.Tap(main, "Switch back to current settings")
@@ -223,18 +214,18 @@ Public Class ProfileSwitchTests
             Dim due As Date = CDate(Stored("SwitchAtTime"))
             Assert.InRange((at - due).TotalSeconds, 0, 61)
             Assert.Equal({"1", "1"}, {Stored("SwitchAtTimeProfile"), Stored("SwitchOtherAutostarts")})
-            Gui.WaitFor(Function() Scheduled().SequenceEqual({Stamp(due)}), "the switch once scheduled")
+            Gui.WaitFor(Function() ProfileCheckStarts().SequenceEqual({Stamp(due)}), "the switch once scheduled")
 
             ' Reset clears it; the pending switch back is then what is scheduled, and can be deleted.
             Gui.Tap(main, "Profile switch once")
             Gui.Tap(main, "BtSwitchAtApplyDelete")
             Gui.WaitFor(Function() Stored("SwitchAtTime") = "", "the switch once reset")
             Assert.Equal({"0", "0"}, {Stored("SwitchAtTimeProfile"), Stored("SwitchOtherAutostarts")})
-            Gui.WaitFor(Function() Scheduled().SequenceEqual({Stamp(backAt)}), "the switch back scheduled")
+            Gui.WaitFor(Function() ProfileCheckStarts().SequenceEqual({Stamp(backAt)}), "the switch back scheduled")
             Dim back As SenseListItem = Gui.Item(main, "BtSwitchAtTimeBack")
             Assert.Equal("Name of profile 1", Gui.OnUi(main, Function() back.PrimaryText))
             Gui.Tap(main, "BtSwitchAtTimeBackDelete")
-            Gui.WaitFor(Function() Stored("SwitchAtTimeBack") = "" AndAlso Scheduled().Length = 0, "the switch back deleted")
+            Gui.WaitFor(Function() Stored("SwitchAtTimeBack") = "" AndAlso ProfileCheckStarts().Length = 0, "the switch back deleted")
             Assert.DoesNotContain("Name of profile 1", Gui.Shown(main))
         Finally
             Gui.Finish()

@@ -4,14 +4,8 @@
 Imports System.Threading
 
 Public Class ProfileVibTests
-    Const Notifications As String = "HKEY_LOCAL_MACHINE\System\Notifications"
-    Const Scheduled As String = "HKEY_LOCAL_MACHINE\System\UserNotifications"
-    Const PhoneState As String = "HKEY_LOCAL_MACHINE\System\State\Phone"
     Const SmsUnread As String = "HKEY_CURRENT_USER\System\State\Messages\sms\Unread"
-    Const SmsNote As String = "HKEY_CURRENT_USER\ControlPanel\Notifications\{A877D65B-239C-47a7-9304-0D347F580408}"
     Const MissedNote As String = "HKEY_CURRENT_USER\ControlPanel\Notifications\{A877D660-239C-47a7-9304-0D347F580408}"
-    Const RingTone As String = "HKEY_CURRENT_USER\ControlPanel\Sounds\RingTone0"
-    Const Contacts As String = "HKEY_CURRENT_USER\PIM\Contacts"
 
     ''' <summary>Runs a program to its end. Both programs end by killing their own process.</summary>
     Private Shared Sub RunToEnd(program As String, arguments As String, Optional seconds As Integer = 40)
@@ -34,8 +28,8 @@ Public Class ProfileVibTests
 
     ''' <summary>The arguments of the launchers whose id starts with the prefix.</summary>
     Private Shared Function Armed(prefix As String) As String()
-        Return SubKeyNames(Notifications).Where(Function(id) id.StartsWith(prefix, StringComparison.OrdinalIgnoreCase)).
-            Select(Function(id) CStr(GetValue(Notifications & "\" & id, "Arguments"))).ToArray()
+        Return SubKeyNames(Launchers).Where(Function(id) id.StartsWith(prefix, StringComparison.OrdinalIgnoreCase)).
+            Select(Function(id) CStr(GetValue(Launchers & "\" & id, "Arguments"))).ToArray()
     End Function
 
     ''' <summary>The scheduled notifications as "arguments at start time".</summary>
@@ -67,7 +61,7 @@ Public Class ProfileVibTests
         Next
         SetValue(SmsNote, "Wave", "\Windows\Alarm1.wma")
         SetValue(SmsUnread, "Count", 3)
-        SetValue(Notifications & "\PsMessagingSmsUnread-old", "Arguments", "Sms")
+        SetValue(Launchers & "\PsMessagingSmsUnread-old", "Arguments", "Sms")
         Dim due As DateTime = Now.AddMinutes(5)
         RunToEnd("ProfileVib.exe", "Sms")
         Assert.Equal({"\Windows\Alarm1.wma"}, StateLines("played"))
@@ -98,13 +92,13 @@ Public Class ProfileVibTests
         SetValue(Contacts & "\7", "Categories", "Family, work")
         SetValue(PhoneState, "Incoming Call", 1)
         SetValue(PhoneState, "Incoming Caller Contact", 7)
-        SetValue(Notifications & "\PsPhoneActiveCall-old", "Arguments", "Call")
+        SetValue(Launchers & "\PsPhoneActiveCall-old", "Arguments", "Call")
         RunToEnd("ProfileVib.exe", "Call")
         Assert.Equal({"0x76 down", "0x76 up"}, StateLines("keys"))
         Assert.Equal({"2 On", "2 Off", "2 Off"}, StateLines("vibrator"))
-        Dim id As String = Assert.Single(SubKeyNames(Notifications).Where(Function(n) n.StartsWith("psphoneactivecall-")))
-        Assert.Equal("Call", GetValue(Notifications & "\" & id, "Arguments"))
-        Assert.Equal("Active Call Count", GetValue(Notifications & "\" & id, "Value"))
+        Dim id As String = Assert.Single(SubKeyNames(Launchers).Where(Function(n) n.StartsWith("psphoneactivecall-")))
+        Assert.Equal("Call", GetValue(Launchers & "\" & id, "Arguments"))
+        Assert.Equal("Active Call Count", GetValue(Launchers & "\" & id, "Value"))
     End Sub
 
     <Fact>
@@ -116,7 +110,7 @@ Public Class ProfileVibTests
         SetValue(RingTone, "Sound", "\Windows\Vibrate.wav")
         SetValue(SmsNote, "Options", 27)
         SetValue(SmsUnread, "Count", 4)
-        SetValue(Notifications & "\PsCheckSoundScript-old", "Arguments", "CheckSoundScript")
+        SetValue(Launchers & "\PsCheckSoundScript-old", "Arguments", "CheckSoundScript")
 
         ' The "v12" goes, an "a" leads, and with a call filter "w" and the delay follow it.
         RunToEnd("ProfileVib.exe", "CheckSoundScript")

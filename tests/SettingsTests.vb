@@ -6,17 +6,10 @@ Imports System.Windows.Forms
 Imports StedySoft.SenseSDK
 
 Public Class SettingsTests
-    Private Const Launchers As String = "HKEY_LOCAL_MACHINE\System\Notifications"
-    Private Const Radios As String = "HKEY_LOCAL_MACHINE\System\State\Radios"
-    Private Const PhoneState As String = "HKEY_LOCAL_MACHINE\System\State\Phone"
-    Private Const Hardware As String = "HKEY_LOCAL_MACHINE\System\State\Hardware"
-    Private Const RingTone As String = "HKEY_CURRENT_USER\ControlPanel\Sounds\RingTone0"
     Private Const Notes As String = "HKEY_CURRENT_USER\ControlPanel\Notifications\"
     Private Const SmsNote As String = Notes & "{A877D65B-239C-47a7-9304-0D347F580408}"
-    Private Const Contacts As String = "HKEY_CURRENT_USER\PIM\Contacts"
     ''' <summary>The phone's \Windows folder, where the sound files are (MONO_IOMAP maps it to /Windows).</summary>
     Private Const SoundFolder As String = "/Windows"
-    Private mMain As Form
 
     ''' <summary>A sound file's name there, of this test run (other runs may use the folder too).</summary>
     Private Function Sound(n As Integer) As String
@@ -42,17 +35,6 @@ Public Class SettingsTests
             Next
         End If
         Return Read(Function() String.Join(",", names.Select(Function(r) CStr(GetValue(Radios, r)))))
-    End Function
-
-    ''' <summary>Reads or writes the registry on the program's thread while it runs: Mono's registry
-    ''' is not safe for a second thread of its process (see Gui.vb).</summary>
-    Private Function Read(Of T)(work As Func(Of T)) As T
-        If mMain Is Nothing OrElse mMain.IsDisposed OrElse Not mMain.IsHandleCreated Then Return work()
-        Try
-            Return Gui.OnUi(mMain, work)
-        Catch ex As InvalidOperationException  ' the window went meanwhile
-            Return work()
-        End Try
     End Function
 
     ''' <summary>Sets registry values (key, name, value, key, name, value ...) as Read does.</summary>
@@ -110,14 +92,6 @@ Public Class SettingsTests
         Return Read(Function() SubKeyNames(Launchers).Where(Function(id) prefixes.Any(Function(p) id.StartsWith(p, StringComparison.OrdinalIgnoreCase))).
             Select(Function(id) (id.Split("-"c)(0) & " " & Path.GetFileName(CStr(GetValue(Launchers & "\" & id, "Application")).Trim(""""c).Replace("\", "/")) & " " &
                                  CStr(GetValue(Launchers & "\" & id, "Arguments"))).ToLower()).OrderBy(Function(s) s).ToArray())
-    End Function
-
-    ''' <summary>When ProfileCheck.exe is scheduled to run (the notification database).</summary>
-    Private Function Scheduled() As String()
-        Const Database As String = "HKEY_LOCAL_MACHINE\System\UserNotifications"
-        Return Read(Function() SubKeyNames(Database).Where(Function(h) CStr(GetValue(Database & "\" & h, "Application")).EndsWith("ProfileCheck.exe") AndAlso
-                                                           CStr(GetValue(Database & "\" & h, "Type")) = "Time").
-                                                Select(Function(h) CStr(GetValue(Database & "\" & h, "StartTime"))).ToArray())
     End Function
 
     ''' <summary>The program asked for its restart: it has ended, and CaltaNia.exe /Neu has started
@@ -207,7 +181,7 @@ Public Class SettingsTests
             Assert.Equal({"1", notBefore.ToString(), "2", "1", "1", "30", "1"},
                          Values("RunAtTime", "RunAtTimeAfter", "AutorunCanInDecrease", "FlightNotChanged", "ErrorRunAtTime", "RunProfilePastTime", "StartIfTimePast"))
             ' Office runs at 07:30 every day: the first run is on the day autoruns start again.
-            Assert.Equal({notBefore.AddHours(7.5).ToString("yyyy-MM-dd HH:mm:ss")}, Scheduled())
+            Assert.Equal({notBefore.AddHours(7.5).ToString("yyyy-MM-dd HH:mm:ss")}, ProfileCheckStarts())
             Assert.Equal({"01"}, Values("ProfRunAtTime"))
         Finally
             Gui.Finish()
