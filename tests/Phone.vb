@@ -23,7 +23,7 @@ Public Module Phone
         End Get
     End Property
 
-    ''' <summary>Empties the registry and the phone's state, then lays the keys every phone has.</summary>
+    ''' <summary>Empties the registry and the phone's state, then lays out a new phone as the README does.</summary>
     Public Sub Fresh(ParamArray connectionNames As String())
         If Environment.GetEnvironmentVariable("MONO_REGISTRY_PATH") Is Nothing Then Throw New InvalidOperationException("run the tests through tests/run")
         For Each root As RegistryKey In {Registry.LocalMachine, Registry.CurrentUser}
@@ -34,8 +34,7 @@ Public Module Phone
         Next
         If Directory.Exists(StateDir) Then Directory.Delete(StateDir, True)
         Directory.CreateDirectory(StateDir)
-        Registry.LocalMachine.CreateSubKey("System\Notifications").Close()
-        Registry.LocalMachine.CreateSubKey(Connections.Substring(19)).Close()
+        Run("NewPhone.exe")
         For Each c As String In connectionNames
             SetValue(Connections & "\" & c, "Enabled", 0)
         Next

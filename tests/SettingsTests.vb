@@ -16,16 +16,6 @@ Public Class SettingsTests
         Return "Sound" & n.ToString("00") & "-" & Process.GetCurrentProcess().Id
     End Function
 
-    ''' <summary>A phone whose settings RunUpdate.exe laid out (ten profiles, 00 "Name of profile 1"),
-    ''' with 01 Office (the phone radio alone) and 02 Night (no radio). The phone's notifications for
-    ''' e-mail, SMS, missed calls and reminders have their sounds, as a phone's have.</summary>
-    Private Sub PhoneWithProfiles(ParamArray connections As String())
-        Gui.PhoneWithProfiles(connections)
-        For Each note As String In {"{A877D65A-239C-47a7-9304-0D347F580408}", "{A877D65B-239C-47a7-9304-0D347F580408}", "{A877D660-239C-47a7-9304-0D347F580408}", "{15F11F90-8A5F-454c-89FC-BA9B7AAB0CAD}"}
-            SetValue(Notes & note, "Wave", "\Windows\Alarm1.wma")
-        Next
-    End Sub
-
     ''' <summary>"phone,wifi,bluetooth" before (set) and after (returned), each 1 on or 0 off.</summary>
     Private Function RadioStates(Optional setTo As String = Nothing) As String
         Dim names As String() = {"Phone", "WiFi", "Bluetooth"}
@@ -440,6 +430,27 @@ Public Class SettingsTests
             For Each made As String In Backups().Except(before)
                 File.Delete(made)
             Next
+        End Try
+    End Sub
+
+    ' A new phone has a sound for each of its notifications: each vibration page shows its own.
+    <Fact>
+    Public Sub EachVibrationPageShowsTheNewPhonesSound()
+        PhoneWithProfiles()
+        Try
+            Dim main As Form = Open()
+            Go(main, "Settings")
+            Go(main, "Vibrate settings")
+            Dim sounds As New List(Of String)
+            For Each page As String In {"Settings for unread email", "Settings for unread sms", "Settings for new reminders", "Settings for missed calls"}
+                Go(main, page)
+                Dim it As SenseListItem = Gui.Item(main, "Select sound file")
+                sounds.Add(Gui.OnUi(main, Function() it.SecondaryText))
+                Back(main)
+            Next
+            Assert.Equal({"Alarm1", "Alarm2", "Alarm3", "Alarm4"}, sounds)
+        Finally
+            Gui.Finish()
         End Try
     End Sub
 
