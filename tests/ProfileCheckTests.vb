@@ -361,18 +361,22 @@ Public Class ProfileCheckTests
 
         Assert.Equal(meeting, StartOf("ProfileCheck.exe", "AppRunAtTime"))
         Assert.Equal("01", Setting("ProfRunAtTime"))
-        Assert.Equal(DateTime.MinValue, StartOf("ProfileCheck.exe", "AppcheckNow"))
+        ' It sets no AppcheckNow of its own (the one it stands for stays in the database, which
+        ' nothing here starts or clears).
+        Assert.Single(Notifications(), Function(n) n.Key = "ProfileCheck.exe|AppcheckNow")
         Assert.Equal({"profileappointment profilecheck.exe appcheckhome", "profilenextappointment profilecheck.exe appchecknext"}, LauncherList())
     End Sub
 
+    ' The second start's own notification outlives the first's scheduling of its next start.
     <Fact>
     Public Sub SecondInstanceReschedulesItselfAndEnds()
         Phone.Fresh()
         SetRadios(0, 0, 0)
         Profile("00", "Slow", 1, -1, -1)
         Profile("05", "Other", -1, 1, -1)
-        Settings("WaitOther", 6000)
-        Using first As Process = Phone.Start("ProfileCheck.exe", "00")
+        Settings("WaitOther", 6000, "ProfRunAtTime", "00", "TimeRunAtTime", FormatDateTime(Now))
+        Dim target As DateTime = WeeklyIn2Hours("00")
+        Using first As Process = Phone.Start("ProfileCheck.exe", "AppRunAtTime")
             For i As Integer = 1 To 100
                 If File.Exists(Path.Combine(StateDir, "mutex", "ProfileCheck")) Then Exit For
                 Threading.Thread.Sleep(100)
@@ -380,9 +384,29 @@ Public Class ProfileCheckTests
             Dim before As DateTime = Now
             Check("05")
             Assert.False(first.HasExited)
-            Assert.InRange(StartOf("ProfileCheck.exe", "05"), before.AddSeconds(5), Now.AddSeconds(5))
+            Dim retry As DateTime = StartOf("ProfileCheck.exe", "05")
+            Assert.InRange(retry, before.AddSeconds(5), Now.AddSeconds(5))
             Assert.Equal(0, Radio("WiFi"))
             first.WaitForExit(30000)
+            Assert.Equal(target, StartOf("ProfileCheck.exe", "AppRunAtTime"))
+            Assert.Equal(retry, StartOf("ProfileCheck.exe", "05"))
         End Using
+    End Sub
+
+    ' A manual switch schedules its profile's switch back, and that start switches back.
+    <Fact>
+    Public Sub ManualSwitchSchedulesItsSwitchBack()
+        Phone.Fresh()
+        SetRadios(0, 0, 0)
+        Profile("01", "Office", -1, -1, 1)
+        Profile("02", "Night", -1, -1, 0)
+        Settings("RunAtTime", 1, "ProfSwitchBackTime01", "00:10", "ProfSwitchBack01", "2")
+        Check("01")
+        Assert.Equal(1, Radio("Phone"))
+        Dim back As DateTime = CDate(Setting("SwitchAtTimeBack"))
+        Assert.Equal(back, StartOf("ProfileCheck.exe", "AppRunAtTime"))
+        Assert.Equal({"2", FormatDateTime(back)}, {Setting("ProfRunAtTime"), Setting("TimeRunAtTime")})
+        Check("AppRunAtTime")
+        Assert.Equal(0, Radio("Phone"))
     End Sub
 End Class

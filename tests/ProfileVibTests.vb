@@ -74,11 +74,12 @@ Public Class ProfileVibTests
         Assert.Equal({"CheckSmsScript"}, Armed("PsCheckSmsScript"))
         Assert.Equal(0, CInt(Setting("VibIsRunningForSms")))
 
-        ' The count did not rise: nothing sounds or vibrates and the pending repeat is dropped.
+        ' The count did not rise: nothing sounds or vibrates; the pending repeat, set as a user
+        ' notification, stays (it finds the count the same and ends).
         RunToEnd("ProfileVib.exe", "Sms")
         Assert.Single(StateLines("played"))
         Assert.Equal(5, StateLines("vibrator").Length)
-        Assert.Empty(Schedule())
+        Assert.Equal(repeat, Assert.Single(Schedule()))
         Assert.Equal({"Sms"}, Armed("PsMessagingSmsUnread"))
     End Sub
 

@@ -103,8 +103,8 @@ Namespace OpenNETCF.WindowsCE.Notification
             Return SetUserNotification(trigger, notification)
         End Function
 
-        ''' <summary>Runs the program at the time; replaces its earlier timed entries. Nothing
-        ''' (DateTime.MinValue) only clears them.</summary>
+        ''' <summary>Runs the program at the time; replaces its earlier run-at-time request. Nothing
+        ''' (DateTime.MinValue) only removes it; entries set with SetUserNotification stay.</summary>
         Public Shared Sub RunAppAtTime(ByVal application As String, ByVal time As DateTime)
             Clear(application, NotificationType.Time)
             If time = DateTime.MinValue Then Return
@@ -159,13 +159,14 @@ Namespace OpenNETCF.WindowsCE.Notification
             Return value
         End Function
 
-        ''' <summary>Removes the program's entries of one kind (names compared without quotes and case).</summary>
+        ''' <summary>Removes the program's run-at-event or run-at-time requests (names compared without
+        ''' quotes and case).</summary>
         Private Shared Sub Clear(ByVal application As String, ByVal kind As NotificationType)
             Dim wanted As String = If(application, "").Trim(""""c)
             For Each handle As Integer In GetUserNotificationHandles()
                 Dim n As UserNotificationInfoHeader = GetUserNotification(handle)
                 If n Is Nothing Then Continue For
-                Dim isKind As Boolean = (n.pcent.Type = NotificationType.Event) = (kind = NotificationType.Event)
+                Dim isKind As Boolean = If(kind = NotificationType.Event, n.pcent.Type = NotificationType.Event, n.pcent.Arguments = "AppRunAtTime")
                 If isKind AndAlso String.Equals(n.pcent.Application.Trim(""""c), wanted, StringComparison.OrdinalIgnoreCase) Then
                     Microsoft.WindowsMobile.PhoneRegistry.DeleteKey(Database & "\" & handle)
                 End If
