@@ -6,6 +6,7 @@ Imports System.Threading
 Public Class ProfileVibTests
     Const SmsUnread As String = "HKEY_CURRENT_USER\System\State\Messages\sms\Unread"
     Const MissedNote As String = "HKEY_CURRENT_USER\ControlPanel\Notifications\{A877D660-239C-47a7-9304-0D347F580408}"
+    Const EmailNote As String = "HKEY_CURRENT_USER\ControlPanel\Notifications\{A877D65A-239C-47a7-9304-0D347F580408}"
 
     ''' <summary>Runs a program to its end. Both programs end by killing their own process.</summary>
     Private Shared Sub RunToEnd(program As String, arguments As String, Optional seconds As Integer = 40)
@@ -183,6 +184,34 @@ Public Class ProfileVibTests
         SetValue(SmsUnread, "Count", 3)
         RunToEnd("ProfileVibWatch.exe", "", 20)
         Assert.Equal(1, LogLines("starts: Sms"))
+        File.Delete(Log)
+    End Sub
+
+    ' The watcher's own rewrites, and its reads meanwhile, end it no more than a value read as
+    ' missing for a moment: only a changed VibMustRun does.
+    <Fact>
+    Public Sub WatchGoesOnThroughItsOwnRewrites()
+        Fresh()
+        For Each name As String In {"VibUseCall", "VibUseSms", "VibUseEmail", "WriteLog"}
+            SetValue(Settings, name, 1)
+        Next
+        Using watch As Process = Phone.Start("ProfileVibWatch.exe")
+            Try
+                Assert.True(WaitFor(Function() "True".Equals(Setting("VibMustRun"))), "the watcher did not start")
+                Thread.Sleep(1500)
+                For i As Integer = 1 To 20
+                    SetValue(RingTone, "Script", "v" & i Mod 10 & "r")
+                    SetValue(RingTone, "Sound", "\Windows\Vibrate" & i & ".wav")
+                    SetValue(SmsNote, "Options", 16 * i + 2)
+                    SetValue(EmailNote, "Options", 16 * i + 2)
+                    Assert.True(WaitFor(Function() "ar".Equals(GetValue(RingTone, "Script")) AndAlso "*none*".Equals(GetValue(RingTone, "Sound")) AndAlso
+                                        (16 * i).Equals(GetValue(SmsNote, "Options")) AndAlso (16 * i).Equals(GetValue(EmailNote, "Options"))), "not rewritten at " & i)
+                    Assert.False(watch.HasExited, "the watcher ended at rewrite " & i)
+                Next
+            Finally
+                If Not watch.HasExited Then watch.Kill()
+            End Try
+        End Using
         File.Delete(Log)
     End Sub
 

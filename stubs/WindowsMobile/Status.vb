@@ -1,7 +1,8 @@
 ' Stand-in for Microsoft.WindowsMobile.Status: the phone's state is read from registry values that a
 ' person (or a test) sets, as listed in SystemState.Location; a watched value raises Changed by
-' polling; an application launcher is the key HKLM\System\Notifications\<id> holding the program,
-' its argument and the condition. Nothing here starts a launcher by itself.
+' polling (one thread polls all of a process's watched values); an application launcher is the key
+' HKLM\System\Notifications\<id> holding the program, its argument and the condition. Nothing here
+' starts a launcher by itself.
 Imports Microsoft.Win32
 
 Namespace Microsoft.WindowsMobile.Status
@@ -60,8 +61,11 @@ Namespace Microsoft.WindowsMobile.Status
         Private mComparisonType As StatusComparisonType = StatusComparisonType.AnyChange
         Private mComparisonValue As Object
         Private mHandlers As ChangeEventHandler
-        Private mTimer As Threading.Timer
         Private mLast As String
+        ' Mono forgets a registry key for every thread of a process when one thread closes it, so
+        ' the watched values are all read, and their handlers run, on one thread.
+        Private Shared ReadOnly Watched As New List(Of StateBase)
+        Private Shared Watcher As Threading.Thread
 
         Public Property ComparisonType() As StatusComparisonType
             Get
@@ -87,27 +91,55 @@ Namespace Microsoft.WindowsMobile.Status
             End Get
         End Property
 
-        ''' <summary>Raised from a polling thread when the value changes and the condition holds.</summary>
+        ''' <summary>Raised from the watching thread when the value changes and the condition holds.</summary>
         Public Custom Event Changed As ChangeEventHandler
             AddHandler(ByVal value As ChangeEventHandler)
-                mHandlers = CType([Delegate].Combine(mHandlers, value), ChangeEventHandler)
-                If mTimer Is Nothing Then
-                    mLast = Convert.ToString(CurrentValue)
-                    mTimer = New Threading.Timer(AddressOf Poll, Nothing, 250, 250)
-                End If
+                SyncLock Watched
+                    mHandlers = CType([Delegate].Combine(mHandlers, value), ChangeEventHandler)
+                    If Watched.Contains(Me) Then Return
+                    Do
+                        mLast = Convert.ToString(CurrentValue)
+                    Loop Until Convert.ToString(CurrentValue) = mLast
+                    Watched.Add(Me)
+                    If Watcher Is Nothing Then
+                        Watcher = New Threading.Thread(AddressOf Watch) With {.IsBackground = True}
+                        Watcher.Start()
+                    End If
+                End SyncLock
             End AddHandler
             RemoveHandler(ByVal value As ChangeEventHandler)
-                mHandlers = CType([Delegate].Remove(mHandlers, value), ChangeEventHandler)
+                ' Waits for a handler that runs at that moment: none runs once this returns.
+                SyncLock Watched
+                    mHandlers = CType([Delegate].Remove(mHandlers, value), ChangeEventHandler)
+                End SyncLock
             End RemoveHandler
             RaiseEvent(ByVal sender As Object, ByVal args As ChangeEventArgs)
                 If mHandlers IsNot Nothing Then mHandlers.Invoke(sender, args)
             End RaiseEvent
         End Event
 
-        Private Sub Poll(ByVal state As Object)
+        Private Shared Sub Watch()
+            Do
+                Threading.Thread.Sleep(250)
+                Dim states As StateBase()
+                SyncLock Watched
+                    states = Watched.ToArray()
+                End SyncLock
+                For Each state As StateBase In states
+                    SyncLock Watched
+                        state.Poll()
+                    End SyncLock
+                Next
+            Loop
+        End Sub
+
+        Private Sub Poll()
             Dim value As Object = CurrentValue
             Dim text As String = Convert.ToString(value)
             If text = mLast Then Return
+            ' A reading is confirmed by a second one: a key that another thread closes at that
+            ' moment reads as empty once.
+            If Convert.ToString(CurrentValue) <> text Then Return
             mLast = text
             If Matches(value) Then RaiseEvent Changed(Me, New ChangeEventArgs(value))
         End Sub
@@ -152,8 +184,9 @@ Namespace Microsoft.WindowsMobile.Status
         End Function
 
         Public Sub Dispose() Implements IDisposable.Dispose
-            If mTimer IsNot Nothing Then mTimer.Dispose()
-            mTimer = Nothing
+            SyncLock Watched
+                Watched.Remove(Me)
+            End SyncLock
         End Sub
     End Class
 
