@@ -198,9 +198,12 @@ Public Class ProfileSwitchTests
             Dim main As Form = Open()
             Gui.Tap(main, "Profile switch once")
             Gui.WaitFor(Function() Gui.Header(main) = "Profile switch once", "the switch once page")
-            ' Two hours from now, to Office, keeping other autostarts from switching meanwhile.
+            ' Two hours from now, to Office, keeping other autostarts from switching meanwhile; the
+            ' page's refresh of the time left (every 10 s) leaves the typed time as it is.
+            Dim typed As Date = Now
             Gui.TypeIn(main, "BtSwitchTime", "2:00")
-            Dim at As Date = Now.AddHours(2)
+            Dim at As Date = Now
+            Threading.Thread.Sleep(11000)
             Gui.Tap(main, "Switch to profile:")
             Gui.Tap(main, "Office")
             Gui.SoftKey(main, 0)
@@ -212,7 +215,7 @@ Public Class ProfileSwitchTests
             Gui.SoftKey(main, 0)
             Gui.WaitFor(Function() Stored("SwitchAtTime") > "", "the switch once stored")
             Dim due As Date = CDate(Stored("SwitchAtTime"))
-            Assert.InRange((at - due).TotalSeconds, 0, 61)
+            Assert.Contains(due, {typed, at}.Select(Function(d) d.Date.AddHours(d.Hour + 2).AddMinutes(d.Minute)))
             Assert.Equal({"1", "1"}, {Stored("SwitchAtTimeProfile"), Stored("SwitchOtherAutostarts")})
             Gui.WaitFor(Function() ProfileCheckStarts().SequenceEqual({Stamp(due)}), "the switch once scheduled")
 

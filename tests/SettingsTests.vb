@@ -511,6 +511,14 @@ Public Class SettingsTests
                         Gui.TypeIn(main, "btVibSet", "100,50,1")
                         Back(main)
                     Next
+                    ' A pattern that ends before its box is answered takes the box with it.
+                    Go(main, "Settings for missed calls")
+                    Gui.TypeIn(main, "btVibSet", "1500,50,1")
+                    Dim box As Func(Of Boolean) = Function() Gui.Forms().Any(Function(f) f.GetType().Name = "MessageBoxForm")
+                    Gui.Tap(main, "Test script")
+                    Gui.WaitFor(box, "the box")
+                    Gui.WaitFor(Function() Not box(), "the box gone with the pattern")
+                    Back(main)
                     Back(main)
                     Assert.Equal({"3", "1", "300,300,20", "1", "Family,Work", "3", "1", "10", "4", "1", "1", "300,300,20"},
                                  Values("VibSelectVibrator", "VibUseCall", "VibSetCall", "CallFilter", "CallFilterCat", "VibCallDelay", "VibUseOnCall",

@@ -494,8 +494,8 @@ Namespace StedySoft.SenseSDK
         End Sub
     End Class
 
-    ''' <summary>A time typed as h:mm. OnTimeChanged is raised whenever Time changes, by the editor
-    ''' or by code.</summary>
+    ''' <summary>A time typed as h:mm. OnTimeChanged is raised when the user's edit changes Time, not
+    ''' for a Time the program sets.</summary>
     Public Class SensePanelTimeItem
         Inherits SenseEditItem
 
@@ -516,10 +516,8 @@ Namespace StedySoft.SenseSDK
             Set(value As Time)
                 If value Is Nothing Then value = New Time(0, 0)
                 If _time.Is24HrFormat Then value.ConvertTo24HrFormat()
-                Dim changed As Boolean = value.Hour <> _time.Hour OrElse value.Minute <> _time.Minute
                 _time = value
                 Editor.Text = value.ToString()
-                If changed Then RaiseEvent OnTimeChanged(Me, value)
             End Set
         End Property
 
@@ -530,12 +528,15 @@ Namespace StedySoft.SenseSDK
 
         Private Sub TakeEditor()
             Dim d As Date
-            If Date.TryParse(Editor.Text, d) Then Time = New Time(d.Hour, d.Minute) Else Editor.Text = _time.ToString()
+            If Not Date.TryParse(Editor.Text, d) Then Editor.Text = _time.ToString() : Return
+            Dim changed As Boolean = d.Hour <> _time.Hour OrElse d.Minute <> _time.Minute
+            Time = New Time(d.Hour, d.Minute)
+            If changed Then RaiseEvent OnTimeChanged(Me, _time)
         End Sub
     End Class
 
-    ''' <summary>A date and time typed in the editor. OnDateTimeChanged is raised whenever DateTime
-    ''' changes, by the editor or by code.</summary>
+    ''' <summary>A date and time typed in the editor. OnDateTimeChanged is raised when the user's edit
+    ''' changes DateTime, not for a DateTime the program sets.</summary>
     Public Class SensePanelDateTimeItem
         Inherits SenseEditItem
 
@@ -554,16 +555,17 @@ Namespace StedySoft.SenseSDK
                 Return _value
             End Get
             Set(value As Date)
-                Dim changed As Boolean = (value <> _value)
                 _value = value
                 Editor.Text = value.ToString("g")
-                If changed Then RaiseEvent OnDateTimeChanged(Me, value)
             End Set
         End Property
 
         Private Sub TakeEditor()
             Dim d As Date
-            If Date.TryParse(Editor.Text, d) Then DateTime = d Else Editor.Text = _value.ToString("g")
+            If Not Date.TryParse(Editor.Text, d) Then Editor.Text = _value.ToString("g") : Return
+            Dim changed As Boolean = (d <> _value)
+            DateTime = d
+            If changed Then RaiseEvent OnDateTimeChanged(Me, d)
         End Sub
     End Class
 
