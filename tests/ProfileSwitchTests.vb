@@ -262,6 +262,27 @@ Public Class ProfileSwitchTests
         End Try
     End Sub
 
+    ' ProfileCheck.exe starts the window with RunSystemTime when its timed switch finds the clock
+    ' wrong; the window's scheduled start (AppRunAtTime) is for a timed switch found past. Each
+    ' wakes the phone and shows its notice.
+    <Fact>
+    Public Sub TimedStartsWakeThePhoneAndShowTheirNotice()
+        PhoneWithProfiles()
+        Try
+            Open()
+            Gui.Finish()
+            For Each start As String() In {New String() {"RunSystemTime", ProfileSwitch.Lang.nRuntimeErrorCaption}, New String() {"AppRunAtTime", ProfileSwitch.Lang.nRuntimePastCaption}}
+                File.Delete(Path.Combine(StateDir, "power"))
+                Gui.Start(start(0))
+                Gui.WaitFor(Function() Gui.Forms().Any(Function(f) f.Text = start(1)), "the notice " & start(1))
+                Assert.Equal({"SetSystemPowerState 0x00010000 0x1000"}, StateLines("power"))
+                Gui.Finish()
+            Next
+        Finally
+            Gui.Finish()
+        End Try
+    End Sub
+
     ' Rules the jobs rest on.
 
     <Fact>

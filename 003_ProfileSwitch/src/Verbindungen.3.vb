@@ -25,7 +25,7 @@ Partial Public Class Verbindungen
     'Power state
 
     Public Declare Function SetSystemPowerState Lib "Coredll" _
-        (ByVal psState As String, ByVal StateFlags As Integer, _
+        (<MarshalAs(UnmanagedType.LPStr)> ByVal psState As String, ByVal StateFlags As Integer, _
         ByVal Options As Integer) As Integer
 
 #Region "- Load Program -"
