@@ -144,7 +144,7 @@ Public Module Gui
 
     ''' <summary>When ProfileCheck.exe is scheduled to start at a time (the notification database).</summary>
     Public Function ProfileCheckStarts() As String()
-        Return Read(Function() SubKeyNames(Phone.Scheduled).Where(Function(h) CStr(GetValue(Phone.Scheduled & "\" & h, "Application")).EndsWith("ProfileCheck.exe") AndAlso
+        Return Read(Function() SubKeyNames(Phone.Scheduled).Where(Function(h) CStr(GetValue(Phone.Scheduled & "\" & h, "Application")).Trim(""""c).EndsWith("ProfileCheck.exe") AndAlso
                                                                 CStr(GetValue(Phone.Scheduled & "\" & h, "Type")) = "Time").
                                      Select(Function(h) CStr(GetValue(Phone.Scheduled & "\" & h, "StartTime"))).ToArray())
     End Function

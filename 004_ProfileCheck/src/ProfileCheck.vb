@@ -366,11 +366,8 @@ Module ProfileCheck
                 Tools.WriteToLog("Profile Switch is manually")
                 SwitchProfile(s)
 
-                Tools.WriteToLog("ProfileCheck closed: " & Now.ToString)
                 Cursor.Current = [Default]
                 Cursor.Hide()
-                CloseApplication()
-                Exit Sub
             ElseIf s = "" Then
                 Tools.DisableLauncher("RoamingStatus", False)
                 Tools.DisableLauncher("PsRoamingStatus", False)
