@@ -84,7 +84,7 @@ Public Module Phone
     ''' <summary>Starts a program of the suite under Mono and waits for its end; returns its exit code
     ''' (137 where the program ends by killing itself, as several do).</summary>
     Public Function Run(program As String, Optional arguments As String = "", Optional timeoutMs As Integer = 60000) As Integer
-        Using p As Process = Start(program, arguments)
+        Using p As Process = Start(program, arguments, True)
             Dim errors As String = p.StandardError.ReadToEnd()
             If Not p.WaitForExit(timeoutMs) Then p.Kill() : Throw New TimeoutException(program & " " & arguments)
             If p.ExitCode <> 0 AndAlso p.ExitCode <> 137 Then Throw New Exception(program & " " & arguments & " ended with " & p.ExitCode & ": " & errors)
@@ -92,8 +92,12 @@ Public Module Phone
         End Using
     End Function
 
-    Public Function Start(program As String, Optional arguments As String = "") As Process
-        Dim info As New ProcessStartInfo("mono", """" & Path.Combine(Bin, program) & """ " & arguments) With {.UseShellExecute = False, .RedirectStandardError = True, .WorkingDirectory = Bin}
+    ''' <summary>Starts a program of the suite under Mono. Its error output is piped to the test only
+    ''' where the caller reads it to the end: a program that it starts shares that output, and a
+    ''' write to a pipe that the test has closed (Mono's Windows Forms reports X locale trouble
+    ''' there) ends that program.</summary>
+    Public Function Start(program As String, Optional arguments As String = "", Optional readErrors As Boolean = False) As Process
+        Dim info As New ProcessStartInfo("mono", """" & Path.Combine(Bin, program) & """ " & arguments) With {.UseShellExecute = False, .RedirectStandardError = readErrors, .WorkingDirectory = Bin}
         Return Process.Start(info)
     End Function
 

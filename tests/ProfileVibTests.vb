@@ -10,7 +10,7 @@ Public Class ProfileVibTests
 
     ''' <summary>Runs a program to its end. Both programs end by killing their own process.</summary>
     Private Shared Sub RunToEnd(program As String, arguments As String, Optional seconds As Integer = 40)
-        Using p As Process = Phone.Start(program, arguments)
+        Using p As Process = Phone.Start(program, arguments, True)
             Dim errors = p.StandardError.ReadToEndAsync()
             If Not p.WaitForExit(seconds * 1000) Then p.Kill() : Throw New TimeoutException(program & " " & arguments)
             errors.Wait(2000)
