@@ -27,5 +27,9 @@ Module NewPhone
             End If
         Next
         If key IsNot Nothing Then key.Close()
+        ' Mono writes each changed key later and schedules that write on its timer thread. Returning from
+        ' Main aborts that thread, and an abort that lands while it sorts its timers ends the program with
+        ' exit code 1. Environment.Exit stops the other threads without aborting them.
+        Environment.Exit(0)
     End Sub
 End Module
