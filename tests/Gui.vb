@@ -14,6 +14,7 @@
 '                                 it as the mouse does (the stand-in's PerformClick)
 '   TypeIn(f, text, "2:00")       types into the item's editor (time, date, number, text) + Enter
 '   Answer("Yes")                 clicks that button of the open message box (returns its caption)
+'   MouseClick(control)           clicks it with the mouse of the test's X display (xdotool)
 '   OnUi(f, Function() ...)       reads or does anything else on the form's thread
 '   Read(Function() Setting(..))  reads the registry or phone state while the program runs (see
 '                                 below); WaitFor(condition, what) waits until it holds
@@ -268,7 +269,7 @@ Public Module Gui
     End Function
 
     ''' <summary>Clicks the button with this text in the open message box (waits for it); returns its caption.</summary>
-    Public Function Answer(button As String) As String
+    Public Function Answer(button As String, Optional mouse As Boolean = False) As String
         Dim box As Form = Nothing, target As Button = Nothing
         WaitFor(Function()
                     box = Forms().FirstOrDefault(Function(f) f.GetType().Name = "MessageBoxForm")
@@ -276,9 +277,21 @@ Public Module Gui
                 End Function, "a message box")
         target = OnUi(box, Function() box.Controls.OfType(Of Button)().First(Function(b) b.Text.Replace("&", "") = button))
         Dim caption As String = OnUi(box, Function() box.Text)
-        Post(box, AddressOf target.PerformClick)
+        If mouse Then MouseClick(target) Else Post(box, AddressOf target.PerformClick)
         Return caption
     End Function
+
+    ''' <summary>Clicks the middle of the control with the mouse of the test's X display (DISPLAY),
+    ''' as a user's tap reaches the program; a list's item is scrolled into view first.</summary>
+    Public Sub MouseClick(target As Control)
+        Dim middle As Drawing.Point = OnUi(target, Function()
+                                                       If TypeOf target.Parent Is SenseListControl Then CType(target.Parent, SenseListControl).ScrollIntoView(CType(target, SenseListItem))
+                                                       Return target.PointToScreen(New Drawing.Point(target.Width \ 2, target.Height \ 2))
+                                                   End Function)
+        Using xdotool As Process = Process.Start(New ProcessStartInfo("xdotool", String.Format("mousemove {0} {1} mousedown 1 sleep 0.1 mouseup 1", middle.X, middle.Y)) With {.UseShellExecute = False})
+            xdotool.WaitForExit()
+        End Using
+    End Sub
 
     ''' <summary>The processes of the program from the program folder on this test's phone (HOME).</summary>
     Public Function Processes(program As String) As Process()

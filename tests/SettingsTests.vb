@@ -112,12 +112,13 @@ Public Class SettingsTests
         End Try
     End Sub
 
-    ''' <summary>Starts a vibration pattern's test, then stops it with the OK of its message box
-    ''' (which the program shows while the pattern runs); returns the vibrator's switches.</summary>
+    ''' <summary>Taps a vibration pattern's test, then stops it with a tap on the OK of its message
+    ''' box (which the program shows while the pattern runs), both with the mouse; returns the
+    ''' vibrator's switches.</summary>
     Private Function TestPattern(main As Form, button As String) As String()
         File.Delete(Path.Combine(StateDir, "vibrator"))
-        Gui.Tap(main, button)
-        Assert.StartsWith("ProfileVib", Gui.Answer("OK"))
+        Gui.MouseClick(Gui.Item(main, button))
+        Assert.StartsWith("ProfileVib", Gui.Answer("OK", mouse:=True))
         Gui.WaitFor(Function() Gui.OnUi(main, Function() True), "the test to stop")
         Return StateLines("vibrator")
     End Function

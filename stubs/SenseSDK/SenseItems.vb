@@ -147,7 +147,10 @@ Namespace StedySoft.SenseSDK
             If _enabled AndAlso _visible Then OnClick(EventArgs.Empty)
         End Sub
 
+        ''' <summary>As on the phone, where a tap is over when its work runs, the item lets go of the
+        ''' mouse first: a window the work shows (a message box) takes clicks meanwhile.</summary>
         Protected Overrides Sub OnClick(e As EventArgs)
+            Capture = False
             MyBase.OnClick(e)
             If List IsNot Nothing Then List.FocusedItem = Me
             ItemClicked()
