@@ -301,10 +301,12 @@ Public Class ProfileSwitchTests
     End Sub
 
     <Fact>
-    Public Sub SwitchBackKeepsTheRingerAsProfilesStoreIt()
-        PhoneWithProfiles()
+    Public Sub SwitchBackKeepsTheRingerAndConnectionsAsProfilesStoreThem()
+        PhoneWithProfiles("gprs", "mms")
         SetRadios(1, 1, 1)
         SetRinger(2)
+        SetValue(Connections & "\gprs", "Enabled", 1)
+        SetValue(Settings, "ProfData100mms", 1) ' from an earlier switch back, while mms was on
         Try
             Dim main As Form = Open()
             Gui.Tap(main, "Switch Profile")
@@ -313,6 +315,7 @@ Public Class ProfileSwitchTests
             Gui.WaitFor(Function() Stored("SwitchAtTimeProfile") = "100", "the switch back stored")
             ' The vibrating phone is kept as 2 (vibrate), what ProfileCheck.exe switches back to.
             Assert.Equal("2", Stored("ProfRinger100"))
+            Assert.Equal({"1", "0"}, {Stored("ProfData100gprs"), Stored("ProfData100mms")})
         Finally
             Gui.Finish()
         End Try

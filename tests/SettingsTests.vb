@@ -450,6 +450,11 @@ Public Class SettingsTests
                 Back(main)
             Next
             Assert.Equal({"Alarm1", "Alarm2", "Alarm3", "Alarm4"}, sounds)
+            ' A notification without a sound shows none.
+            Write(Notes & "{A877D660-239C-47a7-9304-0D347F580408}", "Wave", "")
+            Go(main, "Settings for missed calls")
+            Dim missed As SenseListItem = Gui.Item(main, "Select sound file")
+            Assert.Equal("", Gui.OnUi(main, Function() missed.SecondaryText))
         Finally
             Gui.Finish()
         End Try

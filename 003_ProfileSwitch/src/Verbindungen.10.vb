@@ -545,6 +545,7 @@ Partial Public Class Verbindungen
         End If
         g.Dispose()
         bm.Dispose()
+        MainFont.Dispose()
         Return WString
 
     End Function

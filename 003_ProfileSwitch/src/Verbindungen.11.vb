@@ -224,10 +224,12 @@ Partial Public Class Verbindungen
             strThisSubKeyArray = Registry.LocalMachine.OpenSubKey(dPfad.Substring(1), False).GetSubKeyNames()
             For Each strThisSubKey In strThisSubKeyArray
                 If LocalSettings.loadInt(Tools.rPfad, "NoSwitch " & strThisSubKey) = 0 Then
-                    ' Only an Enabled value of 1 is copied. Disabled entries are not written, and
-                    ' any older ProfData value for them stays.
+                    ' An Enabled value of 1 is copied; any other is written as 0 (off), so an
+                    ' older ProfData value for the entry does not stay.
                     If LocalSettings.loadInt(Registry.LocalMachine.ToString + dPfad + strThisSubKey, "Enabled") = 1 Then
                         LocalSettings.save(Tools.rPfad, "ProfData" & pNumber & strThisSubKey, LocalSettings.loadInt(Registry.LocalMachine.ToString + dPfad + strThisSubKey, "Enabled"))
+                    Else
+                        LocalSettings.save(Tools.rPfad, "ProfData" & pNumber & strThisSubKey, 0)
                     End If
                 End If
             Next

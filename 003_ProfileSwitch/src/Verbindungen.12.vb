@@ -201,6 +201,7 @@ Partial Public Class Verbindungen
                 ' checkboxes.
                 UpdateProfile(ProfileCnt)
             Next
+            RegKey.Close()
             UpdateStatus()
             senseListCtrl.ShowParent()
         Else

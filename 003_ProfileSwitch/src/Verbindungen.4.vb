@@ -419,6 +419,7 @@ Partial Public Class Verbindungen
                     If LocalSettings.loadInt(rPfad, "NoSwitch " & tREG) = 0 Then tSwitch.Status = ItemStatus.Unchecked Else tSwitch.Status = ItemStatus.Checked
                     BtSettings.Children.Add(tSwitch)
                 Next
+                regKey.Close()
             Catch ex As Exception
             End Try
 
@@ -646,15 +647,16 @@ Partial Public Class Verbindungen
             'Wenn in Start-Menüeinstellungen, keine globale Dateneinstellung, dann ausblenden
             BtProfileData.Visible = False
             ' The data item is shown only if at least one subkey under dPfad has its NoSwitch flag
-            ' at 0. Exit Try leaves the loop at the first such entry. If the key cannot be opened,
+            ' at 0. Exit For leaves the loop at the first such entry. If the key cannot be opened,
             ' the exception is swallowed and the item stays hidden.
             Try
                 Dim regKey As RegistryKey
                 regKey = Registry.LocalMachine.OpenSubKey(dPfad.Substring(1), False)
                 Dim Progname2 As String
                 For Each Progname2 In regKey.GetSubKeyNames
-                    If LocalSettings.loadInt(rPfad, "NoSwitch " & Progname2) = 0 Then BtProfileData.Visible = True : Exit Try
+                    If LocalSettings.loadInt(rPfad, "NoSwitch " & Progname2) = 0 Then BtProfileData.Visible = True : Exit For
                 Next
+                regKey.Close()
             Catch ex As Exception
             End Try
 
@@ -1293,6 +1295,7 @@ Partial Public Class Verbindungen
                         BtProfileData.Children.Add(BtProfileDataName)
                     End If
                 Next
+                regKey.Close()
             Catch ex As Exception
             End Try
 
@@ -1740,10 +1743,10 @@ Partial Public Class Verbindungen
             End Select
             ' The Wave value holds a full sound path. Only the bare name without extension is
             ' shown, so \Windows\Alarm1.wma appears as Alarm1, which is the same form the sound
-            ' list uses.
+            ' list uses. A name without extension, or none, is shown as it is.
             Dim progBox As String = LocalSettings.loadString(tDisplayVib, "Wave")
             progBox = Mid(progBox, InStrRev(progBox, "\") + 1)
-            progBox = Microsoft.VisualBasic.Left(progBox, InStrRev(progBox, ".") - 1)
+            If InStrRev(progBox, ".") > 0 Then progBox = Microsoft.VisualBasic.Left(progBox, InStrRev(progBox, ".") - 1)
             btVibSearchSound.SecondaryText = progBox
 
             btVibSmsHelp.Children.Add(btVibUse)

@@ -81,8 +81,8 @@ Partial Public Class Verbindungen
             ' The lists are cleared only outside update mode. While isBtProgUpdate is set, the
             ' existing entries are kept.
             If isBtProgUpdate = False Then
-                Array.Clear(sFiles, 0, sFiles.GetUpperBound(0))
-                Array.Clear(sPaths, 0, sPaths.GetUpperBound(0))
+                Array.Clear(sFiles, 0, sFiles.Length)
+                Array.Clear(sPaths, 0, sPaths.Length)
             End If
 
             Dim ProgNames As String = ""
@@ -470,7 +470,7 @@ Partial Public Class Verbindungen
             End If
 
         ElseIf Sender.Name = "BtVibSettings" Then
-            LocalSettings.save(Tools.rPfad, "VibVibrator", btVibSelectVibrator)
+            LocalSettings.save(Tools.rPfad, "VibVibrator", btVibSelectVibrator.Value)
             If btVibUseCall.Status = ItemStatus.On Then
                 Dim x() As String = Split(btVibSetCall.Text, ",")
                 Dim sN As Integer = UBound(x)
@@ -581,7 +581,7 @@ Partial Public Class Verbindungen
         ElseIf Sender.Name = "btVibSearchSound" Then
             If isBtProgUpdate = False Then
 
-                Array.Clear(sFiles, 0, sFiles.GetUpperBound(0))
+                Array.Clear(sFiles, 0, sFiles.Length)
             End If
 
             For Each it As Object In Sender.Children

@@ -151,6 +151,7 @@ Partial Public Class Verbindungen
                 Exit For
             End If
         Next
+        rPath.Close()
         Return result
     End Function
     Private Sub FlightModeOnOff_OnStatusChanged()
@@ -252,8 +253,8 @@ Partial Public Class Verbindungen
             SwitchAtTime = DateAdd(DateInterval.Second, -SwitchAtTime.Second, SwitchAtTime)
 
             ' A picker near 0:00 would give a time already passed or due at once. At 14:20:10 with
-            ' 0:00 the time is 14:20:00, only 10 s away, so it moves to 14:21:00.
-            If Math.Abs(DateDiff(DateInterval.Second, SwitchAtTime, Now)) < 30 Then
+            ' 0:00 the time is 14:20:00, 10 s past, so it moves to 14:21:00.
+            If DateDiff(DateInterval.Second, Now, SwitchAtTime) < 30 Then
                 SwitchAtTime = DateAdd(DateInterval.Minute, 1, SwitchAtTime)
             End If
 

@@ -261,6 +261,7 @@ Partial Public Class Verbindungen
             If Strings.Right(rValue, 2) > sReg Then otReg.DeleteValue(rValue)
           End If
         Next
+        otReg.Close()
 
       End If
       bOK = True

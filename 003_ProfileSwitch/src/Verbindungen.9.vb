@@ -366,6 +366,7 @@ Partial Public Class Verbindungen
             Loop
         Catch ex As Exception
             MsgBox("Error by reading the backupfile! Cannot restore.", MsgBoxStyle.Critical Or MsgBoxStyle.OkOnly, "Error")
+            txtRead.Close()
             Exit Sub
         End Try
 
@@ -418,7 +419,9 @@ Partial Public Class Verbindungen
             BtSwitchTime.Time = New Time(0, 0)
         Else
             If (newTime - Now).TotalMinutes > 1 Then
-                BtSwitchTime.Time = New Time(BtSwitchTimeDate.DateTime.Hour - Now.Hour, BtSwitchTimeDate.DateTime.Minute - Now.Minute)
+                ' The clock difference in minutes, past midnight too: 23:50 to 0:20 is 0:30.
+                Dim Minutes As Integer = ((BtSwitchTimeDate.DateTime.Hour - Now.Hour) * 60 + BtSwitchTimeDate.DateTime.Minute - Now.Minute + 1440) Mod 1440
+                BtSwitchTime.Time = New Time(Minutes \ 60, Minutes Mod 60)
             End If
         End If
 
