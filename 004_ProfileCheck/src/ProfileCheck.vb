@@ -486,6 +486,7 @@ Module ProfileCheck
                             If Not un.pcent.Application = Nothing Then
                                 If (InStr(un.pcent.Arguments, "AppcheckNow") > 0) And (InStr(un.pcent.Application, "ProfileCheck") > 0) Then
                                     un.pcent.StartTime = DateAdd(DateInterval.Second, 30, Now)
+                                    Notify.SetUserNotification(PendingNotifications(c), un.pcent, un.pceun)
                                     found = True
                                     Exit For
                                 End If

@@ -81,6 +81,11 @@ Namespace OpenNETCF.WindowsCE.Notification
         Public Shared Function SetUserNotification(ByVal trigger As UserNotificationTrigger, ByVal notification As UserNotification) As Integer
             Dim handle As Integer = CInt(Val(Microsoft.WindowsMobile.PhoneRegistry.Read(Database, "LastHandle", 0))) + 1
             Microsoft.WindowsMobile.PhoneRegistry.Write(Database, "LastHandle", handle)
+            Return SetUserNotification(handle, trigger, notification)
+        End Function
+
+        ''' <summary>Stores the notification under the handle, replacing what it held.</summary>
+        Public Shared Function SetUserNotification(ByVal handle As Integer, ByVal trigger As UserNotificationTrigger, ByVal notification As UserNotification) As Integer
             Dim key As String = Database & "\" & handle
             Microsoft.WindowsMobile.PhoneRegistry.Write(key, "Type", trigger.Type.ToString())
             Microsoft.WindowsMobile.PhoneRegistry.Write(key, "Event", trigger.Event.ToString())
