@@ -162,6 +162,8 @@ Public Class ProfileVibTests
                 Assert.Equal(1, LogLines("starts: Sms"))
                 Assert.Equal({"1 On", "1 Off", "1 Off"}, StateLines("vibrator"))
                 Assert.Equal(2, CInt(Setting("VibCountSms")))
+                ' What the user had is kept, not what the watcher made of it.
+                Assert.Equal({"v3r", "7"}, {CStr(Setting("SoundScriptOld")), CStr(Setting("VibSoundSmsOld"))})
             Finally
                 If Not watch.HasExited Then watch.Kill()
             End Try

@@ -322,13 +322,14 @@ Module mdlWatch
 
 #Region "Sound Settings"
    ''' <summary>
-   ''' The old script is stored first, then one "v" plus up to two following digits is cut out and a
-   ''' leading "a" is added if none exists. Example: "av12" becomes "a". The rewrite fires this
-   ''' handler again, but that pass finds nothing to change and skips the save, so the loop stops.
+   ''' A script that is to be rewritten is stored as the old one first, then one "v" plus up to two
+   ''' following digits is cut out and a leading "a" is added if none exists. Example: "av12" becomes
+   ''' "a". The rewrite fires this handler again, but that pass finds nothing to change and stores and
+   ''' saves nothing, so the loop stops and the user's script stays stored.
    ''' </summary>
    Private Sub CheckSoundScriptChanged()
       Dim Soundscript As String = loadString(Registry.CurrentUser.ToString & "\ControlPanel\Sounds\RingTone0", "Script")
-      save(rPfad, "SoundScriptOld", Soundscript)
+      If InStr(Soundscript, "v") > 0 Or InStr(Soundscript, "a", CompareMethod.Binary) = 0 Then save(rPfad, "SoundScriptOld", Soundscript)
       WriteToLog("Sound script changed: " & Soundscript)
       Dim Posi As Integer
       Dim Posa As Integer
@@ -371,10 +372,11 @@ Module mdlWatch
    Private Sub CheckEmailScriptChanged()
       Dim key As String = Registry.CurrentUser.ToString & "\ControlPanel\Notifications\{A877D65A-239C-47a7-9304-0D347F580408}"
       Dim val As Integer = loadInt(key, "Options")
-      save(rPfad, "VibSoundEmailOld", val)
+      If (val And 2) <> 0 Then save(rPfad, "VibSoundEmailOld", val)
       WriteToLog("Email script changed: " & val)
-      ' This clears the 2 bit only when it is set, so subtracting is the same as masking. Example:
-      ' 7 becomes 5. The write fires this handler again with the bit already clear, so it stops.
+      ' The value is kept as the old one, and its 2 bit cleared, only when the bit is set, so
+      ' subtracting is the same as masking. Example: 7 becomes 5. The write fires this handler
+      ' again with the bit already clear, so it stops and the kept 7 stays.
       If (val And 2) <> 0 Then
          val = val - 2
          save(key, "Options", val)
@@ -384,7 +386,7 @@ Module mdlWatch
    Private Sub CheckSmsScriptChanged()
       Dim key As String = Registry.CurrentUser.ToString & "\ControlPanel\Notifications\{A877D65B-239C-47a7-9304-0D347F580408}"
       Dim val As Integer = loadInt(key, "Options")
-      save(rPfad, "VibSoundSmsOld", val)
+      If (val And 2) <> 0 Then save(rPfad, "VibSoundSmsOld", val)
       WriteToLog("Sms script changed: " & val)
       If (val And 2) <> 0 Then
          val = val - 2
@@ -395,7 +397,7 @@ Module mdlWatch
    Private Sub CheckReminderScriptChanged()
       Dim key As String = Registry.CurrentUser.ToString & "\ControlPanel\Notifications\{15F11F90-8A5F-454c-89FC-BA9B7AAB0CAD}"
       Dim val As Integer = loadInt(key, "Options")
-      save(rPfad, "VibSoundReminderOld", val)
+      If (val And 2) <> 0 Then save(rPfad, "VibSoundReminderOld", val)
       WriteToLog("Reminder script changed: " & val)
       If (val And 2) <> 0 Then
          val = val - 2
