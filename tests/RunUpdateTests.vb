@@ -12,6 +12,11 @@ Public Class RunUpdateTests
         Assert.Equal(2000, Setting("WaitOther"))
         Assert.Equal("005002021000", Setting("OsVersion65"))
         Assert.Equal(50, Setting("HeightLabel"))
+        ' A wait above 32767 ms is read as it is, and the other wait still gets its default.
+        Phone.Fresh()
+        SetValue(Settings, "WaitPhone", 40000)
+        Assert.Equal(0, Run("RunUpdate.exe"))
+        Assert.Equal(2000, Setting("WaitOther"))
     End Sub
 
     <Fact>

@@ -60,7 +60,7 @@ Public Class LocalSettings
         If IsNothing(x) Then
             Return 0
         Else
-            Return Convert.ToInt16(x)
+            Return Convert.ToInt32(x)
         End If
 
     End Function

@@ -171,6 +171,7 @@ Module RunUpdate
 
                     End If
                 Next
+                RegKey.Close()
                 LocalSettings.save(strPath, "RunUpdate", "7") 'do not forget to change vers# in frmsettings_load()
             End If
         Catch ex As Exception
@@ -208,6 +209,7 @@ Module RunUpdate
                         LocalSettings.save(strPath, RegValue, Val(LocalSettings.loadString(strPath, RegValue)))
                     End If
                 Next
+                RegKey.Close()
                 LocalSettings.save(strPath, "RunUpdate", "9") 'do not forget to change vers# in frmsettings_load()
             End If
         Catch ex As Exception
