@@ -625,8 +625,8 @@ L0:
         tPsCo = ""
         Vibration = ""
 
-        ' "VoiceCallMissed" and any unlisted value leave every name empty. Reminder keeps no
-        ' count.
+        ' "VoiceCallMissed" leaves every name empty and returns at once, as there is nothing to
+        ' save or watch. Reminder keeps no count.
         Select Case Script
             Case "Email"
                 tNotification = Registry.CurrentUser.ToString & "\ControlPanel\Notifications\{A877D65A-239C-47a7-9304-0D347F580408}"
@@ -678,6 +678,7 @@ L0:
                 tCheck = ""
                 tPsCo = ""
                 Vibration = ""
+                Exit Sub
         End Select
 
         ' With ForceActivateCount set, the Options value is left untouched.
@@ -699,6 +700,7 @@ L0:
             DisableLauncher(tPsCheck)
             Dim SmsScript As Microsoft.WindowsMobile.Status.RegistryState = New Microsoft.WindowsMobile.Status.RegistryState(tNotification, "Options", False)
             SmsScript.EnableApplicationLauncher(GetLauncherId(tPsCheck), VibPath, tCheck)
+            SmsScript.Dispose()
         End If
 
         If ForceActivateCount Or Not IsLauncherEnabled(tPsCo) Then
@@ -714,6 +716,7 @@ L0:
                 oStatus.ComparisonValue = ""
             End If
             oStatus.EnableApplicationLauncher(GetLauncherId(tPsCo), VibPath, Vibration)
+            oStatus.Dispose()
         End If
     End Sub
     Public Shared Sub ActivatePhoneWatch()
@@ -722,6 +725,7 @@ L0:
         ' active call count changes.
         Dim oStatus As Microsoft.WindowsMobile.Status.RegistryState = New Microsoft.WindowsMobile.Status.RegistryState(Microsoft.Win32.Registry.LocalMachine.ToString & "\System\State\Phone", "Active Call Count", False)
         oStatus.EnableApplicationLauncher(GetLauncherId("PsPhoneActiveCall"), VibPath, "Call")
+        oStatus.Dispose()
     End Sub
 
 End Class
