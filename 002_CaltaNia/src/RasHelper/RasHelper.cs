@@ -89,6 +89,10 @@ namespace RasHelper
             {
                 conns = new RASCONN[0];
             }
+            else if (nconn < conns.Length)
+            {
+                Array.Resize(ref conns, nconn);
+            }
 
             return conns;
         }
