@@ -211,11 +211,11 @@ Partial Public Class Verbindungen
     ''' </summary>
     Private Sub sip_EnabledChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles Sip.EnabledChanged
         Try
-            If Not Sip.Enabled Then Exit Sub
+            If Not Sip.Enabled And _sipOffset = 0 Then Exit Sub
             Dim Item = senseListCtrl.FocusedItem
             Dim ItemArea As Rectangle = Item.ClientRectangle
             ItemArea.Offset(0, senseListCtrl.Bounds.Top)
-            If TypeOf Item Is SensePanelTextboxItem Then
+            If Sip.Enabled AndAlso TypeOf Item Is SensePanelTextboxItem Then
                 'einzeiliges Textfeld ist aktuell fokussiert
                 If ItemArea.Bottom > Sip.VisibleDesktop.Height Then
                     'Das Eingabefeld würde hinter das Tastaturmenü geraten
