@@ -322,14 +322,14 @@ Module mdlWatch
 
 #Region "Sound Settings"
    ''' <summary>
-   ''' A script that is to be rewritten is stored as the old one first, then one "v" plus up to two
-   ''' following digits is cut out and a leading "a" is added if none exists. Example: "av12" becomes
-   ''' "a". The rewrite fires this handler again, but that pass finds nothing to change and stores and
-   ''' saves nothing, so the loop stops and the user's script stays stored.
+   ''' One "v" plus up to two following digits is cut out and a leading "a" is added if none exists.
+   ''' Example: "av12" becomes "a". A script so rewritten is stored as the old one before the rewrite
+   ''' is saved. The rewrite fires this handler again, but that pass finds nothing to change and
+   ''' stores and saves nothing, so the loop stops and the user's script stays stored.
    ''' </summary>
    Private Sub CheckSoundScriptChanged()
       Dim Soundscript As String = loadString(Registry.CurrentUser.ToString & "\ControlPanel\Sounds\RingTone0", "Script")
-      If InStr(Soundscript, "v") > 0 Or InStr(Soundscript, "a", CompareMethod.Binary) = 0 Then save(rPfad, "SoundScriptOld", Soundscript)
+      Dim OldScript As String = Soundscript
       WriteToLog("Sound script changed: " & Soundscript)
       Dim Posi As Integer
       Dim Posa As Integer
@@ -355,6 +355,7 @@ Module mdlWatch
       ' Posi is above 0 only if a "v" was cut or an "a" was added, so unchanged scripts are never
       ' written back.
       If Posi > 0 Then
+         save(rPfad, "SoundScriptOld", OldScript)
          save(Registry.CurrentUser.ToString & "\ControlPanel\Sounds\RingTone0", "Script", Soundscript)
       End If
    End Sub
@@ -372,12 +373,12 @@ Module mdlWatch
    Private Sub CheckEmailScriptChanged()
       Dim key As String = Registry.CurrentUser.ToString & "\ControlPanel\Notifications\{A877D65A-239C-47a7-9304-0D347F580408}"
       Dim val As Integer = loadInt(key, "Options")
-      If (val And 2) <> 0 Then save(rPfad, "VibSoundEmailOld", val)
       WriteToLog("Email script changed: " & val)
       ' The value is kept as the old one, and its 2 bit cleared, only when the bit is set, so
       ' subtracting is the same as masking. Example: 7 becomes 5. The write fires this handler
       ' again with the bit already clear, so it stops and the kept 7 stays.
       If (val And 2) <> 0 Then
+         save(rPfad, "VibSoundEmailOld", val)
          val = val - 2
          save(key, "Options", val)
       End If
@@ -386,9 +387,9 @@ Module mdlWatch
    Private Sub CheckSmsScriptChanged()
       Dim key As String = Registry.CurrentUser.ToString & "\ControlPanel\Notifications\{A877D65B-239C-47a7-9304-0D347F580408}"
       Dim val As Integer = loadInt(key, "Options")
-      If (val And 2) <> 0 Then save(rPfad, "VibSoundSmsOld", val)
       WriteToLog("Sms script changed: " & val)
       If (val And 2) <> 0 Then
+         save(rPfad, "VibSoundSmsOld", val)
          val = val - 2
          save(key, "Options", val)
       End If
@@ -397,9 +398,9 @@ Module mdlWatch
    Private Sub CheckReminderScriptChanged()
       Dim key As String = Registry.CurrentUser.ToString & "\ControlPanel\Notifications\{15F11F90-8A5F-454c-89FC-BA9B7AAB0CAD}"
       Dim val As Integer = loadInt(key, "Options")
-      If (val And 2) <> 0 Then save(rPfad, "VibSoundReminderOld", val)
       WriteToLog("Reminder script changed: " & val)
       If (val And 2) <> 0 Then
+         save(rPfad, "VibSoundReminderOld", val)
          val = val - 2
          save(key, "Options", val)
       End If
