@@ -204,7 +204,7 @@ Public Class Tools
         Dim tCategories As String
         Dim gCurrentAppointment As DateTime
         Dim eCategories As String
-        Dim iAppointmentOid As Integer
+        Dim iAppointmentProfile As Integer
         Dim CatArray() As String
         Dim PermArray() As String
         Dim Category, Perm As String
@@ -236,14 +236,14 @@ Public Class Tools
         ' 1 react to its start.
         If (gAppointment > DateAdd(DateInterval.Second, 30, Now)) And (gAppointment < sZeit) And (Microsoft.WindowsMobile.Status.SystemState.CalendarNextAppointmentBusyStatus = BusyStatus.Busy) Then
             CatArray = Split(tCategories, ",")
-            iAppointmentOid = -1
+            iAppointmentProfile = -1
             For ii = 0 To ProfileMax
                 If LocalSettings.loadInt(rPfad, "ProfUseAppointment" & Format(ii, "00")) = 1 Then
                     RegName = Trim(LocalSettings.loadString(rPfad, "ProfAppointment" & Format(ii, "00")))
                     ' An empty category list matches every appointment. Each matching profile
                     ' overwrites the one before it, so the highest index wins.
                     If RegName = "" Then
-                        iAppointmentOid = ii
+                        iAppointmentProfile = ii
                     Else
                         PermArray = Split(RegName, ",")
                         ' Categories are split on commas without trimming and compared
@@ -253,7 +253,7 @@ Public Class Tools
                             If Category > "" Then
                                 For Each Perm In PermArray
                                     If Category = Perm Then
-                                        iAppointmentOid = ii
+                                        iAppointmentProfile = ii
                                         Exit For
                                     End If
                                 Next
@@ -262,9 +262,9 @@ Public Class Tools
                     End If
                 End If
             Next ii
-            If iAppointmentOid >= 0 Then
+            If iAppointmentProfile >= 0 Then
                 sZeit = gAppointment
-                ProfRunAtTime = Format(iAppointmentOid, "00")
+                ProfRunAtTime = Format(iAppointmentProfile, "00")
             End If
         End If
 
@@ -272,19 +272,19 @@ Public Class Tools
         ' replace a choice made from the next appointment if it ends earlier.
         If (gCurrentAppointment > DateAdd(DateInterval.Second, 30, Now)) And (gCurrentAppointment < sZeit) And (Microsoft.WindowsMobile.Status.SystemState.CalendarHomeScreenAppointmentBusyStatus = BusyStatus.Busy) Then
             CatArray = Split(eCategories, ",")
-            iAppointmentOid = -1
+            iAppointmentProfile = -1
             For ii = 0 To ProfileMax
                 If LocalSettings.loadInt(rPfad, "ProfUseAppointment" & Format(ii, "00")) = 2 Then
                     RegName = Trim(LocalSettings.loadString(rPfad, "ProfAppointment" & Format(ii, "00")))
                     If RegName = "" Then
-                        iAppointmentOid = ii
+                        iAppointmentProfile = ii
                     Else
                         PermArray = Split(RegName, ",")
                         For Each Category In CatArray
                             If Category > "" Then
                                 For Each Perm In PermArray
                                     If Category = Perm Then
-                                        iAppointmentOid = ii
+                                        iAppointmentProfile = ii
                                         Exit For
                                     End If
                                 Next
@@ -293,9 +293,9 @@ Public Class Tools
                     End If
                 End If
             Next ii
-            If iAppointmentOid >= 0 Then
+            If iAppointmentProfile >= 0 Then
                 sZeit = gCurrentAppointment
-                ProfRunAtTime = Format(iAppointmentOid, "00")
+                ProfRunAtTime = Format(iAppointmentProfile, "00")
             End If
         End If
         ' Old launchers are removed before new ones are added, so each watch exists only once.
