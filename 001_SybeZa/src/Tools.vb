@@ -218,7 +218,7 @@ Public Class Tools
         Dim aNextLauncher As Microsoft.WindowsMobile.Status.RegistryState
         Dim aCurrentLauncher As Microsoft.WindowsMobile.Status.RegistryState
         Dim ii As Integer = 0
-        Dim i As Integer = 0
+        Dim RetryCount As Integer = 0
 
         On Error GoTo L0
 
@@ -316,12 +316,12 @@ Public Class Tools
         aCurrentLauncher.Dispose()
         Exit Sub
 
-' i serves only as the retry counter here. Resume repeats the failing statement up to three times
+' Resume repeats the failing statement up to three times
 ' in all, 500 ms apart. If every try fails, the sub ends without re-registering the appointment
 ' launchers.
 L0:
-        If i < 2 Then
-            i += 1
+        If RetryCount < 2 Then
+            RetryCount += 1
             Threading.Thread.Sleep(500)
             Resume
         End If
