@@ -524,7 +524,7 @@ L0:
     Public Shared Function IsLauncherEnabled(ByVal AppId As String, Optional ByVal IsRegistry As Boolean = True) As Boolean
         Dim Launchers As String()
         Dim Launcher As String
-        Dim DisableRet As Boolean = False
+        Dim EnabledRet As Boolean = False
 
         Dim SubKey As RegistryKey = Registry.LocalMachine.OpenSubKey("System\Notifications", True)
         Launchers = SubKey.GetSubKeyNames()
@@ -532,16 +532,16 @@ L0:
             If Launcher.StartsWith(AppId, StringComparison.OrdinalIgnoreCase) Then
                 If IsRegistry Then
                     If Microsoft.WindowsMobile.Status.RegistryState.IsApplicationLauncherEnabled(Launcher) Then
-                        DisableRet = True
+                        EnabledRet = True
                     End If
                 Else
                     If Microsoft.WindowsMobile.Status.SystemState.IsApplicationLauncherEnabled(Launcher) Then
-                        DisableRet = True
+                        EnabledRet = True
                     End If
                 End If
             End If
         Next
-        Return DisableRet
+        Return EnabledRet
     End Function
     Public Shared Function GetLauncherId(ByVal AppId As String) As String
         ' Appending the time to the millisecond gives each registration its own id while keeping
