@@ -698,9 +698,9 @@ L0:
 
         If ForceActivateScript Or Not IsLauncherEnabled(tPsCheck) Then
             DisableLauncher(tPsCheck)
-            Dim SmsScript As Microsoft.WindowsMobile.Status.RegistryState = New Microsoft.WindowsMobile.Status.RegistryState(tNotification, "Options", False)
-            SmsScript.EnableApplicationLauncher(GetLauncherId(tPsCheck), VibPath, tCheck)
-            SmsScript.Dispose()
+            Dim NotificationScript As Microsoft.WindowsMobile.Status.RegistryState = New Microsoft.WindowsMobile.Status.RegistryState(tNotification, "Options", False)
+            NotificationScript.EnableApplicationLauncher(GetLauncherId(tPsCheck), VibPath, tCheck)
+            NotificationScript.Dispose()
         End If
 
         If ForceActivateCount Or Not IsLauncherEnabled(tPsCo) Then
