@@ -607,9 +607,9 @@ L0:
         If InStr(tSou, "Vibrate", CompareMethod.Text) Then LocalSettings.save(Registry.CurrentUser.ToString & "\ControlPanel\Sounds\RingTone0", "Sound", "*none*")
         If ForceActivate Or Not IsLauncherEnabled("PsCheckSoundSettings") Then
             DisableLauncher("PsCheckSoundSettings")
-            Dim RingerScript As Microsoft.WindowsMobile.Status.RegistryState = New Microsoft.WindowsMobile.Status.RegistryState(Registry.CurrentUser.ToString & "\ControlPanel\Sounds\RingTone0", "Sound", False)
-            RingerScript.EnableApplicationLauncher(GetLauncherId("PsCheckSoundSettings"), VibPath, "CheckSoundSettings")
-            RingerScript.Dispose()
+            Dim RingerSound As Microsoft.WindowsMobile.Status.RegistryState = New Microsoft.WindowsMobile.Status.RegistryState(Registry.CurrentUser.ToString & "\ControlPanel\Sounds\RingTone0", "Sound", False)
+            RingerSound.EnableApplicationLauncher(GetLauncherId("PsCheckSoundSettings"), VibPath, "CheckSoundSettings")
+            RingerSound.Dispose()
         End If
     End Sub
     Public Shared Sub WatchOtherScript(ByVal Script As String, Optional ByVal ForceSave As Boolean = False, Optional ByVal ForceActivateCount As Boolean = False, Optional ByVal ForceActivateScript As Boolean = False)
