@@ -327,7 +327,7 @@ L0:
         End If
         WriteToLog("Appointment error: " & Err.Description())
     End Sub
-    Public Shared Function CheckCategories(ByVal t As String) As Boolean
+    Public Shared Function CheckCategories(ByVal ProfileNr As String) As Boolean
         Dim dRegOidKey As RegistryKey
         Dim bOid() As Byte
         Dim iAppointmentOid As String
@@ -342,20 +342,20 @@ L0:
         Dim PermArray() As String
         Dim Category, Perm, CatName, sCat As String
         Dim Found As Boolean
-        Dim Selected As Integer = LocalSettings.loadInt(rPfad, "ProfUseCalAutorun" & t)
+        Dim Selected As Integer = LocalSettings.loadInt(rPfad, "ProfUseCalAutorun" & ProfileNr)
 
         ' 0 means this profile has no calendar condition. 1 blocks the switch when a matching
         ' all-day event is found, and any other value allows it only when one is found.
         If Selected = 0 Then Return True
 
         On Error GoTo L0
-        sCat = LocalSettings.loadString(rPfad, "ProfCalNotAutorun" & t)
+        sCat = LocalSettings.loadString(rPfad, "ProfCalNotAutorun" & ProfileNr)
         CatArray = Split(sCat, ",")
         dRegOidKey = Registry.CurrentUser.OpenSubKey("System\State\Appointments\List")
         bOid = dRegOidKey.GetValue("OIDs")
         oApp = New OutlookSession
         olApp = New Appointment
-        CatName = LocalSettings.loadString(rPfad, "ProfCalNotAutorun" & t)
+        CatName = LocalSettings.loadString(rPfad, "ProfCalNotAutorun" & ProfileNr)
         com = ""
         olAppCollection = oApp.Appointments.Items
         Found = False
