@@ -337,7 +337,7 @@ L0:
         Dim oApp As OutlookSession
         Dim olAppCollection As AppointmentCollection
         Dim olApp As Appointment
-        Dim com As String
+        Dim HexByte As String
         Dim CatArray() As String
         Dim PermArray() As String
         Dim Category, Perm, CatName, sCat As String
@@ -356,7 +356,7 @@ L0:
         oApp = New OutlookSession
         olApp = New Appointment
         CatName = LocalSettings.loadString(rPfad, "ProfCalNotAutorun" & ProfileNr)
-        com = ""
+        HexByte = ""
         olAppCollection = oApp.Appointments.Items
         Found = False
         If bOid.Length > 2 Then
@@ -366,12 +366,12 @@ L0:
             For ii = 0 To bOid.Length - 1 Step 4
                 iAppointmentOid = ""
                 For i = 3 To 0 Step -1
-                    com = Hex(bOid(ii + i).ToString)
+                    HexByte = Hex(bOid(ii + i).ToString)
                     ' Hex gives a single digit for values under 16, so the zero pad keeps every
                     ' byte two digits wide. Without it, bytes 01 and 05 would join as "15" instead
                     ' of "0105".
-                    If Len(com) < 2 Then com = "0" & com
-                    iAppointmentOid = iAppointmentOid & com
+                    If Len(HexByte) < 2 Then HexByte = "0" & HexByte
+                    iAppointmentOid = iAppointmentOid & HexByte
                 Next i
                 Dim olAppFilteredCollection As AppointmentCollection = olAppCollection.Restrict("[Oid]=" & CStr(CLng("&H" & iAppointmentOid)))
                 For Each olApp In olAppFilteredCollection
