@@ -366,7 +366,7 @@ L0:
             For ii = 0 To bOid.Length - 1 Step 4
                 iAppointmentOid = ""
                 For i = 3 To 0 Step -1
-                    HexByte = Hex(bOid(ii + i).ToString)
+                    HexByte = Hex(bOid(ii + i))
                     ' Hex gives a single digit for values under 16, so the zero pad keeps every
                     ' byte two digits wide. Without it, bytes 01 and 05 would join as "15" instead
                     ' of "0105".
