@@ -166,13 +166,11 @@ Public Class Tools
     ''' </summary>
     Public Shared Function GetDate(ByVal gDate) As String
         Dim tDate As DateTime
-        Dim erg As String
 
         If gDate = Nothing Then Return ""
         If Not IsDate(gDate) Then Return ""
         tDate = CType(gDate, Date)
-        erg = DateAdd(DateInterval.Second, -1 * tDate.Second, tDate)
-        Return erg
+        Return DateAdd(DateInterval.Second, -1 * tDate.Second, tDate)
     End Function
 
     Public Shared Sub WriteToLog(ByVal mMessage As String)
