@@ -5,7 +5,7 @@ Module RunUpdate
         ' shared Registry.GetValue and SetValue calls accept.
         Dim strPath As String = Microsoft.Win32.Registry.LocalMachine.ToString() & "\Software\DALVEREX GmbH\SwitchProfile"
         ' This path is relative to LocalMachine and is only used with OpenSubKey.
-        Dim strPath2 As String = "\Comm\ConnMgr\Providers\{7C4B7A38-5FF7-4bc1-80F6-5DA7870BB1AA}\Connections\"
+        Dim strConnPath As String = "\Comm\ConnMgr\Providers\{7C4B7A38-5FF7-4bc1-80F6-5DA7870BB1AA}\Connections\"
         ' from version 1.9.0 on all settings will be in subfolder 0
 
         ' update version
@@ -45,7 +45,7 @@ Module RunUpdate
                 For ikey = 0 To 9
                     ' If the connections key cannot be opened, the step throws and version 2 is
                     ' not recorded.
-                    For Each strSubkeyname As String In CType(Microsoft.Win32.Registry.LocalMachine.OpenSubKey(strPath2.Substring(1), False), Microsoft.Win32.RegistryKey).GetSubKeyNames()
+                    For Each strSubkeyname As String In CType(Microsoft.Win32.Registry.LocalMachine.OpenSubKey(strConnPath.Substring(1), False), Microsoft.Win32.RegistryKey).GetSubKeyNames()
 
                         LocalSettings.save(strPath, "ProfData" & Format(ikey, "0") & strSubkeyname, LocalSettings.loadString(strPath, "ProfData" & Format(ikey, "0")))
 
