@@ -45,7 +45,7 @@ Module RunUpdate
                 For ikey = 0 To 9
                     ' If the connections key cannot be opened, the step throws and version 2 is
                     ' not recorded.
-                    For Each strSubkeyname As String In CType(Microsoft.Win32.Registry.LocalMachine.OpenSubKey(strConnPath.Substring(1), False), Microsoft.Win32.RegistryKey).GetSubKeyNames()
+                    For Each strSubkeyname As String In Microsoft.Win32.Registry.LocalMachine.OpenSubKey(strConnPath.Substring(1), False).GetSubKeyNames()
 
                         LocalSettings.save(strPath, "ProfData" & Format(ikey, "0") & strSubkeyname, LocalSettings.loadString(strPath, "ProfData" & Format(ikey, "0")))
 
