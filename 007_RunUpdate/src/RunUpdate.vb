@@ -39,15 +39,15 @@ Module RunUpdate
         ' prepare update to version 1.9 with sub keys for settings
         Try
             If RunVersion < 2 Then
-                Dim ikey As Integer
-                ' Format(ikey, "0") gives one digit. For a connection subkey "X", ProfData3 is
+                Dim iProfile As Integer
+                ' Format(iProfile, "0") gives one digit. For a connection subkey "X", ProfData3 is
                 ' copied to ProfData3X.
-                For ikey = 0 To 9
+                For iProfile = 0 To 9
                     ' If the connections key cannot be opened, the step throws and version 2 is
                     ' not recorded.
                     For Each strSubkeyname As String In Microsoft.Win32.Registry.LocalMachine.OpenSubKey(strConnPath.Substring(1), False).GetSubKeyNames()
 
-                        LocalSettings.save(strPath, "ProfData" & Format(ikey, "0") & strSubkeyname, LocalSettings.loadString(strPath, "ProfData" & Format(ikey, "0")))
+                        LocalSettings.save(strPath, "ProfData" & Format(iProfile, "0") & strSubkeyname, LocalSettings.loadString(strPath, "ProfData" & Format(iProfile, "0")))
 
                     Next strSubkeyname
                 Next
