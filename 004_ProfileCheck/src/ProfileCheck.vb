@@ -281,18 +281,16 @@ Module ProfileCheck
 
                                         Select Case LocalSettings.loadInt(Tools.rPfad, "PowerOnCradle")
                                             Case 1
-                                                ' &H100000 is POWER_STATE_IDLE and &H10000 is
-                                                ' POWER_STATE_ON, forced with POWER_FORCE.
-                                                SetSystemPowerState(Nothing, &H100000, POWER_FORCE)
+                                                SetSystemPowerState(Nothing, PowerState.POWER_STATE_IDLE, POWER_FORCE)
                                             Case 2
-                                                SetSystemPowerState(Nothing, &H10000, POWER_FORCE)
+                                                SetSystemPowerState(Nothing, PowerState.POWER_STATE_ON, POWER_FORCE)
                                         End Select
                                     Else
                                         Select Case LocalSettings.loadInt(Tools.rPfad, "PowerOn")
                                             Case 1
-                                                SetSystemPowerState(Nothing, &H100000, POWER_FORCE)
+                                                SetSystemPowerState(Nothing, PowerState.POWER_STATE_IDLE, POWER_FORCE)
                                             Case 2
-                                                SetSystemPowerState(Nothing, &H10000, POWER_FORCE)
+                                                SetSystemPowerState(Nothing, PowerState.POWER_STATE_ON, POWER_FORCE)
                                         End Select
                                     End If
 
@@ -530,23 +528,22 @@ Module ProfileCheck
             End If
             Tools.WriteToLog("ProfileCheck closed: " & Now.ToString)
 
-            ' The device is put back to sleep only after a notification run. &H200000 is
-            ' POWER_STATE_SUSPEND.
+            ' The device is put back to sleep only after a notification run.
             If Not (IsManually) And s > "" Then
                 If SystemState.PowerBatteryState = BatteryState.Charging Or SystemState.CradlePresent Or SystemState.CarKitPresent Then
 
                     Select Case LocalSettings.loadInt(Tools.rPfad, "PowerOffCradle")
                         Case 1
-                            SetSystemPowerState(Nothing, &H100000, POWER_FORCE)
+                            SetSystemPowerState(Nothing, PowerState.POWER_STATE_IDLE, POWER_FORCE)
                         Case 2
-                            SetSystemPowerState(Nothing, &H200000, POWER_FORCE)
+                            SetSystemPowerState(Nothing, PowerState.POWER_STATE_SUSPEND, POWER_FORCE)
                     End Select
                 Else
                     Select Case LocalSettings.loadInt(Tools.rPfad, "PowerOff")
                         Case 1
-                            SetSystemPowerState(Nothing, &H100000, POWER_FORCE)
+                            SetSystemPowerState(Nothing, PowerState.POWER_STATE_IDLE, POWER_FORCE)
                         Case 2
-                            SetSystemPowerState(Nothing, &H200000, POWER_FORCE)
+                            SetSystemPowerState(Nothing, PowerState.POWER_STATE_SUSPEND, POWER_FORCE)
                     End Select
                 End If
 
@@ -878,11 +875,11 @@ Module ProfileCheck
         m = LocalSettings.loadInt(Tools.rPfad, "ProfPowerState" & t)
         Select Case m
             Case 1
-                SetSystemPowerState(Nothing, &H800000, POWER_FORCE)
+                SetSystemPowerState(Nothing, PowerState.POWER_STATE_RESET, POWER_FORCE)
             Case 2
-                SetSystemPowerState(Nothing, &H100000, POWER_FORCE)
+                SetSystemPowerState(Nothing, PowerState.POWER_STATE_IDLE, POWER_FORCE)
             Case 3
-                SetSystemPowerState(Nothing, &H200000, POWER_FORCE)
+                SetSystemPowerState(Nothing, PowerState.POWER_STATE_SUSPEND, POWER_FORCE)
         End Select
 
     End Sub
@@ -1027,12 +1024,12 @@ Module ProfileCheck
             If Not (WiFi = -1) Then
                 strDriverKey = FindDriverKey()
                 If WiFi = 0 Then
-                    ' Flag 1 is POWER_NAME, so the device is named by its key string. D4 powers
+                    ' POWER_NAME names the device by its key string. D4 powers
                     ' the WiFi adapter down and D0 powers it up.
-                    If Not strDriverKey = String.Empty Then SetDevicePower(strDriverKey, 1, DevicePowerState.D4) 'off
+                    If Not strDriverKey = String.Empty Then SetDevicePower(strDriverKey, POWER_NAME, DevicePowerState.D4) 'off
 
                 Else
-                    If Not strDriverKey = String.Empty Then SetDevicePower(strDriverKey, 1, DevicePowerState.D0) ' On
+                    If Not strDriverKey = String.Empty Then SetDevicePower(strDriverKey, POWER_NAME, DevicePowerState.D0) ' On
                 End If
             End If
         Catch ex As Exception
