@@ -572,7 +572,7 @@ Module ProfileCheck
         Dim volNames As String
         Dim volNames2 As String
         Dim HWND_BROADCAST As Integer
-        Dim wParam As Integer = &H1A
+        Dim WM_SETTINGCHANGE As Integer = &H1A
         Dim lParam As Integer = &H1
         Volumes(0) = &H0
         Volumes(1) = &H33333333
@@ -649,7 +649,7 @@ Module ProfileCheck
             ' windows (&HFFFF).
             LocalSettings.save(Registry.CurrentUser.ToString & "\ControlPanel\SoundCategories\Ring", "InitVol", ToInt32(volNames2))
             Try
-                PostMessage(HWND_BROADCAST, wParam, 0, lParam)
+                PostMessage(HWND_BROADCAST, WM_SETTINGCHANGE, 0, lParam)
             Catch ex As Exception
             End Try
             If SybeZa.RingerNotification.GetCurrentSoundType(s) Then
