@@ -569,8 +569,8 @@ Module ProfileCheck
     ''' </summary>
     Private Sub SwitchProfile(ByVal t As String)
 
-        Dim volNames As String
-        Dim volNames2 As String
+        Dim systemVolume As String
+        Dim ringerVolume As String
         Dim HWND_BROADCAST As Integer
         Dim WM_SETTINGCHANGE As Integer = &H1A
         Dim lParam As Integer = &H1
@@ -592,8 +592,8 @@ Module ProfileCheck
         Dim s As RingerNotification.SoundType
 
 
-        volNames = LocalSettings.loadString(Tools.rPfad, "ProfVolSystem" & t)
-        volNames2 = LocalSettings.loadString(Tools.rPfad, "ProfVolRinger" & t)
+        systemVolume = LocalSettings.loadString(Tools.rPfad, "ProfVolSystem" & t)
+        ringerVolume = LocalSettings.loadString(Tools.rPfad, "ProfVolRinger" & t)
         HWND_BROADCAST = &HFFFF
         Tools.WriteToLog("Switch to profile: " & t & " " & Now.ToString)
         SwitchAll(CType(Val(LocalSettings.loadString(Tools.rPfad, "ProfBt" & t)), Integer), _
@@ -631,23 +631,23 @@ Module ProfileCheck
 
         ' The stored value indexes Volumes, so it must be 0 to 5. "-1" or empty leaves the volume
         ' unchanged.
-        If Not volNames = String.Empty And Not volNames = "-1" Then
-            SystemSound.SetVolume(Volumes(ToInt32(volNames)))
+        If Not systemVolume = String.Empty And Not systemVolume = "-1" Then
+            SystemSound.SetVolume(Volumes(ToInt32(systemVolume)))
         End If
 
-        If Not volNames2 = String.Empty And Not volNames2 = "-1" Then
+        If Not ringerVolume = String.Empty And Not ringerVolume = "-1" Then
             If LocalSettings.loadInt(Tools.rPfad, "VibUseCall") > 0 Then
                 ' The sound-settings watcher is disabled before writing, and re-enabled afterwards
                 ' with WatchSoundTone.
                 Tools.DisableLauncher("PsCheckSoundSettings", True)
             End If
             Try
-                waveOutSetVolume(IntPtr.Zero, Volumes(ToInt32(volNames)))
+                waveOutSetVolume(IntPtr.Zero, Volumes(ToInt32(systemVolume)))
             Catch ex As Exception
             End Try
             ' After the new ring volume is written, a WM_SETTINGCHANGE (&H1A) is broadcast to all
             ' windows (&HFFFF).
-            LocalSettings.save(Registry.CurrentUser.ToString & "\ControlPanel\SoundCategories\Ring", "InitVol", ToInt32(volNames2))
+            LocalSettings.save(Registry.CurrentUser.ToString & "\ControlPanel\SoundCategories\Ring", "InitVol", ToInt32(ringerVolume))
             Try
                 PostMessage(HWND_BROADCAST, WM_SETTINGCHANGE, 0, lParam)
             Catch ex As Exception
