@@ -1078,11 +1078,11 @@ Module ProfileCheck
     ''' </summary>
     Private Function FindDriverKey() As String
         Dim ResultKey As String = String.Empty
-        Dim BtDeviceKey As String = "{98C5250D-C29A-4985-AE5F-AFE5367E5006}"
-        Dim Key1 As String
-        For Each Key1 In Registry.LocalMachine.OpenSubKey("System\CurrentControlSet\Control\Power\State", False).GetValueNames
-            If Key1.Contains(BtDeviceKey) Then
-                ResultKey = Key1
+        Dim WiFiDeviceKey As String = "{98C5250D-C29A-4985-AE5F-AFE5367E5006}"
+        Dim ValueName As String
+        For Each ValueName In Registry.LocalMachine.OpenSubKey("System\CurrentControlSet\Control\Power\State", False).GetValueNames
+            If ValueName.Contains(WiFiDeviceKey) Then
+                ResultKey = ValueName
                 Exit For
             End If
         Next
