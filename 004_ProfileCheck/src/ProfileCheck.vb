@@ -125,7 +125,7 @@ Module ProfileCheck
                 Dim p1 As Integer = 0
                 If Not SystemState.CradlePresent Then
                     If LocalSettings.loadString(Tools.rPfad, "ProfCradleOff") > "0" Then _
-                        p1 = CInt(Val(LocalSettings.loadInt(Tools.rPfad, "ProfCradleOff")))
+                        p1 = LocalSettings.loadInt(Tools.rPfad, "ProfCradleOff")
                 Else
                     If LocalSettings.loadString(Tools.rPfad, "ProfCradleOn") > "0" Then _
                         p1 = CType(Val(LocalSettings.loadString(Tools.rPfad, "ProfCradleOn")), Integer)
@@ -150,7 +150,7 @@ Module ProfileCheck
                 Dim p1 As Integer = 0
                 If Not SystemState.HeadsetPresent Then
                     If LocalSettings.loadString(Tools.rPfad, "ProfHeadsetOff") > "0" Then _
-                        p1 = CInt(Val(LocalSettings.loadInt(Tools.rPfad, "ProfHeadsetOff")))
+                        p1 = LocalSettings.loadInt(Tools.rPfad, "ProfHeadsetOff")
                 Else
                     If LocalSettings.loadString(Tools.rPfad, "ProfHeadsetOn") > "0" Then _
                         p1 = CType(Val(LocalSettings.loadString(Tools.rPfad, "ProfHeadsetOn")), Integer)
@@ -172,7 +172,7 @@ Module ProfileCheck
                 If Not SystemState.PhoneHomeService Then
                     Tools.WriteToLog("Start of roaming: " & Now.ToString)
                     ' One-based setting. 0 gives -1, so no profile is switched.
-                    Dim p1 As Integer = CType(Val(LocalSettings.loadInt(Tools.rPfad, "ProfRoamingNow")) - 1, Integer)
+                    Dim p1 As Integer = LocalSettings.loadInt(Tools.rPfad, "ProfRoamingNow") - 1
                     If p1 >= 0 Then SwitchProfile(Format(p1, "00"))
                     If LocalSettings.loadInt(Tools.rPfad, "LockRoaming") > 0 Then
                         Tools.CloseAllData()
@@ -186,7 +186,7 @@ Module ProfileCheck
                 Else
                     Tools.DisableWatchRoaming()
                     Tools.WriteToLog("End of roaming: " & Now.ToString)
-                    Dim p1 As Integer = CType(Val(LocalSettings.loadInt(Tools.rPfad, "ProfRoamingBack")) - 1, Integer)
+                    Dim p1 As Integer = LocalSettings.loadInt(Tools.rPfad, "ProfRoamingBack") - 1
                     If p1 >= 0 Then SwitchProfile(Format(p1, "00"))
                     Dim t2 As New SystemState(SystemProperty.PhoneRoaming, False)
                     t2.EnableApplicationLauncher(Tools.GetLauncherId("PsRoamingStatus"), AppStart, "RoamingStatus")
@@ -745,7 +745,7 @@ Module ProfileCheck
         PastBtValue = 0
         ActBtValue = 0
         RunBacklightTimer = False
-        n = CType(LocalSettings.loadInt(Tools.rPfad, "AutorunCanInDecrease"), Integer)
+        n = LocalSettings.loadInt(Tools.rPfad, "AutorunCanInDecrease")
         'First check backlight
         If LocalSettings.loadInt(Tools.rPfad, "ProfBacklightBattChange" & t) > 0 Then
             RunBacklightTimer = IsManually
