@@ -587,7 +587,6 @@ Module ProfileCheck
         Dim startProgs() As String
         Dim progName As String
         Dim n As Integer
-        Dim m As Integer
         Dim pc As Integer
         Dim s As RingerNotification.SoundType
 
@@ -872,8 +871,7 @@ Module ProfileCheck
             LocalSettings.save(Tools.rPfad, "CallFilter", pc - 1)
         End If
         ' Kept last: a reset (1) or suspend (3) here would cut off any step after it. 2 is idle.
-        m = LocalSettings.loadInt(Tools.rPfad, "ProfPowerState" & t)
-        Select Case m
+        Select Case LocalSettings.loadInt(Tools.rPfad, "ProfPowerState" & t)
             Case 1
                 SetSystemPowerState(Nothing, PowerState.POWER_STATE_RESET, POWER_FORCE)
             Case 2
