@@ -588,7 +588,7 @@ Module ProfileCheck
         Dim progName As String
         Dim n As Integer
         Dim pc As Integer
-        Dim s As RingerNotification.SoundType
+        Dim currentSound As RingerNotification.SoundType
 
 
         systemVolume = LocalSettings.loadString(Tools.rPfad, "ProfVolSystem" & t)
@@ -651,8 +651,8 @@ Module ProfileCheck
                 PostMessage(HWND_BROADCAST, WM_SETTINGCHANGE, 0, lParam)
             Catch ex As Exception
             End Try
-            If SybeZa.RingerNotification.GetCurrentSoundType(s) Then
-                Select Case s
+            If SybeZa.RingerNotification.GetCurrentSoundType(currentSound) Then
+                Select Case currentSound
                     Case RingerNotification.SoundType.Vibrate
                         RingerNotification.SetRingerOn()
                         RingerNotification.SetRingerVibrate()
