@@ -887,29 +887,29 @@ Module ProfileCheck
         Dim Key As String
         Dim TurnoffData As Boolean = False
         Dim AlwaysOn As Boolean = False
-        Dim r1 As Integer
+        Dim SwitchTo As Integer
 
         Try
             ' If the provider key is missing, the exception is swallowed and no connection is
             ' changed.
             For Each Key In Registry.LocalMachine.OpenSubKey(dPfad.Substring(1), False).GetSubKeyNames()
                 If LocalSettings.loadInt(Tools.rPfad, "NoSwitch " & Key) = 0 Then
-                    r1 = LocalSettings.loadInt(Tools.rPfad, "ProfData" & t & Key)
+                    SwitchTo = LocalSettings.loadInt(Tools.rPfad, "ProfData" & t & Key)
 
                     ' Per connection: 0 disables, 1 enables, 2 toggles the current Enabled value.
                     ' Enabling is skipped while roaming. Connections marked "NoSwitch" are left
                     ' untouched.
-                    If r1 = 2 Then
+                    If SwitchTo = 2 Then
                         If LocalSettings.loadInt(Registry.LocalMachine.ToString & dPfad & Key, "Enabled") <> 0 Then
-                            r1 = 0
+                            SwitchTo = 0
                         Else
-                            r1 = 1
+                            SwitchTo = 1
                         End If
                     End If
-                    If r1 = 1 And Not (PhoneIsRoaming) Then
+                    If SwitchTo = 1 And Not (PhoneIsRoaming) Then
                         LocalSettings.save(Registry.LocalMachine.ToString & dPfad & Key, "Enabled", 1)
                         AlwaysOn = True
-                    ElseIf r1 = 0 Then
+                    ElseIf SwitchTo = 0 Then
                         If LocalSettings.loadInt(Registry.LocalMachine.ToString & dPfad & Key, "Enabled") = 1 Then
                             TurnoffData = True
                         End If
