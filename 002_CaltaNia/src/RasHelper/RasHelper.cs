@@ -103,7 +103,7 @@ namespace RasHelper
 
             for (int i = 0; i < conns.Length; i++)
             {
-                uint hrHangup = RasHangUp(conns[i].hrasconn);
+                RasHangUp(conns[i].hrasconn);
             }
         }
         public static bool IsConnectionsOpen()
