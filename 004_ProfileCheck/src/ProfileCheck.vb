@@ -587,7 +587,7 @@ Module ProfileCheck
         Dim startProgs() As String
         Dim progName As String
         Dim n As Integer
-        Dim pc As Integer
+        Dim callFilter As Integer
         Dim currentSound As RingerNotification.SoundType
 
 
@@ -865,10 +865,10 @@ Module ProfileCheck
             End If
         End If
 
-        pc = LocalSettings.loadInt(Tools.rPfad, "ProfCallFilter" & t)
+        callFilter = LocalSettings.loadInt(Tools.rPfad, "ProfCallFilter" & t)
         ' Stored one-based, so 0 leaves "CallFilter" unchanged and 1 saves 0.
-        If pc > 0 Then
-            LocalSettings.save(Tools.rPfad, "CallFilter", pc - 1)
+        If callFilter > 0 Then
+            LocalSettings.save(Tools.rPfad, "CallFilter", callFilter - 1)
         End If
         ' Kept last: a reset (1) or suspend (3) here would cut off any step after it. 2 is idle.
         Select Case LocalSettings.loadInt(Tools.rPfad, "ProfPowerState" & t)
