@@ -586,7 +586,7 @@ Module ProfileCheck
         Dim closeProgs() As String
         Dim startProgs() As String
         Dim progName As String
-        Dim n As Integer
+        Dim CanInDecrease As Integer
         Dim callFilter As Integer
         Dim currentSound As RingerNotification.SoundType
 
@@ -744,7 +744,7 @@ Module ProfileCheck
         PastBtValue = 0
         ActBtValue = 0
         RunBacklightTimer = False
-        n = LocalSettings.loadInt(Tools.rPfad, "AutorunCanInDecrease")
+        CanInDecrease = LocalSettings.loadInt(Tools.rPfad, "AutorunCanInDecrease")
         'First check backlight
         If LocalSettings.loadInt(Tools.rPfad, "ProfBacklightBattChange" & t) > 0 Then
             RunBacklightTimer = IsManually
@@ -752,15 +752,15 @@ Module ProfileCheck
             ActBtValue = LocalSettings.loadInt(Tools.rPfad, "ProfBklBattTimeout" & t)
             ' A timeout of 0 means "never", so it becomes 100000 here and compares as the longest
             ' value. It is turned back into 0 before it is saved. Example: current 60 and profile
-            ' 30 with n = 1 is a decrease, so it is applied; with n = 2 it is skipped.
+            ' 30 with CanInDecrease = 1 is a decrease, so it is applied; with 2 it is skipped.
             If PastBtValue = 0 Then PastBtValue = 100000
             If ActBtValue = 0 Then ActBtValue = 100000
-            ' n comes from AutorunCanInDecrease. 1 allows only shorter timeouts, 2 only longer
+            ' CanInDecrease holds AutorunCanInDecrease: 1 allows only shorter timeouts, 2 only longer
             ' ones, 3 both. When both values are equal, only a manual switch (the IsManually
             ' default) writes anything.
-            If (PastBtValue > ActBtValue And (n = 1 Or n = 3)) Then
+            If (PastBtValue > ActBtValue And (CanInDecrease = 1 Or CanInDecrease = 3)) Then
                 RunBacklightTimer = True
-            ElseIf (ActBtValue > PastBtValue And (n = 2 Or n = 3)) Then
+            ElseIf (ActBtValue > PastBtValue And (CanInDecrease = 2 Or CanInDecrease = 3)) Then
                 RunBacklightTimer = True
             End If
             If RunBacklightTimer Then
@@ -780,9 +780,9 @@ Module ProfileCheck
             ActBtValue = LocalSettings.loadInt(Tools.rPfad, "ProfSuspendBattTimeout" & t)
             If PastBtValue = 0 Then PastBtValue = 100000
             If ActBtValue = 0 Then ActBtValue = 100000
-            If (PastBtValue > ActBtValue And (n = 1 Or n = 3)) Then
+            If (PastBtValue > ActBtValue And (CanInDecrease = 1 Or CanInDecrease = 3)) Then
                 RunBacklightTimer = True
-            ElseIf (ActBtValue > PastBtValue And (n = 2 Or n = 3)) Then
+            ElseIf (ActBtValue > PastBtValue And (CanInDecrease = 2 Or CanInDecrease = 3)) Then
                 RunBacklightTimer = True
             End If
             If RunBacklightTimer Then
@@ -838,9 +838,9 @@ Module ProfileCheck
             ActBtValue = LocalSettings.loadInt(Tools.rPfad, "ProfBklAcTimeout" & t)
             If PastBtValue = 0 Then PastBtValue = 100000
             If ActBtValue = 0 Then ActBtValue = 100000
-            If (PastBtValue > ActBtValue And (n = 1 Or n = 3)) Then
+            If (PastBtValue > ActBtValue And (CanInDecrease = 1 Or CanInDecrease = 3)) Then
                 RunBacklightTimer = True
-            ElseIf (ActBtValue > PastBtValue And (n = 2 Or n = 3)) Then
+            ElseIf (ActBtValue > PastBtValue And (CanInDecrease = 2 Or CanInDecrease = 3)) Then
                 RunBacklightTimer = True
             End If
             If RunBacklightTimer Then
@@ -852,9 +852,9 @@ Module ProfileCheck
             ActBtValue = LocalSettings.loadInt(Tools.rPfad, "ProfSuspendAcTimeout" & t)
             If PastBtValue = 0 Then PastBtValue = 100000
             If ActBtValue = 0 Then ActBtValue = 100000
-            If (PastBtValue > ActBtValue And (n = 1 Or n = 3)) Then
+            If (PastBtValue > ActBtValue And (CanInDecrease = 1 Or CanInDecrease = 3)) Then
                 RunBacklightTimer = True
-            ElseIf (ActBtValue > PastBtValue And (n = 2 Or n = 3)) Then
+            ElseIf (ActBtValue > PastBtValue And (CanInDecrease = 2 Or CanInDecrease = 3)) Then
                 RunBacklightTimer = True
             End If
             If RunBacklightTimer Then
