@@ -615,14 +615,14 @@ Module ProfileCheck
         CheckData(t)
 
         If IsDate(LocalSettings.loadString(Tools.rPfad, "ProfSwitchBackTime" & t)) Then
-            Dim tmpTime As DateTime = Now
-            tmpTime = DateAdd(DateInterval.Second, -tmpTime.Second, tmpTime)
+            Dim SwitchBackTime As DateTime = Now
+            SwitchBackTime = DateAdd(DateInterval.Second, -SwitchBackTime.Second, SwitchBackTime)
             ' ProfSwitchBackTime is used as a delay, not a time of day. Its hours and minutes are
             ' added to the current time with the seconds dropped. Example: now 14:37:20 with a
             ' setting of 02:30 gives 17:07:00.
-            tmpTime = DateAdd(DateInterval.Hour, DatePart(DateInterval.Hour, CType(LocalSettings.loadString(Tools.rPfad, "ProfSwitchBackTime" & t), Date)), tmpTime)
-            tmpTime = DateAdd(DateInterval.Minute, DatePart(DateInterval.Minute, CType(LocalSettings.loadString(Tools.rPfad, "ProfSwitchBackTime" & t), Date)), tmpTime)
-            LocalSettings.save(Tools.rPfad, "SwitchAtTimeBack", tmpTime)
+            SwitchBackTime = DateAdd(DateInterval.Hour, DatePart(DateInterval.Hour, CType(LocalSettings.loadString(Tools.rPfad, "ProfSwitchBackTime" & t), Date)), SwitchBackTime)
+            SwitchBackTime = DateAdd(DateInterval.Minute, DatePart(DateInterval.Minute, CType(LocalSettings.loadString(Tools.rPfad, "ProfSwitchBackTime" & t), Date)), SwitchBackTime)
+            LocalSettings.save(Tools.rPfad, "SwitchAtTimeBack", SwitchBackTime)
             LocalSettings.save(Tools.rPfad, "SwitchAtTimeBackProfile", LocalSettings.loadString(Tools.rPfad, "ProfSwitchBack" & t))
         End If
 
