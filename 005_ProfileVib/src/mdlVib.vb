@@ -53,7 +53,7 @@ Module mdlVib
 
     Public Sub Main(Args() As String)
         Dim issilent, iscall, iscallmissed As Integer
-        Dim MyWavPath As IntPtr
+        Dim MyWavHandle As IntPtr
 
         ppp.Priority = ThreadPriority.Highest
 
@@ -114,8 +114,8 @@ Module mdlVib
                     If LocalSettings.loadInt(Tools.rPfad, "VibSoundEmail") > 0 Then
                         If CheckSound() > 1 And CheckPhone() = True Then
                             WriteToLog("Play for email")
-                            SndOpen(LocalSettings.loadString(Registry.CurrentUser.ToString & "\ControlPanel\Notifications\{A877D65A-239C-47a7-9304-0D347F580408}", "Wave"), MyWavPath)
-                            SndPlayAsync(MyWavPath, 0)
+                            SndOpen(LocalSettings.loadString(Registry.CurrentUser.ToString & "\ControlPanel\Notifications\{A877D65A-239C-47a7-9304-0D347F580408}", "Wave"), MyWavHandle)
+                            SndPlayAsync(MyWavHandle, 0)
 
                         End If
 
@@ -145,8 +145,8 @@ Module mdlVib
                     If LocalSettings.loadInt(Tools.rPfad, "VibSoundSms") > 0 Then
                         If CheckSound() > 1 And CheckPhone() = True Then
                             WriteToLog("Play for sms")
-                            SndOpen(LocalSettings.loadString(Registry.CurrentUser.ToString & "\ControlPanel\Notifications\{A877D65B-239C-47a7-9304-0D347F580408}", "Wave"), MyWavPath)
-                            SndPlayAsync(MyWavPath, 0)
+                            SndOpen(LocalSettings.loadString(Registry.CurrentUser.ToString & "\ControlPanel\Notifications\{A877D65B-239C-47a7-9304-0D347F580408}", "Wave"), MyWavHandle)
+                            SndPlayAsync(MyWavHandle, 0)
 
 
                         End If
@@ -189,8 +189,8 @@ Module mdlVib
                         If CheckSound() > 1 And CheckPhone() = True And (iscallmissed = 2) Then
                             WriteToLog("Play for missed call")
 
-                            SndOpen(LocalSettings.loadString(Registry.CurrentUser.ToString & "\ControlPanel\Notifications\{A877D660-239C-47a7-9304-0D347F580408}", "Wave"), MyWavPath)
-                            SndPlayAsync(MyWavPath, 0)
+                            SndOpen(LocalSettings.loadString(Registry.CurrentUser.ToString & "\ControlPanel\Notifications\{A877D660-239C-47a7-9304-0D347F580408}", "Wave"), MyWavHandle)
+                            SndPlayAsync(MyWavHandle, 0)
 
                         End If
 
@@ -231,8 +231,8 @@ Module mdlVib
 
                         If CheckSound() > 1 And CheckPhone() = True Then
                             WriteToLog("Play for reminder")
-                            SndOpen(LocalSettings.loadString(Registry.CurrentUser.ToString & "\ControlPanel\Notifications\{15F11F90-8A5F-454c-89FC-BA9B7AAB0CAD}", "Wave"), MyWavPath)
-                            SndPlayAsync(MyWavPath, 0)
+                            SndOpen(LocalSettings.loadString(Registry.CurrentUser.ToString & "\ControlPanel\Notifications\{15F11F90-8A5F-454c-89FC-BA9B7AAB0CAD}", "Wave"), MyWavHandle)
+                            SndPlayAsync(MyWavHandle, 0)
 
                         End If
 
