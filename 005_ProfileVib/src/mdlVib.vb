@@ -49,13 +49,13 @@ Module mdlVib
     Const KEYEVENTF_KEYUP = &H2
     Const KEYEVENTF_KEYDOWN = &H0
 
-    Dim ppp As System.Threading.Thread = System.Threading.Thread.CurrentThread
+    Dim MainThread As System.Threading.Thread = System.Threading.Thread.CurrentThread
 
     Public Sub Main(Args() As String)
         Dim issilent, iscall, iscallmissed As Integer
         Dim MyWavHandle As IntPtr
 
-        ppp.Priority = ThreadPriority.Highest
+        MainThread.Priority = ThreadPriority.Highest
 
 
         ' *****************************************************************************
