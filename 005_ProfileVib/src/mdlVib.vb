@@ -52,7 +52,7 @@ Module mdlVib
     Dim MainThread As System.Threading.Thread = System.Threading.Thread.CurrentThread
 
     Public Sub Main(Args() As String)
-        Dim issilent, iscall, iscallmissed As Integer
+        Dim soundmode, iscall, iscallmissed As Integer
         Dim MyWavHandle As IntPtr
 
         MainThread.Priority = ThreadPriority.Highest
@@ -261,9 +261,9 @@ Module mdlVib
                 ' Start vibrate Call
                 ' *****************************************************************************
 
-                issilent = CheckSound()
+                soundmode = CheckSound()
 
-                If issilent > 0 Then
+                If soundmode > 0 Then
 
                     WriteToLog("Check phone")
                     ' A call that is already being talked is ignored. Only an incoming call or a
