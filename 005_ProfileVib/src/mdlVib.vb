@@ -433,16 +433,16 @@ Module mdlVib
         ' Logging happens only when WriteLog is above 0.
         If LocalSettings.loadInt(Tools.rPfad, "WriteLog") > 0 Then
             Dim i As Integer = 0
-            Dim Speech As Boolean = False
+            Dim Written As Boolean = False
             ' Up to six attempts, 100 ms apart, in case another instance has the log file open. If
             ' every attempt fails, the message is dropped without an error.
-            Do Until i > 5 Or Speech = True
+            Do Until i > 5 Or Written = True
                 Try
                     Dim swEx As New StreamWriter(MobilePath.GetApplicationDirectory.GetAppDir & "\ProfileVib.txt", True)
                     swEx.WriteLine((Now.ToString) & " - " & mMessage)
                     swEx.Close()
                     swEx.Dispose()
-                    Speech = True
+                    Written = True
                 Catch
                     i = i + 1
                     Thread.Sleep(100)
