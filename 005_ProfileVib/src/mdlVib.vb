@@ -224,9 +224,9 @@ Module mdlVib
                 ' *****************************************************************************
 
                 'Diese Abfrage liegt im VibFile, müssen wir nochmal machen, sonst wird gestartet.
-                Dim st As String = LocalSettings.loadString(Registry.CurrentUser.ToString & "\System\State\Shell\Reminders", "Active")
+                Dim ActiveReminder As String = LocalSettings.loadString(Registry.CurrentUser.ToString & "\System\State\Shell\Reminders", "Active")
 
-                If LocalSettings.loadString(Registry.CurrentUser.ToString & "\System\State\Shell\Reminders\" & st, "PIM Oid") > "" Then
+                If LocalSettings.loadString(Registry.CurrentUser.ToString & "\System\State\Shell\Reminders\" & ActiveReminder, "PIM Oid") > "" Then
                     If LocalSettings.loadInt(Tools.rPfad, "VibSoundReminder") > 0 Then
 
                         If CheckSound() > 1 And CheckPhone() = True Then

@@ -193,10 +193,10 @@ Module mdlWatch
 
    Private Sub MyReminderChanged()
       If IsBusy Then Exit Sub
-      Dim ReminderCount As String = loadString(Registry.CurrentUser.ToString & "\System\State\Shell\Reminders", "Active")
+      Dim ActiveReminder As String = loadString(Registry.CurrentUser.ToString & "\System\State\Shell\Reminders", "Active")
       ' "Active" names a subkey. If that reminder's "PIM Oid" is an empty string, nothing is
       ' launched.
-      If loadString(Registry.CurrentUser.ToString & "\System\State\Shell\Reminders\" & ReminderCount, "PIM Oid") <= "" Then
+      If loadString(Registry.CurrentUser.ToString & "\System\State\Shell\Reminders\" & ActiveReminder, "PIM Oid") <= "" Then
          Exit Sub
       End If
       If Not RingerNotification.GetCurrentSoundType(Ringer) Then Exit Sub
