@@ -134,7 +134,7 @@ Module mdlVib
                     End Try
                 End If
                 Tools.WatchOtherScript("Email", False, True, False)
-            Case ("Sms")
+            Case "Sms"
 
                 ' *****************************************************************************
                 ' Start vibrate Sms
