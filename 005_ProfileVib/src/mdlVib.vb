@@ -52,7 +52,7 @@ Module mdlVib
     Dim MainThread As System.Threading.Thread = System.Threading.Thread.CurrentThread
 
     Public Sub Main(Args() As String)
-        Dim soundmode, iscall, iscallmissed As Integer
+        Dim soundmode, callmode, callmissedmode As Integer
         Dim MyWavHandle As IntPtr
 
         MainThread.Priority = ThreadPriority.Highest
@@ -180,13 +180,13 @@ Module mdlVib
 
                     ' The categories of the last incoming caller decide between sound, vibration
                     ' and silence for the missed call.
-                    iscallmissed = CheckCallCategories(SystemState.PhoneLastIncomingCallerContact)
+                    callmissedmode = CheckCallCategories(SystemState.PhoneLastIncomingCallerContact)
 
                     If LocalSettings.loadInt(Tools.rPfad, "VibSoundCallMissed") > 0 Then
 
                         ' Sound plays only when the filter result is 2. Vibration also accepts a
                         ' result of 1.
-                        If CheckSound() > 1 And CheckPhone() = True And (iscallmissed = 2) Then
+                        If CheckSound() > 1 And CheckPhone() = True And (callmissedmode = 2) Then
                             WriteToLog("Play for missed call")
 
                             SndOpen(LocalSettings.loadString(Registry.CurrentUser.ToString & "\ControlPanel\Notifications\{A877D660-239C-47a7-9304-0D347F580408}", "Wave"), MyWavHandle)
@@ -197,7 +197,7 @@ Module mdlVib
 
                     End If
 
-                    If CheckSound() > 0 And iscallmissed > 0 Then
+                    If CheckSound() > 0 And callmissedmode > 0 Then
                         WriteToLog("Vibrate for missed call")
                         sVib = Split(LocalSettings.loadString(Tools.rPfad, "VibSetCallMissed"), ",")
                         Vibrate()
@@ -270,14 +270,14 @@ Module mdlVib
                     ' call on hold proceeds.
                     If (SystemState.PhoneIncomingCall = True Or SystemState.PhoneCallOnHold = True) And SystemState.PhoneCallTalking = False Then
 
-                        iscall = CheckCallCategories(SystemState.PhoneIncomingCallerContact)
-                        If iscall = 0 Then WriteToLog("Must be silent for call!")
-                        If iscall = 1 Then WriteToLog("Only vibrate for call!")
+                        callmode = CheckCallCategories(SystemState.PhoneIncomingCallerContact)
+                        If callmode = 0 Then WriteToLog("Must be silent for call!")
+                        If callmode = 1 Then WriteToLog("Only vibrate for call!")
 
                         ' For results 0 and 1 the ringer is muted. Result 2 lets it ring and
                         ' vibrates as well.
-                        If iscall < 2 Then MuteRinger()
-                        If iscall > 0 Then
+                        If callmode < 2 Then MuteRinger()
+                        If callmode > 0 Then
                             WriteToLog("Vibrate for call")
                             sVib = Split(LocalSettings.loadString(Tools.rPfad, "VibSetCall"), ",")
                             Vibrate()
