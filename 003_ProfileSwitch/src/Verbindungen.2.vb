@@ -251,19 +251,15 @@ Partial Public Class Verbindungen
                 AcProfil = ""
 
                 If LocalSettings.loadInt(rPfad, "ProfBacklightBattChange" + Format(ProfileNumber, "00")) > 0 Then
-                    val5 = LocalSettings.loadInt(rPfad, "ProfBklBattTimeout" + Format(ProfileNumber, "00"))
-                    BattProfil = CStr(val5)
-                    val5 = LocalSettings.loadInt(rPfad, "ProfSuspendBattTimeout" + Format(ProfileNumber, "00"))
-                    BattProfil = BattProfil + "|" + CStr(val5)
+                    BattProfil = CStr(LocalSettings.loadInt(rPfad, "ProfBklBattTimeout" + Format(ProfileNumber, "00")))
+                    BattProfil = BattProfil + "|" + CStr(LocalSettings.loadInt(rPfad, "ProfSuspendBattTimeout" + Format(ProfileNumber, "00")))
                     MaxProf += 1
                 Else
                     BattProfil = BattStandard
                 End If
                 If LocalSettings.loadInt(rPfad, "ProfBacklightAcChange" + Format(ProfileNumber, "00")) > 0 Then
-                    val5 = LocalSettings.loadInt(rPfad, "ProfBklAcTimeout" + Format(ProfileNumber, "00"))
-                    AcProfil = CStr(val5)
-                    val5 = LocalSettings.loadInt(rPfad, "ProfSuspendAcTimeout" + Format(ProfileNumber, "00"))
-                    AcProfil = AcProfil + "|" + CStr(val5)
+                    AcProfil = CStr(LocalSettings.loadInt(rPfad, "ProfBklAcTimeout" + Format(ProfileNumber, "00")))
+                    AcProfil = AcProfil + "|" + CStr(LocalSettings.loadInt(rPfad, "ProfSuspendAcTimeout" + Format(ProfileNumber, "00")))
                     MaxProf += 1
                 Else
                     AcProfil = AcStandard
@@ -436,11 +432,8 @@ Partial Public Class Verbindungen
 
         Me.Dispose()
         Try
-            Dim MeinProzess As Process
-
             ' Killing the current process makes the whole program exit once the window closes.
-            MeinProzess = Process.GetCurrentProcess()
-            MeinProzess.Kill()
+            Process.GetCurrentProcess().Kill()
         Catch ex As Exception
         End Try 'Programm beenden :-)
 
