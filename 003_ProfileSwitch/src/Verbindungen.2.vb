@@ -18,13 +18,13 @@ Partial Public Class Verbindungen
 #End Region
 
     Private Sub UpdateStatus()
-        Dim val2, val5, val6 As Integer
-        val2 = -1
+        Dim FoundProfile, LiveVolume, LiveRinger As Integer
+        FoundProfile = -1
 
-        Dim TempResult As String
-        Dim TempResult2 As String
-        Dim TempResult3 As String
-        Dim TempResult4 As String
+        Dim DividerText As String
+        Dim ProfileResult As String
+        Dim RingScript As String
+        Dim EnabledData As String
         Dim CompareResult As String
         Dim BattStandard, AcStandard, BattProfil, AcProfil As String
         Dim VolSystem, VolRinger As String
@@ -35,9 +35,9 @@ Partial Public Class Verbindungen
 
 
         CompareResult = ""
-        TempResult2 = ""
-        TempResult4 = ""
-        TempResult = ""
+        ProfileResult = ""
+        EnabledData = ""
+        DividerText = ""
 
         ' Set for the duration of the refresh; cleared at the end.
         isUpdate = True
@@ -59,12 +59,12 @@ Partial Public Class Verbindungen
             ' NoSwitch.
             BtStopAll.Enabled = BtSwitchAll.Text = Lang.nCloseAll
 
-            ' Both this string and the per-profile TempResult2 are built from the same
+            ' Both this string and the per-profile ProfileResult are built from the same
             ' GetSubKeyNames enumeration. The names therefore appear in the same order on both
             ' sides.
-            For Each Profil As String In Microsoft.Win32.Registry.LocalMachine.OpenSubKey(dPfad.Substring(1), False).GetSubKeyNames()
-                If LocalSettings.loadInt(rPfad, "NoSwitch " & Profil) = 0 AndAlso LocalSettings.loadInt(Registry.LocalMachine.ToString & dPfad & Profil, "Enabled") = 1 Then
-                    TempResult4 = TempResult4 + Profil
+            For Each System1 As String In Microsoft.Win32.Registry.LocalMachine.OpenSubKey(dPfad.Substring(1), False).GetSubKeyNames()
+                If LocalSettings.loadInt(rPfad, "NoSwitch " & System1) = 0 AndAlso LocalSettings.loadInt(Registry.LocalMachine.ToString & dPfad & System1, "Enabled") = 1 Then
+                    EnabledData = EnabledData + System1
                 End If
             Next
         Catch ex As Exception
@@ -135,31 +135,31 @@ Partial Public Class Verbindungen
         If RingerNotification.GetCurrentSoundType(useSound) = True Then
             Select Case useSound
                 Case RingerNotification.SoundType.Normal
-                    val6 = 1    'RingerNotification.SoundType.Normal
+                    LiveRinger = 1    'RingerNotification.SoundType.Normal
                 Case RingerNotification.SoundType.Vibrate
-                    val6 = 2    'RingerNotification.SoundType.Vibrate
+                    LiveRinger = 2    'RingerNotification.SoundType.Vibrate
                 Case RingerNotification.SoundType.Silent
-                    val6 = 3    'RingerNotification.SoundType.Silent
+                    LiveRinger = 3    'RingerNotification.SoundType.Silent
                 Case Else
-                    val6 = -1  'None
+                    LiveRinger = -1  'None
             End Select
         Else
-            val6 = -1       'None
+            LiveRinger = -1       'None
         End If
-        Kontrolllaut = val6
+        Kontrolllaut = LiveRinger
         ValControl = LocalSettings.loadInt(Registry.CurrentUser.ToString & "\ControlPanel\SoundCategories\Ring", "InitVol")
 
 
         StringSound = ValControl.ToString
         ActualVolume = ""
-        val5 = SystemSound.GetVolume()
+        LiveVolume = SystemSound.GetVolume()
         ' Values 0–5 are already a step. Anything else is looked up in Volumes(1..5), which needs
         ' at least six elements. With no match, ActualVolume stays "".
-        If val5 >= 0 And val5 <= 5 Then
-            ActualVolume = val5.ToString
+        If LiveVolume >= 0 And LiveVolume <= 5 Then
+            ActualVolume = LiveVolume.ToString
         Else
             For Vol As Integer = 1 To 5
-                If Volumes(Vol) = val5 Then
+                If Volumes(Vol) = LiveVolume Then
                     ActualVolume = Vol.ToString
                     Exit For
                 End If
@@ -167,38 +167,38 @@ Partial Public Class Verbindungen
         End If
 
 
-        val2 = -1
+        FoundProfile = -1
         Dim Max, MaxProf As Integer
         MaxProf = 0
         Max = 0
         Dim wert As Integer
-        ' Any exception ends the search early. val2 keeps the best match found so far.
+        ' Any exception ends the search early. FoundProfile keeps the best match found so far.
         Try
             For ProfileNumber As Integer = 0 To ProfileMax
-                TempResult2 = ""
+                ProfileResult = ""
 
                 For Each System1 As String In Microsoft.Win32.Registry.LocalMachine.OpenSubKey(dPfad.Substring(1), False).GetSubKeyNames()
                     If LocalSettings.loadInt(rPfad, "NoSwitch " & System1) = 0 Then
                         ' A value of 1 always includes the system and counts toward MaxProf. A
                         ' value of -1 includes it only while it is enabled, and does not count.
                         If LocalSettings.loadInt(rPfad, "ProfData" + Format(ProfileNumber, "00") + System1) = 1 Then
-                            TempResult2 = TempResult2 + System1
+                            ProfileResult = ProfileResult + System1
                             MaxProf += 1
                         ElseIf LocalSettings.loadInt(rPfad, "ProfData" + Format(ProfileNumber, "00") + System1) = -1 _
                         AndAlso LocalSettings.loadInt(Registry.LocalMachine.ToString & dPfad & System1, "Enabled") = 1 Then
-                            TempResult2 = TempResult2 + System1
+                            ProfileResult = ProfileResult + System1
                         End If
                     End If
                 Next
 
                 ' ProfRinger 0 means the profile ignores the ringer. Kontrolllaut then becomes 0
-                ' to equal the stored 0. Otherwise the live mode code from val6 (3, 2, 1 or -1)
+                ' to equal the stored 0. Otherwise the live mode code from LiveRinger (3, 2, 1 or -1)
                 ' must equal the stored value.
                 wert = LocalSettings.loadInt(rPfad, "ProfRinger" + Format(ProfileNumber, "00"))
                 If wert = 0 Then
                     Kontrolllaut = 0
                 Else
-                    Kontrolllaut = val6
+                    Kontrolllaut = LiveRinger
                     MaxProf += 1
                 End If
 
@@ -265,72 +265,72 @@ Partial Public Class Verbindungen
                     AcProfil = AcStandard
                 End If
 
-                TempResult3 = ""
+                RingScript = ""
 
                 Select Case LocalSettings.loadInt(rPfad, "ProfToneRinger" + Format(ProfileNumber, "00"))
                     Case 1
-                        TempResult3 = "av0pw3r"
+                        RingScript = "av0pw3r"
                     Case 2
-                        TempResult3 = "v3w3apw3r"
+                        RingScript = "v3w3apw3r"
                     Case 3
-                        TempResult3 = "apw3r"
+                        RingScript = "apw3r"
                     Case 4
-                        TempResult3 = "p"
+                        RingScript = "p"
                     Case 5
-                        TempResult3 = "c50apw3c150r"
+                        RingScript = "c50apw3c150r"
                     Case 6
-                        TempResult3 = LocalSettings.loadString(rPfad, "RingProfName1")
+                        RingScript = LocalSettings.loadString(rPfad, "RingProfName1")
                     Case 7
-                        TempResult3 = LocalSettings.loadString(rPfad, "RingProfName2")
+                        RingScript = LocalSettings.loadString(rPfad, "RingProfName2")
                 End Select
 
                 ' Drops the first "v" and up to two digits after it, then makes sure an "a" is
                 ' present. For example, "av0pw3r" has "v" at position 2 and one digit after it, so
                 ' posCount is 2 and the result is "apw3r".
-                If LocalSettings.loadInt(rPfad, "VibUseCall") > 0 And TempResult3 > "" Then
+                If LocalSettings.loadInt(rPfad, "VibUseCall") > 0 And RingScript > "" Then
                     'Vibration entfernen
                     Dim pos, posCount As Integer
-                    pos = InStr(TempResult3, "v")
+                    pos = InStr(RingScript, "v")
                     posCount = 1
                     If pos > 0 Then
-                        If IsNumeric(Mid(TempResult3, pos + 1, 1)) Then
+                        If IsNumeric(Mid(RingScript, pos + 1, 1)) Then
                             posCount = 2
-                            If IsNumeric(Mid(TempResult3, pos + 2, 1)) Then
+                            If IsNumeric(Mid(RingScript, pos + 2, 1)) Then
                                 posCount = 3
                             End If
                         End If
-                        TempResult3 = Strings.Left(TempResult3, pos - 1) + Mid(TempResult3, pos + posCount)
+                        RingScript = Strings.Left(RingScript, pos - 1) + Mid(RingScript, pos + posCount)
                     End If
 
                     ' Binary compare keeps this case-sensitive despite Option Compare Text.
-                    If InStr(TempResult3, "a", CompareMethod.Binary) = 0 Then TempResult3 = "a" + TempResult3
+                    If InStr(RingScript, "a", CompareMethod.Binary) = 0 Then RingScript = "a" + RingScript
 
                 End If
 
 
                 ' Each part of this live-side string sits opposite the matching part of
-                ' TempResult2. Settings the profile leaves undefined were replaced above by the
+                ' ProfileResult. Settings the profile leaves undefined were replaced above by the
                 ' live value, so they always match. MaxProf counts only the defined ones.
-                CompareResult = TempResult4 & ValRegBt.ToString & ValRegPhone.ToString & ValRegWiFi.ToString & LocalSettings.loadInt(rPfad, "ProfRinger" + Format(ProfileNumber, "00")).ToString & ActualVolume & StringSound & AcProfil & BattProfil
-                TempResult2 = TempResult2 & CInt(BtOnOff.Status).ToString & CInt(PhoneOnOff.Status).ToString & CInt(WiFiOnOff.Status).ToString & Kontrolllaut.ToString & VolSystem & VolRinger & AcStandard & BattStandard
+                CompareResult = EnabledData & ValRegBt.ToString & ValRegPhone.ToString & ValRegWiFi.ToString & LocalSettings.loadInt(rPfad, "ProfRinger" + Format(ProfileNumber, "00")).ToString & ActualVolume & StringSound & AcProfil & BattProfil
+                ProfileResult = ProfileResult & CInt(BtOnOff.Status).ToString & CInt(PhoneOnOff.Status).ToString & CInt(WiFiOnOff.Status).ToString & Kontrolllaut.ToString & VolSystem & VolRinger & AcStandard & BattStandard
 
-                If TempResult3 > "" Then
+                If RingScript > "" Then
                     CompareResult += LocalSettings.loadString(Registry.CurrentUser.ToString & "\ControlPanel\Sounds\RingTone0", "Script")
-                    TempResult2 += TempResult3
+                    ProfileResult += RingScript
                 End If
 
                 ' A profile matches only when both strings are equal, it is visible, and it sets
                 ' more items than the best match so far. Ties keep the lower profile number, and a
                 ' profile that sets nothing (MaxProf 0) is never chosen.
-                If CompareResult = TempResult2 And BtProfileName(ProfileNumber).Visible And MaxProf > Max Then
-                    val2 = ProfileNumber
+                If CompareResult = ProfileResult And BtProfileName(ProfileNumber).Visible And MaxProf > Max Then
+                    FoundProfile = ProfileNumber
                     Max = MaxProf
-                    If TempResult3 > "" Then
+                    If RingScript > "" Then
                         ' The Choose index is the same ProfToneRinger value 1–7 as the Select Case
                         ' above, so the label matches the script chosen there.
-                        TempResult = Choose(LocalSettings.loadInt(rPfad, "ProfToneRinger" + Format(ProfileNumber, "00")), Lang.nRing_RingVibrate, Lang.nRing_VibrateRing, Lang.nRing_Ring, Lang.nRing_RingOnce, Lang.nRing_RingAsc, LocalSettings.loadString(rPfad, "RingProfName1"), LocalSettings.loadString(rPfad, "RingProfName2"))
+                        DividerText = Choose(LocalSettings.loadInt(rPfad, "ProfToneRinger" + Format(ProfileNumber, "00")), Lang.nRing_RingVibrate, Lang.nRing_VibrateRing, Lang.nRing_Ring, Lang.nRing_RingOnce, Lang.nRing_RingAsc, LocalSettings.loadString(rPfad, "RingProfName1"), LocalSettings.loadString(rPfad, "RingProfName2"))
                     Else
-                        TempResult = ""
+                        DividerText = ""
                     End If
                 End If
                 MaxProf = 0
@@ -343,20 +343,20 @@ Partial Public Class Verbindungen
             BtProfileName(ProfileNumber).Enabled = True
         Next
 
-        If val2 > -1 Then
-            BtProfileName(val2).Enabled = False
+        If FoundProfile > -1 Then
+            BtProfileName(FoundProfile).Enabled = False
             BtCurrentProfile.Visible = True
             BtDividierA.Visible = True
 
-            BtCurrentProfile.PrimaryText = BtProfileName(val2).PrimaryText
-            BtCurrentProfile.SecondaryText = BtProfileName(val2).SecondaryText
+            BtCurrentProfile.PrimaryText = BtProfileName(FoundProfile).PrimaryText
+            BtCurrentProfile.SecondaryText = BtProfileName(FoundProfile).SecondaryText
         Else
             BtCurrentProfile.Visible = False
             BtDividierA.Visible = False
         End If
         BtDividierA.Text = Lang.nCurrent
-        If TempResult > "" Then
-            BtDividierA.Text += " (" + TempResult + ")"
+        If DividerText > "" Then
+            BtDividierA.Text += " (" + DividerText + ")"
         End If
 
         BtCurrentProfile1.PrimaryText = BtCurrentProfile.PrimaryText
@@ -365,28 +365,28 @@ Partial Public Class Verbindungen
         BtDividierA1.Text = BtDividierA.Text
         BtDividierA1.Visible = BtDividierA.Visible
 
-        TempResult = LocalSettings.loadString(rPfad, "TimeRunAtTime")
-        If TempResult > "" Then
-            TempResult = FormatDateTime(CDate(TempResult), DateFormat.ShortDate) + "   " + FormatDateTime(CDate(TempResult), DateFormat.ShortTime)
-            Dim TempResult1 As String
-            TempResult1 = LocalSettings.loadString(rPfad, "ProfRunAtTime")
+        DividerText = LocalSettings.loadString(rPfad, "TimeRunAtTime")
+        If DividerText > "" Then
+            DividerText = FormatDateTime(CDate(DividerText), DateFormat.ShortDate) + "   " + FormatDateTime(CDate(DividerText), DateFormat.ShortTime)
+            Dim NextProfile As String
+            NextProfile = LocalSettings.loadString(rPfad, "ProfRunAtTime")
             ' -1 means no explicit profile, so the scheduled switch profile is shown instead.
             ' Stored numbers are 0-based and shown 1-based: 0 displays as "(01)".
-            If TempResult1 = "-1" Then
-                TempResult1 = LocalSettings.loadString(rPfad, "SwitchAtTimeProfile")
+            If NextProfile = "-1" Then
+                NextProfile = LocalSettings.loadString(rPfad, "SwitchAtTimeProfile")
             End If
-            TempResult = Lang.nNextCheck & ": " + TempResult
-            TempResult += " (" & Format(Val(TempResult1) + 1, "00") & ")"
+            DividerText = Lang.nNextCheck & ": " + DividerText
+            DividerText += " (" & Format(Val(NextProfile) + 1, "00") & ")"
         Else
-            TempResult = ""
+            DividerText = ""
         End If
 
-        BtDividierB.Text = TempResult
-        BtDividierB1.Text = TempResult
+        BtDividierB.Text = DividerText
+        BtDividierB1.Text = DividerText
 
         ' With no next check but a current profile shown, divider B becomes a quarter-height
         ' spacer. For example, a height of 40 gives 10.
-        If TempResult = "" Then
+        If DividerText = "" Then
             If BtDividierA1.Visible Then
                 BtDividierB.Visible = True
                 BtDividierB1.Visible = True
