@@ -130,13 +130,13 @@ Partial Public Class Verbindungen
       ' Both branches register the same launcher id with the argument "RoamingStatus", but on a
       ' different system property depending on whether the phone is roaming now.
       If PhoneIsRoaming Then
-        NewSysState = New SystemState(CType(78, SystemProperty), False)
+        NewSysState = New SystemState(SystemProperty.PhoneHomeService, False)
         NewSysState.EnableApplicationLauncher(GetLauncherId("PsRoamingStatus"), AppStart, "RoamingStatus")
         NewSysState.Dispose()
         CloseAllData()
 
       Else
-        OldSyStState = New SystemState(CType(66, SystemProperty), False)
+        OldSyStState = New SystemState(SystemProperty.PhoneRoaming, False)
         OldSyStState.EnableApplicationLauncher(GetLauncherId("PsRoamingStatus"), AppStart, "RoamingStatus")
         OldSyStState.Dispose()
       End If
