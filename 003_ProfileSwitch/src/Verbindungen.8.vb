@@ -23,8 +23,8 @@ Partial Public Class Verbindungen
     Dim OtherItem As StedySoft.SenseSDK.SensePanelOnOffItem
     Dim bOK As Boolean
     Dim sReg As String
-    Dim OldSyStState As SystemState
-    Dim NewSysState As SystemState
+    Dim RoamingWatch As SystemState
+    Dim HomeServiceWatch As SystemState
     Dim otReg As Microsoft.Win32.RegistryKey
     Dim rgValues As String()
     Dim rValue As String
@@ -130,15 +130,15 @@ Partial Public Class Verbindungen
       ' Both branches register the same launcher id with the argument "RoamingStatus", but on a
       ' different system property depending on whether the phone is roaming now.
       If PhoneIsRoaming Then
-        NewSysState = New SystemState(SystemProperty.PhoneHomeService, False)
-        NewSysState.EnableApplicationLauncher(GetLauncherId("PsRoamingStatus"), AppStart, "RoamingStatus")
-        NewSysState.Dispose()
+        HomeServiceWatch = New SystemState(SystemProperty.PhoneHomeService, False)
+        HomeServiceWatch.EnableApplicationLauncher(GetLauncherId("PsRoamingStatus"), AppStart, "RoamingStatus")
+        HomeServiceWatch.Dispose()
         CloseAllData()
 
       Else
-        OldSyStState = New SystemState(SystemProperty.PhoneRoaming, False)
-        OldSyStState.EnableApplicationLauncher(GetLauncherId("PsRoamingStatus"), AppStart, "RoamingStatus")
-        OldSyStState.Dispose()
+        RoamingWatch = New SystemState(SystemProperty.PhoneRoaming, False)
+        RoamingWatch.EnableApplicationLauncher(GetLauncherId("PsRoamingStatus"), AppStart, "RoamingStatus")
+        RoamingWatch.Dispose()
       End If
     End If
     ' This reads the "WatchRoaming" value that was just saved, and watching is enabled only while
