@@ -19,9 +19,9 @@ Partial Public Class Verbindungen
 
     Dim bStartAt As Boolean
     Dim i As Integer
-    Dim bSaveBack As Boolean
+    Dim bDataVisible As Boolean
     Dim OtherItem As StedySoft.SenseSDK.SensePanelOnOffItem
-    Dim bOK As Boolean
+    Dim bRestart As Boolean
     Dim sReg As String
     Dim RoamingWatch As SystemState
     Dim HomeServiceWatch As SystemState
@@ -29,9 +29,9 @@ Partial Public Class Verbindungen
     Dim rgValues As String()
     Dim rValue As String
 
-    bOK = False
+    bRestart = False
     bStartAt = False
-    bSaveBack = False
+    bDataVisible = False
 
     LocalSettings.save(rPfad, "Exit", SwitchOnOff(BtExit.Status).ToString)
     ' Seconds become milliseconds, so 5 is stored as 5000.
@@ -53,12 +53,12 @@ Partial Public Class Verbindungen
       LocalSettings.save(rPfad, "NoSwitch " & OtherItem.Name, SwitchOnOff(OtherItem.Status))
     Next
     ' The last two children of BtVerbindungen are skipped. An item is shown only when its
-    ' "NoSwitch" value is 0. bSaveBack becomes True as soon as one item stays visible.
+    ' "NoSwitch" value is 0. bDataVisible becomes True as soon as one item stays visible.
     For iCount As Integer = 0 To BtVerbindungen.Children.Count - 3
       OtherItem = BtVerbindungen.Children(iCount)
       If LocalSettings.loadInt(rPfad, "NoSwitch " & OtherItem.Name) = 0 Then
         OtherItem.Visible = True
-        bSaveBack = True
+        bDataVisible = True
       Else
         OtherItem.Visible = False
       End If
@@ -78,25 +78,25 @@ Partial Public Class Verbindungen
     LocalSettings.save(rPfad, "RunAtTimeAfter", DateAdd(DateInterval.Second, -BtDoNotAutorun.DateTime.Second, BtDoNotAutorun.DateTime).ToString)
 
     LocalSettings.save(rPfad, "SecondStartPage", SwitchOnOff(BtStartpage.Status))
-    ' A change to any hide setting sets bOK, because the visible buttons differ afterwards.
+    ' A change to any hide setting sets bRestart, because the visible buttons differ afterwards.
     If LocalSettings.loadInt(rPfad, "HidePhoneButton") <> SwitchOnOff(BtHidePhoneButton.Status) Then
-      bOK = True
+      bRestart = True
       LocalSettings.save(rPfad, "HidePhoneButton", SwitchOnOff(BtHidePhoneButton.Status))
     End If
     If LocalSettings.loadInt(rPfad, "HideWifiButton") <> SwitchOnOff(BtHideWifiButton.Status) Then
-      bOK = True
+      bRestart = True
       LocalSettings.save(rPfad, "HideWifiButton", SwitchOnOff(BtHideWifiButton.Status))
     End If
     If LocalSettings.loadInt(rPfad, "HideBluetoothButton") <> SwitchOnOff(BtHideBluetoothButton.Status) Then
-      bOK = True
+      bRestart = True
       LocalSettings.save(rPfad, "HideBluetoothButton", SwitchOnOff(BtHideBluetoothButton.Status))
     End If
     If LocalSettings.loadInt(rPfad, "HideConnectionButton") <> SwitchOnOff(BtHideConnectionButton.Status) Then
-      bOK = True
+      bRestart = True
       LocalSettings.save(rPfad, "HideConnectionButton", SwitchOnOff(BtHideConnectionButton.Status))
     End If
     If LocalSettings.loadInt(rPfad, "HideFlightButton") <> SwitchOnOff(BtHideFlightButton.Status) Then
-      bOK = True
+      bRestart = True
       LocalSettings.save(rPfad, "HideFlightButton", SwitchOnOff(BtHideFlightButton.Status))
     End If
     LocalSettings.save(rPfad, "SecondStartPageExit", SwitchOnOff(BtExitProfile.Status))
@@ -112,10 +112,10 @@ Partial Public Class Verbindungen
     LocalSettings.save(rPfad, "FlightNotChanged", SwitchOnOff(BtFlightNotChanged.Status))
 
     If BtEditOnStartpage.Status = StedySoft.SenseSDK.ItemStatus.Off Then
-      If LocalSettings.loadInt(rPfad, "EditOnStartpage") = 1 Then bOK = True
+      If LocalSettings.loadInt(rPfad, "EditOnStartpage") = 1 Then bRestart = True
       LocalSettings.save(rPfad, "EditOnStartpage", 0)
     Else
-      If LocalSettings.loadInt(rPfad, "EditOnStartpage") = 0 Then bOK = True
+      If LocalSettings.loadInt(rPfad, "EditOnStartpage") = 0 Then bRestart = True
       LocalSettings.save(rPfad, "EditOnStartpage", 1)
     End If
 
@@ -171,13 +171,13 @@ Partial Public Class Verbindungen
     ' The connection button is shown only when it is not hidden and at least one connection item
     ' is visible.
     If LocalSettings.loadInt(rPfad, "HideConnectionButton") = 0 Then
-      BtVerbindungen.Visible = bSaveBack
+      BtVerbindungen.Visible = bDataVisible
     Else
       BtVerbindungen.Visible = False
     End If
 
     ' BtProfileMax holds a count but "ProfileMax" stores the highest index, so 5 profiles are
-    ' saved as 4. Only a drop deletes stored values; a rise just sets bOK.
+    ' saved as 4. Only a drop deletes stored values; a rise just sets bRestart.
     If LocalSettings.loadInt(rPfad, "ProfileMax") <> BtProfileMax.Value - 1 Then
       If LocalSettings.loadInt(rPfad, "ProfileMax") > BtProfileMax.Value - 1 Then
         ' The backup is taken before any value is deleted.
@@ -264,19 +264,19 @@ Partial Public Class Verbindungen
         otReg.Close()
 
       End If
-      bOK = True
+      bRestart = True
     End If
     LocalSettings.save(rPfad, "ProfileMax", BtProfileMax.Value - 1)
     ' Each height is compared with the stored value before it is overwritten, so the order of
     ' these lines matters.
-    If BtHeightLabel.Value <> LocalSettings.loadInt(rPfad, "HeightLabel") Then bOK = True
+    If BtHeightLabel.Value <> LocalSettings.loadInt(rPfad, "HeightLabel") Then bRestart = True
     LocalSettings.save(rPfad, "HeightLabel", BtHeightLabel.Value)
-    If BtHeightButton.Value <> LocalSettings.loadInt(rPfad, "HeightButton") Then bOK = True
+    If BtHeightButton.Value <> LocalSettings.loadInt(rPfad, "HeightButton") Then bRestart = True
     LocalSettings.save(rPfad, "HeightButton", BtHeightButton.Value)
 
     If bStartAt Then SetAutorun()
 
-    Return bOK
+    Return bRestart
 
   End Function
   Private Sub LinkClick()
