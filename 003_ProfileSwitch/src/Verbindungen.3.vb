@@ -176,7 +176,7 @@ Partial Public Class Verbindungen
         senseHeaderCtrl.Dock = System.Windows.Forms.DockStyle.Top
         senseHeaderCtrl.Location = New System.Drawing.Point(0, 0)
         senseHeaderCtrl.Name = "senseHeaderCtrl"
-        senseHeaderCtrl.Size = New System.Drawing.Size(Me.Width, CInt(50))
+        senseHeaderCtrl.Size = New System.Drawing.Size(Me.Width, 50)
         senseHeaderCtrl.TabIndex = 0
 
         senseHeaderCtrl.Text = Lang.nProfile
