@@ -377,7 +377,7 @@ Partial Public Class Verbindungen
             ' A null state name with flag &H10000 (POWER_STATE_ON) and POWER_FORCE asks the system
             ' to switch to the on state, so a timed start wakes the device before the notice is
             ' shown.
-            SetSystemPowerState(sState, &H10000, POWER_FORCE)
+            SetSystemPowerState(sState, PowerState.POWER_STATE_ON, POWER_FORCE)
             Notification1.Caption = Lang.nRuntimePastCaption
             Notification1.Text = Lang.nRuntimePastText
             ' InitialDuration is in seconds, so 18000 keeps the bubble up for five hours.
@@ -387,7 +387,7 @@ Partial Public Class Verbindungen
         ElseIf InStr(sFlag, "RunSystemTime", CompareMethod.Text) > 0 Then
             'make sure that the device is switched on:
             sState = Nothing
-            SetSystemPowerState(sState, &H10000, POWER_FORCE)
+            SetSystemPowerState(sState, PowerState.POWER_STATE_ON, POWER_FORCE)
             Notification1.Caption = Lang.nRuntimeErrorCaption
             Notification1.Text = Lang.nRuntimeErrorText
             Notification1.InitialDuration = 18000
