@@ -40,7 +40,7 @@ Partial Public Class Verbindungen
     Private Sub DataStatusChange()
         If isUpdate Then Exit Sub
         ' The focused item must be a SensePanelOnOffItem, otherwise CType throws.
-        Dim BT1 As SensePanelOnOffItem = CType(senseListCtrl.FocusedItem, SensePanelOnOffItem)
+        Dim DataItem As SensePanelOnOffItem = CType(senseListCtrl.FocusedItem, SensePanelOnOffItem)
         Dim HeaderText As String
 
         HeaderText = senseHeaderCtrl.Text
@@ -49,9 +49,9 @@ Partial Public Class Verbindungen
 
         ' The item stays disabled until UpdateStatus has read back the new state, so a second tap
         ' cannot start another change meanwhile.
-        BT1.Enabled = False
-        If BT1.Status = ItemStatus.On Then
-            LocalSettings.save(Registry.LocalMachine.ToString & dPfad & BT1.Name, "Enabled", 1)
+        DataItem.Enabled = False
+        If DataItem.Status = ItemStatus.On Then
+            LocalSettings.save(Registry.LocalMachine.ToString & dPfad & DataItem.Name, "Enabled", 1)
         Else
             ' Outgoing connections are closed first, and Shell waits for the helper to exit, so
             ' UpdateStatus sees the closed state.
@@ -59,10 +59,10 @@ Partial Public Class Verbindungen
                 'Ausgehende Verbindungen trennen
                 Shell("""" & MobilePath.GetApplicationDirectory.GetAppDir & "\CaltaNia.exe""", AppWinStyle.MinimizedFocus, True)
             End If
-            LocalSettings.save(Registry.LocalMachine.ToString & dPfad & BT1.Name, "Enabled", 0)
+            LocalSettings.save(Registry.LocalMachine.ToString & dPfad & DataItem.Name, "Enabled", 0)
         End If
         UpdateStatus()
-        BT1.Enabled = True
+        DataItem.Enabled = True
 
         senseHeaderCtrl.Text = HeaderText
         senseHeaderCtrl.Refresh()
@@ -71,7 +71,7 @@ Partial Public Class Verbindungen
         ' Setting Status below must not re-enter DataStatusChange, so isUpdate stays set for the whole
         ' loop.
         isUpdate = True
-        Dim BT1 As SensePanelOnOffItem
+        Dim DataItem As SensePanelOnOffItem
         Dim HeaderText As String
 
         HeaderText = senseHeaderCtrl.Text
@@ -84,25 +84,25 @@ Partial Public Class Verbindungen
             ' The bound skips the last two children; with 7 children, indices 0 to 4 are visited.
             ' Every visited child must be a SensePanelOnOffItem or DirectCast throws.
             For i As Integer = 0 To BtVerbindungen.Children.Count - 3
-                BT1 = DirectCast(BtVerbindungen.Children(i), SensePanelOnOffItem)
-                If BT1.Visible Then
-                    If BT1.Status = ItemStatus.On Then
-                        BT1.Status = ItemStatus.Off
+                DataItem = DirectCast(BtVerbindungen.Children(i), SensePanelOnOffItem)
+                If DataItem.Visible Then
+                    If DataItem.Status = ItemStatus.On Then
+                        DataItem.Status = ItemStatus.Off
                         If File.Exists(MobilePath.GetApplicationDirectory.GetAppDir & "\CaltaNia.exe") Then
                             'Ausgehende Verbindungen trennen
                             Shell("""" & MobilePath.GetApplicationDirectory.GetAppDir & "\CaltaNia.exe""", AppWinStyle.MinimizedFocus, True)
                         End If
-                        LocalSettings.save(Registry.LocalMachine.ToString & dPfad & BT1.Name, "Enabled", 0)
+                        LocalSettings.save(Registry.LocalMachine.ToString & dPfad & DataItem.Name, "Enabled", 0)
                     End If
                 End If
             Next
         Else
             For i As Integer = 0 To BtVerbindungen.Children.Count - 3
-                BT1 = DirectCast(BtVerbindungen.Children(i), SensePanelOnOffItem)
-                If BT1.Visible Then
-                    If BT1.Status = ItemStatus.Off Then
-                        BT1.Status = ItemStatus.On
-                        LocalSettings.save(Registry.LocalMachine.ToString & dPfad & BT1.Name, "Enabled", 1)
+                DataItem = DirectCast(BtVerbindungen.Children(i), SensePanelOnOffItem)
+                If DataItem.Visible Then
+                    If DataItem.Status = ItemStatus.Off Then
+                        DataItem.Status = ItemStatus.On
+                        LocalSettings.save(Registry.LocalMachine.ToString & dPfad & DataItem.Name, "Enabled", 1)
                     End If
                 End If
             Next
