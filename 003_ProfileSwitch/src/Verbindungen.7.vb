@@ -239,7 +239,7 @@ Partial Public Class Verbindungen
     Private Sub onProfileNameClick(ByVal Sender As SenseListControl.ISenseListItem)
         ' The last two characters of the item name are passed to the app start as the profile
         ' argument. A name ending in 07 passes 07.
-        Dim BtTemp As String = Strings.Right(Sender.Name, 2)
+        Dim ProfileNumber As String = Strings.Right(Sender.Name, 2)
         ' Switch once: profile 100 is stored as the target for SwitchAtTime, and
         ' SwitchOtherAutostarts is set to 3.
         If BtSwitchTemp.Status = ItemStatus.On Then
@@ -293,7 +293,7 @@ Partial Public Class Verbindungen
         senseHeaderCtrl.Refresh()
         ' Shell waits for the app to finish; the tick handler then restores the buttons right away
         ' instead of waiting for the timer.
-        Shell("""" & Tools.AppStart & """ " & BtTemp, AppWinStyle.MinimizedFocus, True)
+        Shell("""" & Tools.AppStart & """ " & ProfileNumber, AppWinStyle.MinimizedFocus, True)
         EnableButtons_Tick(Nothing, Nothing)
     End Sub
     ''' <summary>
