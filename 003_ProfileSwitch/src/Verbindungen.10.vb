@@ -329,7 +329,7 @@ Partial Public Class Verbindungen
                 BtSwitchAll.Text = nOpenAll
             End If
             BtVerbindungen.Children.Add(BtSwitchAll)
-            AddHandler BtSwitchAll.OnClick, AddressOf SwitchAll
+            AddHandler BtSwitchAll.OnClick, AddressOf SwitchAllData
         End If
 
 

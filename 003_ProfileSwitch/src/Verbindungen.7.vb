@@ -67,7 +67,7 @@ Partial Public Class Verbindungen
         senseHeaderCtrl.Text = HeaderText
         senseHeaderCtrl.Refresh()
     End Sub
-    Private Sub SwitchAll(ByVal Sender As Object)
+    Private Sub SwitchAllData(ByVal Sender As Object)
         ' Setting Status below must not re-enter DataStatusChange, so isUpdate stays set for the whole
         ' loop.
         isUpdate = True
