@@ -572,8 +572,8 @@ Partial Public Class Verbindungen
                 End If
             End If
 
-            Dim Ato As String = System.Environment.GetFolderPath(System.Environment.SpecialFolder.Startup)
-            Dim LFile As String = Ato & "\ProfileVibWatch.lnk"
+            Dim StartupDir As String = System.Environment.GetFolderPath(System.Environment.SpecialFolder.Startup)
+            Dim LFile As String = StartupDir & "\ProfileVibWatch.lnk"
             ' The startup shortcut is removed whenever these settings are saved, whatever the new
             ' settings are.
             If System.IO.File.Exists(LFile) Then System.IO.File.Delete(LFile)
