@@ -421,36 +421,36 @@ Partial Public Class Verbindungen
     Private Sub ReadLang()
         Dim LangF As String = MobilePath.GetApplicationDirectory.GetAppDir & "\" & aLanguage & ".lng"
         If File.Exists(LangF) Then
-            Dim Prog As StreamReader = New StreamReader(LangF, True)
+            Dim LangReader As StreamReader = New StreamReader(LangF, True)
             Dim tString As String = ""
 
             Dim Member As String = ""
-            Dim gString As String = ""
+            Dim LangLine As String = ""
 
             Dim LangS As New Dictionary(Of String, String)
 
-            While Not Prog.EndOfStream
+            While Not LangReader.EndOfStream
                 Try
-                    gString = Trim(Prog.ReadLine)
+                    LangLine = Trim(LangReader.ReadLine)
                     tString = ""
-                    If Len(gString) > 0 AndAlso Not Strings.Left(gString, 1) = "#" Then
+                    If Len(LangLine) > 0 AndAlso Not Strings.Left(LangLine, 1) = "#" Then
                         ' Without '=', InStr returns 0 and Left gets -1, which throws and leads to
                         ' the "Missing '='?" message.
-                        Member = Trim(Strings.Left(gString, InStr(gString, "=") - 1))
-                        tString = Trim(Mid(gString, InStr(gString, "=") + 1))
+                        Member = Trim(Strings.Left(LangLine, InStr(LangLine, "=") - 1))
+                        tString = Trim(Mid(LangLine, InStr(LangLine, "=") + 1))
                         Try
                             ' A duplicate key throws here; the first value is kept.
                             LangS.Add(Member, tString)
                         Catch ex As Exception
-                            MessageBox.Show("Error in file '" & LangF & "' at: " & gString & vbCrLf & vbCrLf & "Duplicate key entry?")
+                            MessageBox.Show("Error in file '" & LangF & "' at: " & LangLine & vbCrLf & vbCrLf & "Duplicate key entry?")
                         End Try
                     End If
                 Catch ex As Exception
-                    MessageBox.Show("Error in file '" & LangF & "' at: " & gString & vbCrLf & vbCrLf & "Missing '='?")
+                    MessageBox.Show("Error in file '" & LangF & "' at: " & LangLine & vbCrLf & vbCrLf & "Missing '='?")
                 End Try
             End While
-            Prog.Close()
-            Prog.Dispose()
+            LangReader.Close()
+            LangReader.Dispose()
 
             Try
                 Dim t As System.Type = GetType(Lang)
