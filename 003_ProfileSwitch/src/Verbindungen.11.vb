@@ -441,7 +441,7 @@ Partial Public Class Verbindungen
         BtStartProgram.Enabled = True
     End Sub
 
-    Private Sub btSensePanelButtonTestSound()
+    Private Sub TestSound()
         Dim hSound As IntPtr
         ' The sound is the name shown in btVibSearchSound, looked up as a .wma file under
         ' \Windows. Return codes are not checked.

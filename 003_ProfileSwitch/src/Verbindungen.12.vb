@@ -212,7 +212,7 @@ Partial Public Class Verbindungen
         End If
     End Sub
 
-    Private Sub btSensePanelButtonClick()
+    Private Sub VibratorTest()
         Dim myLedSel As Integer
         Dim myLed As New OpenNETCF.WindowsCE.Notification.Led
 
@@ -295,11 +295,11 @@ Partial Public Class Verbindungen
         StopVib = True
     End Sub
 
-    Private Sub btSensePanelButtonCall()
+    Private Sub VibratorTestCall()
         Vibrate(btVibSetCall)
     End Sub
 
-    Private Sub btSensePanelButtonSmsCall()
+    Private Sub VibratorTestSet()
         Vibrate(btVibSet)
     End Sub
 

@@ -1577,7 +1577,7 @@ Partial Public Class Verbindungen
             With btTestVibrator
                 .Height *= HeightButton
                 .Text = nVibTestAdress
-                AddHandler .OnClick, AddressOf btSensePanelButtonClick
+                AddHandler .OnClick, AddressOf VibratorTest
             End With
             BtVibSettings.Children.Add(btTestVibrator)
             BtVibSettings.Children.Add(tDiv)
@@ -1598,7 +1598,7 @@ Partial Public Class Verbindungen
 
             Dim btTestVibratorCall As New SensePanelButtonItem("btTestVibratorCall")
             With btTestVibratorCall : .Height *= HeightButton : .Text = nVibTestScript
-                AddHandler .OnClick, AddressOf btSensePanelButtonCall
+                AddHandler .OnClick, AddressOf VibratorTestCall
             End With
             BtVibSettings.Children.Add(btTestVibratorCall)
 
@@ -1680,7 +1680,7 @@ Partial Public Class Verbindungen
             btVibUse = New SensePanelOnOffItem("btVibUse")
             btVibSet = New SensePanelTextboxItem("btVibSet") : btVibSet.LabelText = nVibSet
             btVibTest = New SensePanelButtonItem("btTestVibrator") : With btVibTest : .Height *= HeightButton : .Text = nVibTestScript
-                AddHandler .OnClick, AddressOf btSensePanelButtonSmsCall
+                AddHandler .OnClick, AddressOf VibratorTestSet
             End With
             btVibSound = New SensePanelOnOffItem("btVibSound") : btVibSound.PrimaryText = nVibSound
             btVibSearchSound = New SensePanelMoreItem("btVibSearchSound") : With btVibSearchSound
@@ -1690,7 +1690,7 @@ Partial Public Class Verbindungen
             btVibTestSound = New SensePanelButtonItem("btVibTestSound") : With btVibTestSound
                 .Height *= HeightButton
                 .Text = nVibTestSound
-                AddHandler .OnClick, AddressOf btSensePanelButtonTestSound
+                AddHandler .OnClick, AddressOf TestSound
             End With
             btVibDisplayMessage = New SensePanelOnOffItem("btVibDisplayMessage") : btVibDisplayMessage.PrimaryText = nVibDisplayMessage
             btVibUseFlash = New SensePanelOnOffItem("btVibUseFlash") : btVibUseFlash.PrimaryText = nVibUseFlash
