@@ -402,15 +402,14 @@ Partial Public Class Verbindungen
         End If
 
         If sFilesStart <> 0 Then
-            ' The Name strings "BtPrev" and "BtNext" are what BtPrevNextClick tests, not the
-            ' variable names.
-            Dim buttNext As New StedySoft.SenseSDK.SensePanelButtonItem("BtPrev")
-            With buttNext
+            ' The Name strings "BtPrev" and "BtNext" are what BtPrevNextClick tests.
+            Dim BtPrev As New StedySoft.SenseSDK.SensePanelButtonItem("BtPrev")
+            With BtPrev
                 .Height = .Height * HeightButton
                 .Text = "<<<"
                 AddHandler .OnClick, AddressOf BtPrevNextClick
             End With
-            BtStartProgram.Children.Add(buttNext)
+            BtStartProgram.Children.Add(BtPrev)
         End If
 
         For i As Integer = sFilesStart To sFilesEnd
@@ -428,13 +427,13 @@ Partial Public Class Verbindungen
 
         ' Next is offered only when the page does not end at the last file and paging is active.
         If (sFilesEnd <> sFilesCount) And (sFilesMax <> 0) Then
-            Dim buttPrev As New StedySoft.SenseSDK.SensePanelButtonItem("BtNext")
-            With buttPrev
+            Dim BtNext As New StedySoft.SenseSDK.SensePanelButtonItem("BtNext")
+            With BtNext
                 .Height = .Height * HeightButton
                 .Text = ">>>"
                 AddHandler .OnClick, AddressOf BtPrevNextClick
             End With
-            BtStartProgram.Children.Add(buttPrev)
+            BtStartProgram.Children.Add(BtNext)
         End If
         senseListCtrl.Refresh()
         BtStartProgram.Enabled = False
