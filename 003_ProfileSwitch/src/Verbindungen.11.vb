@@ -44,16 +44,16 @@ Partial Public Class Verbindungen
                 BtTimeoutUser.Enabled = False
             End If
         Next
-        Dim xItem As StedySoft.SenseSDK.SensePanelRadioItem = pItem.Children.Item(pItem.Children.Count - 2)
+        Dim lastRadio As StedySoft.SenseSDK.SensePanelRadioItem = pItem.Children.Item(pItem.Children.Count - 2)
         ' When no preset radio matches the stored tag, the value is custom, so the last radio item
         ' is checked instead.
-        If BtTimeoutUser.Enabled = True Then xItem.Status = StedySoft.SenseSDK.ItemStatus.Check
+        If BtTimeoutUser.Enabled = True Then lastRadio.Status = StedySoft.SenseSDK.ItemStatus.Check
         ' The tag holds seconds and becomes whole minutes. Integer conversion rounds rather than
         ' truncates. Example: "5400" gives 90 minutes, and the next line makes that Time(1, 30).
-        Dim zItem As Integer = Val(pItem.Tag) / 60
+        Dim tMinutes As Integer = Val(pItem.Tag) / 60
         ' A zero tag falls back to the tag of the last radio item.
-        If zItem = 0 Then zItem = Val(pItem.Children.Item(pItem.Children.Count - 2).Tag) / 60
-        BtTimeoutUser.Time = New StedySoft.SenseSDK.Time(Fix(zItem / 60), zItem - Fix(zItem / 60) * 60)
+        If tMinutes = 0 Then tMinutes = Val(pItem.Children.Item(pItem.Children.Count - 2).Tag) / 60
+        BtTimeoutUser.Time = New StedySoft.SenseSDK.Time(Fix(tMinutes / 60), tMinutes - Fix(tMinutes / 60) * 60)
     End Sub
 
     Private Sub AppendUserBklSettings(pItem As StedySoft.SenseSDK.SensePanelMoreItem)
@@ -394,11 +394,11 @@ Partial Public Class Verbindungen
             End If
         Next
         If BtStartProgram.Children.Count > 0 Then
-            Dim sDivider2 As New StedySoft.SenseSDK.SensePanelDividerItem()
-            With sDivider2
+            Dim sDivider As New StedySoft.SenseSDK.SensePanelDividerItem()
+            With sDivider
                 .Height = .Height / 4
             End With
-            BtStartProgram.Children.Add(sDivider2)
+            BtStartProgram.Children.Add(sDivider)
         End If
 
         If sFilesStart <> 0 Then
