@@ -343,7 +343,6 @@ Partial Public Class Verbindungen
 
     Private Sub ChangeBtLockRoaming(ByVal Sender As Object, ByVal Status As StedySoft.SenseSDK.ItemStatus)
 
-        Dim BtItem As SensePanelOnOffItem = CType(Sender, SensePanelOnOffItem)
         If Status = ItemStatus.Off Then
             ' Switching the lock off also resets the roaming-back choice to "-1" (nIgnore) and
             ' stops roaming watching before the dependent items are disabled.

@@ -374,7 +374,6 @@ Partial Public Class Verbindungen
         ' minus one.
         Dim tmpNum As String = Format((Convert.ToInt32(Strings.Right(OldSenderName, 2)) - 1), "00")
         Dim tmpProgs As String = LocalSettings.loadString(Tools.rPfad, "ProfStartProg" & tmpNum)
-        Dim tmpProgNames As String = LocalSettings.loadString(Tools.rPfad, "ProfStartProgName" & tmpNum)
 
         ' Selected programs are listed first from the whole list, since sFilesCount is the last
         ' valid index. Only unselected programs from the current page follow.
