@@ -212,11 +212,9 @@ Partial Public Class Verbindungen
         If IsDate(gDate) = False Then Return ""
         Dim sDate As Date = CDate(gDate)
         '
-        Dim tmpDate As String
         ' This drops the seconds, so 14:05:37 becomes 14:05:00. The Date is then converted to text
         ' in the current culture's format.
-        tmpDate = DateAdd(DateInterval.Second, -sDate.Second, sDate)
-        Return tmpDate
+        Return DateAdd(DateInterval.Second, -sDate.Second, sDate)
 
     End Function
 
@@ -391,8 +389,7 @@ Partial Public Class Verbindungen
             ' When more than three checked items are counted, the item just switched on is
             ' switched back off.
             If iCat > 3 Then
-                Dim BtIt2 As SensePanelCheckboxItem = CType(Sender, SensePanelCheckboxItem)
-                BtIt2.Status = ItemStatus.Off
+                CType(Sender, SensePanelCheckboxItem).Status = ItemStatus.Off
             End If
         End If
 
@@ -408,8 +405,7 @@ Partial Public Class Verbindungen
             Next
             ' The same rule as for categories applies here, with a limit of ten.
             If iCat > 10 Then
-                Dim BtIt2 As SensePanelCheckboxItem = CType(Sender, SensePanelCheckboxItem)
-                BtIt2.Status = ItemStatus.Off
+                CType(Sender, SensePanelCheckboxItem).Status = ItemStatus.Off
             End If
         End If
 
@@ -427,8 +423,7 @@ Partial Public Class Verbindungen
                 End If
             Next
             If iCat > 3 Then
-                Dim BtIt2 As SensePanelCheckboxItem = CType(Sender, SensePanelCheckboxItem)
-                BtIt2.Status = ItemStatus.Off
+                CType(Sender, SensePanelCheckboxItem).Status = ItemStatus.Off
             End If
         End If
 

@@ -320,9 +320,7 @@ Partial Public Class Verbindungen
             ' The count already includes the item just checked, so a fourth check is undone here.
             ' Setting Uncheck may raise this handler again, which the outer If ignores.
             If catCount > 3 Then
-                Dim item As StedySoft.SenseSDK.SensePanelCheckboxItem
-                item = Sender
-                item.Status = StedySoft.SenseSDK.ItemStatus.Uncheck
+                CType(Sender, StedySoft.SenseSDK.SensePanelCheckboxItem).Status = StedySoft.SenseSDK.ItemStatus.Uncheck
             End If
         End If
     End Sub

@@ -1220,8 +1220,7 @@ Partial Public Class Verbindungen
             Dim tCat As New Appointment
             ' The category names are split at commas and trimmed before sorting, so " Work" and
             ' "Work" are the same entry.
-            Dim dd As String() = Split(tCat.Properties(Microsoft.WindowsMobile.PocketOutlook.AppointmentProperty.Categories).ToString, ",")
-            Dim tCats() As String = dd.ToArray
+            Dim tCats() As String = Split(tCat.Properties(Microsoft.WindowsMobile.PocketOutlook.AppointmentProperty.Categories).ToString, ",")
             For zz = 0 To tCats.GetUpperBound(0)
                 tCats(zz) = Trim(tCats(zz))
             Next
@@ -1247,8 +1246,7 @@ Partial Public Class Verbindungen
             Dim tSp2 As String = LocalSettings.loadString(rPfad, "ProfAppointment" & PNum5)
             Dim zz As Integer = -1
             Dim tCat As New Appointment
-            Dim dd As String() = Split(tCat.Properties(Microsoft.WindowsMobile.PocketOutlook.AppointmentProperty.Categories).ToString, ",")
-            Dim tCats() As String = dd.ToArray
+            Dim tCats() As String = Split(tCat.Properties(Microsoft.WindowsMobile.PocketOutlook.AppointmentProperty.Categories).ToString, ",")
             For zz = 0 To tCats.GetUpperBound(0)
                 tCats(zz) = Trim(tCats(zz))
             Next
@@ -1854,9 +1852,8 @@ Partial Public Class Verbindungen
             ' Contact categories are split, trimmed and sorted the same way as the appointment
             ' categories.
             Dim tCat As New Contact
-            Dim cc() As String =
+            Dim tCats() As String =
                 Split(tCat.Properties(Microsoft.WindowsMobile.PocketOutlook.ContactProperty.Categories).ToString, ",")
-            Dim tCats() As String = cc.ToArray
             For zz = 0 To tCats.GetUpperBound(0)
                 tCats(zz) = Trim(tCats(zz))
             Next

@@ -147,26 +147,16 @@ Partial Public Class Verbindungen
 
 #Region "Connect"
     Private Function GetPhoneReg(i As Integer) As StedySoft.SenseSDK.ItemStatus
-        Dim erg As ItemStatus
         ' The stored integer is read directly as an ItemStatus, under a key such as ProfPhone03.
-        erg = LocalSettings.loadInt(rPfad, "ProfPhone" & Format(i, "00"))
-
-        Return erg
+        Return LocalSettings.loadInt(rPfad, "ProfPhone" & Format(i, "00"))
     End Function
 
     Private Function GetWiFiReg(i As Integer) As StedySoft.SenseSDK.ItemStatus
-        Dim erg As ItemStatus
-
-        erg = LocalSettings.loadInt(rPfad, "ProfWiFi" & Format(i, "00"))
-
-        Return erg
+        Return LocalSettings.loadInt(rPfad, "ProfWiFi" & Format(i, "00"))
     End Function
 
     Private Function GetBtReg(i As Integer) As StedySoft.SenseSDK.ItemStatus
-        Dim erg As ItemStatus
-        erg = LocalSettings.loadInt(rPfad, "ProfBt" & Format(i, "00"))
-
-        Return erg
+        Return LocalSettings.loadInt(rPfad, "ProfBt" & Format(i, "00"))
     End Function
 
 #End Region
@@ -307,13 +297,10 @@ Partial Public Class Verbindungen
 
         Dim valueNameBackup As String
         Dim valueNames() As String = oKey.GetValueNames()
-        Dim t As RegistryValueKind
 
         ' Only String and DWord values are written, one "Type|Name|Value" per line.
         For Each valueNameBackup In valueNames
-            t = oKey.GetValueKind(valueNameBackup)
-
-            Select Case (t)
+            Select Case oKey.GetValueKind(valueNameBackup)
                 Case RegistryValueKind.String
                     txtWriter.WriteLine("String|" & valueNameBackup & "|" & oKey.GetValue(valueNameBackup).ToString)
                 Case RegistryValueKind.DWord
