@@ -88,16 +88,12 @@ Partial Public Class Verbindungen
         Data = LocalSettings.loadString(Tools.rPfad, "ProfVolSystem" & Format(i, "00"))
         ' An empty or "-1" volume means not set and adds nothing.
         If Data <> String.Empty Then
-            If Val(Data) > -1 Then
-            End If
             If Data <> "-1" Then
                 SoundRingerVolume = " " & nSystemVolumeShow & Data
             End If
         End If
         Data = LocalSettings.loadString(Tools.rPfad, "ProfVolRinger" & Format(i, "00"))
         If Data <> String.Empty Then
-            If Val(Data) > -1 Then
-            End If
             If Data <> "-1" Then
                 SoundRingerVolume = SoundRingerVolume & " " & nRingerVolumeShow & Data
             End If
