@@ -140,7 +140,7 @@ Partial Public Class Verbindungen
         If BtProfileName(i).SecondaryText > "" Then
             ' The available width loses a twentieth as margin. For example, a width of 250 gives
             ' 250 - 12.5 = 237.5, which CInt rounds to 238.
-            BtProfileName(i).SecondaryText = WrapString(BtProfileName(i).SecondaryText, CInt((((senseListCtrl.Width - (senseListCtrl.Width / 20))))))
+            BtProfileName(i).SecondaryText = WrapString(BtProfileName(i).SecondaryText, CInt(senseListCtrl.Width - senseListCtrl.Width / 20))
         End If
 
     End Sub
@@ -192,7 +192,7 @@ Partial Public Class Verbindungen
         ' stored run time is not updated.
         If RunAtTime <> Date.MaxValue Then
             Notify.RunAppAtEvent(Tools.AppStart, NotificationEvent.TimeZoneChange)
-            Notify.RunAppAtTime(Tools.AppStart, CDate(RunAtTime))
+            Notify.RunAppAtTime(Tools.AppStart, RunAtTime)
             LocalSettings.save(Tools.rPfad, "ProfRunAtTime", ProfUserName)
             LocalSettings.save(Tools.rPfad, "TimeRunAtTime", FormatDateTime(RunAtTime))
             Tools.WriteToLog("ProfileSwitch set notification: " & FormatDateTime(RunAtTime))
