@@ -652,9 +652,9 @@ Partial Public Class Verbindungen
             Try
                 Dim regKey As RegistryKey
                 regKey = Registry.LocalMachine.OpenSubKey(dPfad.Substring(1), False)
-                Dim Progname2 As String
-                For Each Progname2 In regKey.GetSubKeyNames
-                    If LocalSettings.loadInt(rPfad, "NoSwitch " & Progname2) = 0 Then BtProfileData.Visible = True : Exit For
+                Dim ConnName As String
+                For Each ConnName In regKey.GetSubKeyNames
+                    If LocalSettings.loadInt(rPfad, "NoSwitch " & ConnName) = 0 Then BtProfileData.Visible = True : Exit For
                 Next
                 regKey.Close()
             Catch ex As Exception
@@ -666,14 +666,14 @@ Partial Public Class Verbindungen
                 .PrimaryText = nRunAtTime & " 1"
                 .SecondaryText = ""
                 Dim i As Integer
-                Dim tByd As String
+                Dim tRunTime As String
                 ' Days 1 to 7 start on Monday. The matching keys end in 0 to 6, so 0 is Monday:
                 ' ProfRun + profile + 0 holds Monday's time.
                 For i = 1 To 7
-                    tByd = LocalSettings.loadString(rPfad, "ProfRun" & PNum & Format(i - 1, "0"))
+                    tRunTime = LocalSettings.loadString(rPfad, "ProfRun" & PNum & Format(i - 1, "0"))
                     ' An empty value or "00:00" means no start on that day, so only days with a
                     ' real time are listed.
-                    If tByd <> String.Empty AndAlso tByd <> "00:00" Then
+                    If tRunTime <> String.Empty AndAlso tRunTime <> "00:00" Then
                         .SecondaryText &= " - " & Microsoft.VisualBasic.Left(WeekdayName(i, False, FirstDayOfWeek.Monday), 2)
                     End If
                 Next
@@ -691,8 +691,8 @@ Partial Public Class Verbindungen
                 For i = 1 To 7
                     ' The second start schedule uses its own key family, ProfRunA, with the same
                     ' day numbering and the same "00:00" rule.
-                    Dim tByd As String = LocalSettings.loadString(rPfad, "ProfRunA" & PNum & Format(i - 1, "0"))
-                    If tByd <> String.Empty AndAlso tByd <> "00:00" Then
+                    Dim tRunTime As String = LocalSettings.loadString(rPfad, "ProfRunA" & PNum & Format(i - 1, "0"))
+                    If tRunTime <> String.Empty AndAlso tRunTime <> "00:00" Then
                         .SecondaryText &= " - " & Microsoft.VisualBasic.Left(WeekdayName(i, False, FirstDayOfWeek.Monday), 2)
                     End If
                 Next
@@ -824,7 +824,7 @@ Partial Public Class Verbindungen
             ' The header text is expected to end in a two-digit profile number counted from one.
             ' Subtracting one gives the key suffix, so a header ending in "03" reads the keys for
             ' "02".
-            Dim tByd As String = Format(Convert.ToInt32(Microsoft.VisualBasic.Right$(OldSenderName, 2)) - 1, "00")
+            Dim PNum As String = Format(Convert.ToInt32(Microsoft.VisualBasic.Right$(OldSenderName, 2)) - 1, "00")
             senseHeaderCtrl.Text = nRunAtTime & " " & Microsoft.VisualBasic.Right$(OldSenderName, 2) & "/1"
             Dim i As Integer, tBtTime As SensePanelTimeItem
             Dim tSpList As String
@@ -836,7 +836,7 @@ Partial Public Class Verbindungen
                 tBtTime = New SensePanelTimeItem("BtTime" & Format(i, "0"))
                 tBtTime.AutoShowDialog = True
                 tBtTime.ButtonAnimation = True
-                tSpList = LocalSettings.loadString(rPfad, "ProfRun" & tByd & Format(i - 1, "0"))
+                tSpList = LocalSettings.loadString(rPfad, "ProfRun" & PNum & Format(i - 1, "0"))
                 If tSpList = String.Empty Then
                     tBtTime.Time = tTime
                 Else
@@ -877,7 +877,7 @@ Partial Public Class Verbindungen
             OldSenderName = senseHeaderCtrl.Text
             ' This uses the same header-number rule as the first schedule, but reads the ProfRunA
             ' keys.
-            Dim tByd As String = Format(Convert.ToInt32(Microsoft.VisualBasic.Right$(OldSenderName, 2)) - 1, "00")
+            Dim PNum As String = Format(Convert.ToInt32(Microsoft.VisualBasic.Right$(OldSenderName, 2)) - 1, "00")
             senseHeaderCtrl.Text = nRunAtTime & " " & Microsoft.VisualBasic.Right$(OldSenderName, 2) & "/2"
             Dim i As Integer, tBtTime As SensePanelTimeItem
             Dim tSpList As String
@@ -887,7 +887,7 @@ Partial Public Class Verbindungen
                 tBtTime = New SensePanelTimeItem("BtTime" & Format(i, "0"))
                 tBtTime.AutoShowDialog = True
                 tBtTime.ButtonAnimation = True
-                tSpList = LocalSettings.loadString(rPfad, "ProfRunA" & tByd & Format(i - 1, "0"))
+                tSpList = LocalSettings.loadString(rPfad, "ProfRunA" & PNum & Format(i - 1, "0"))
                 If tSpList = String.Empty Then
                     tBtTime.Time = tTime
                 Else
@@ -1275,15 +1275,15 @@ Partial Public Class Verbindungen
             Try
                 Dim regKey As RegistryKey
                 regKey = Registry.LocalMachine.OpenSubKey(dPfad.Substring(1), False)
-                Dim Progname2 As String
-                For Each Progname2 In regKey.GetSubKeyNames
+                Dim ConnName As String
+                For Each ConnName In regKey.GetSubKeyNames
                     ' Only entries whose NoSwitch flag is 0 get a setting for this profile.
-                    If LocalSettings.loadInt(rPfad, "NoSwitch " & Progname2) = 0 Then
-                        BtProfileDataName = New SensePanelMoreItem("BtProfileDataName" & Progname2)
+                    If LocalSettings.loadInt(rPfad, "NoSwitch " & ConnName) = 0 Then
+                        BtProfileDataName = New SensePanelMoreItem("BtProfileDataName" & ConnName)
                         With BtProfileDataName
-                            .PrimaryText = Progname2
+                            .PrimaryText = ConnName
                             .Height *= HeightLabel
-                            .Tag = Val(LocalSettings.loadInt(rPfad, "ProfData" & ProfilNumber & Progname2)).ToString
+                            .Tag = Val(LocalSettings.loadInt(rPfad, "ProfData" & ProfilNumber & ConnName)).ToString
 
                             ' This uses the same -1 to 2 scheme as the radio switches. The key is
                             ' ProfData, then the two-digit profile number, then the subkey name.
@@ -1673,8 +1673,8 @@ Partial Public Class Verbindungen
             Dim btVibTestSound As SensePanelButtonItem
             ' This placeholder is replaced by the matching parent item in the Select Case. All the
             ' controls below are attached to that parent.
-            Dim btVibSmsHelp As New SensePanelMoreItem
-            Dim tDisplayVib As String = ""
+            Dim btVibParent As New SensePanelMoreItem
+            Dim tNotifyKey As String = ""
             btVibUse = New SensePanelOnOffItem("btVibUse")
             btVibSet = New SensePanelTextboxItem("btVibSet") : btVibSet.LabelText = nVibSet
             btVibTest = New SensePanelButtonItem("btTestVibrator") : With btVibTest : .Height *= HeightButton : .Text = nVibTestScript
@@ -1706,11 +1706,11 @@ Partial Public Class Verbindungen
                     btVibUse.Status = SwitchOnOff(LocalSettings.loadInt(rPfad, "VibUseSms"))
                     btVibSound.Status = SwitchOnOff(LocalSettings.loadInt(rPfad, "VibSoundSms"))
                     btVibSet.Text = LocalSettings.loadString(rPfad, "VibSetSms")
-                    btVibSmsHelp = btVibSms
+                    btVibParent = btVibSms
                     ' Each event reads its sound, display and flash settings from its own
-                    ' notification key under the current-user hive. tDisplayVib is that full key
+                    ' notification key under the current-user hive. tNotifyKey is that full key
                     ' path and is used below instead of rPfad.
-                    tDisplayVib = Registry.CurrentUser.ToString & "\ControlPanel\Notifications\{A877D65B-239C-47a7-9304-0D347F580408}"
+                    tNotifyKey = Registry.CurrentUser.ToString & "\ControlPanel\Notifications\{A877D65B-239C-47a7-9304-0D347F580408}"
 
                 Case "BtVibEmail"
                     senseHeaderCtrl.Text = nVibEmailSettings
@@ -1718,8 +1718,8 @@ Partial Public Class Verbindungen
                     btVibUse.Status = SwitchOnOff(LocalSettings.loadInt(rPfad, "VibUseEmail"))
                     btVibSound.Status = SwitchOnOff(LocalSettings.loadInt(rPfad, "VibSoundEmail"))
                     btVibSet.Text = LocalSettings.loadString(rPfad, "VibSetEmail")
-                    btVibSmsHelp = btVibEmail
-                    tDisplayVib = Registry.CurrentUser.ToString & "\ControlPanel\Notifications\{A877D65A-239C-47a7-9304-0D347F580408}"
+                    btVibParent = btVibEmail
+                    tNotifyKey = Registry.CurrentUser.ToString & "\ControlPanel\Notifications\{A877D65A-239C-47a7-9304-0D347F580408}"
 
                 Case "BtVibReminder"
                     senseHeaderCtrl.Text = nVibReminderSettings
@@ -1727,8 +1727,8 @@ Partial Public Class Verbindungen
                     btVibUse.Status = SwitchOnOff(LocalSettings.loadInt(rPfad, "VibUseReminder"))
                     btVibSound.Status = SwitchOnOff(LocalSettings.loadInt(rPfad, "VibSoundReminder"))
                     btVibSet.Text = LocalSettings.loadString(rPfad, "VibSetReminder")
-                    btVibSmsHelp = btVibReminder
-                    tDisplayVib = Registry.CurrentUser.ToString & "\ControlPanel\Notifications\{15F11F90-8A5F-454c-89FC-BA9B7AAB0CAD}"
+                    btVibParent = btVibReminder
+                    tNotifyKey = Registry.CurrentUser.ToString & "\ControlPanel\Notifications\{15F11F90-8A5F-454c-89FC-BA9B7AAB0CAD}"
 
                 Case "BtVibCallMissed"
                     senseHeaderCtrl.Text = nVibCallMissedSettings
@@ -1736,33 +1736,33 @@ Partial Public Class Verbindungen
                     btVibUse.Status = SwitchOnOff(LocalSettings.loadInt(rPfad, "VibUseCallMissed"))
                     btVibSound.Status = SwitchOnOff(LocalSettings.loadInt(rPfad, "VibSoundCallMissed"))
                     btVibSet.Text = LocalSettings.loadString(rPfad, "VibSetCallMissed")
-                    btVibSmsHelp = btVibCallMissed
-                    tDisplayVib = Registry.CurrentUser.ToString & "\ControlPanel\Notifications\{A877D660-239C-47a7-9304-0D347F580408}"
+                    btVibParent = btVibCallMissed
+                    tNotifyKey = Registry.CurrentUser.ToString & "\ControlPanel\Notifications\{A877D660-239C-47a7-9304-0D347F580408}"
             End Select
             ' The Wave value holds a full sound path. Only the bare name without extension is
             ' shown, so \Windows\Alarm1.wma appears as Alarm1, which is the same form the sound
             ' list uses. A name without extension, or none, is shown as it is.
-            Dim progBox As String = LocalSettings.loadString(tDisplayVib, "Wave")
+            Dim progBox As String = LocalSettings.loadString(tNotifyKey, "Wave")
             progBox = Mid(progBox, InStrRev(progBox, "\") + 1)
             If InStrRev(progBox, ".") > 0 Then progBox = Microsoft.VisualBasic.Left(progBox, InStrRev(progBox, ".") - 1)
             btVibSearchSound.SecondaryText = progBox
 
-            btVibSmsHelp.Children.Add(btVibUse)
-            btVibSmsHelp.Children.Add(btVibSet)
-            btVibSmsHelp.Children.Add(btVibTest)
-            btVibSmsHelp.Children.Add(btVibSound)
-            btVibSmsHelp.Children.Add(btVibSearchSound)
-            btVibSmsHelp.Children.Add(btVibTestSound)
+            btVibParent.Children.Add(btVibUse)
+            btVibParent.Children.Add(btVibSet)
+            btVibParent.Children.Add(btVibTest)
+            btVibParent.Children.Add(btVibSound)
+            btVibParent.Children.Add(btVibSearchSound)
+            btVibParent.Children.Add(btVibTestSound)
 
             ' Options is a bit field: bit value 8 drives the display-message switch and bit value
             ' 4 drives the flash switch. Any nonzero result of And counts as True, so Options 12
             ' turns both on and 4 turns on only the flash.
-            If LocalSettings.loadInt(tDisplayVib, "Options") And 8 Then btVibDisplayMessage.Status = ItemStatus.Checked Else btVibDisplayMessage.Status = ItemStatus.Unchecked
-            btVibSmsHelp.Children.Add(btVibDisplayMessage)
-            If LocalSettings.loadInt(tDisplayVib, "Options") And 4 Then btVibUseFlash.Status = ItemStatus.Checked Else btVibUseFlash.Status = ItemStatus.Unchecked
-            btVibSmsHelp.Children.Add(btVibUseFlash)
-            btVibFlashTime.Value = LocalSettings.loadInt(tDisplayVib, "Duration")
-            btVibSmsHelp.Children.Add(btVibFlashTime)
+            If LocalSettings.loadInt(tNotifyKey, "Options") And 8 Then btVibDisplayMessage.Status = ItemStatus.Checked Else btVibDisplayMessage.Status = ItemStatus.Unchecked
+            btVibParent.Children.Add(btVibDisplayMessage)
+            If LocalSettings.loadInt(tNotifyKey, "Options") And 4 Then btVibUseFlash.Status = ItemStatus.Checked Else btVibUseFlash.Status = ItemStatus.Unchecked
+            btVibParent.Children.Add(btVibUseFlash)
+            btVibFlashTime.Value = LocalSettings.loadInt(tNotifyKey, "Duration")
+            btVibParent.Children.Add(btVibFlashTime)
 
         ElseIf Sender.Name = "btVibSearchSound" Then
 
@@ -1845,7 +1845,7 @@ Partial Public Class Verbindungen
 
         ElseIf Sender.Name = "BtCallFilterCat" Then
 
-            Dim tByd As String = LocalSettings.loadString(rPfad, "CallFilterCat")
+            Dim tCatList As String = LocalSettings.loadString(rPfad, "CallFilterCat")
 
             'Liste der Kategorien erstellen
             Dim zz As Integer = -1
@@ -1866,7 +1866,7 @@ Partial Public Class Verbindungen
                 Bt.PrimaryText = tCats(zz)
                 ' As with the other category lists, a category is ticked when its name occurs
                 ' anywhere in the stored string.
-                If InStr(tByd, tCats(zz)) > 0 Then Bt.Status = ItemStatus.Checked
+                If InStr(tCatList, tCats(zz)) > 0 Then Bt.Status = ItemStatus.Checked
                 BtCallFilterCat.Children.Add(Bt)
             Next
 
