@@ -512,7 +512,7 @@ Partial Public Class Verbindungen
     Private Function WrapString(ByVal WString As String, ByVal WLen As Integer) As String
 
         If Len(Trim(WString)) = 0 Then Return ""
-        Dim FontSize As SizeF
+        Dim TextSize As SizeF
 
         Dim g As Graphics
         Dim bm As New Bitmap(1, 1)
@@ -521,15 +521,15 @@ Partial Public Class Verbindungen
         g.Clear(senseListCtrl.BackColor)
         Dim MainFont As Font
         MainFont = New Font("Tahoma", 7, FontStyle.Regular)
-        FontSize = g.MeasureString(WString, MainFont)
+        TextSize = g.MeasureString(WString, MainFont)
         ' Text that already fits is returned unchanged, without the ellipsis.
-        If FontSize.Width > Convert.ToSingle(WLen) Then
+        If TextSize.Width > Convert.ToSingle(WLen) Then
             Dim PointSize As SizeF = g.MeasureString(" ...", MainFont)
             ' This removes one character at a time until the text plus " ..." fits. The Length
             ' check ends the loop on an empty string, which then returns " ...".
-            Do While FontSize.Width + PointSize.Width > Convert.ToSingle(WLen) And WString.Length > 0
+            Do While TextSize.Width + PointSize.Width > Convert.ToSingle(WLen) And WString.Length > 0
                 WString = Microsoft.VisualBasic.Left(WString, Len(WString) - 1)
-                FontSize = g.MeasureString(WString, MainFont)
+                TextSize = g.MeasureString(WString, MainFont)
             Loop
             WString = Trim(WString) & " ..."
         End If
@@ -545,10 +545,10 @@ Partial Public Class Verbindungen
         ' The header text is saved in OldSenderName so it can be restored when the list closes.
         OldSenderName = senseHeaderCtrl.Text
         senseHeaderCtrl.Text = pItem.PrimaryText
-        Dim sPfad As String
+        Dim CurrentValue As String
         ' The parent's Tag holds the current value. The radio item whose value matches it starts
         ' checked, and rValue must have at least as many entries as rText.
-        sPfad = pItem.Tag
+        CurrentValue = pItem.Tag
         Dim rItem As SensePanelRadioItem
         For i As Integer = 0 To rText.GetUpperBound(0)
             rItem = New SensePanelRadioItem("rItem" & i.ToString)
@@ -558,7 +558,7 @@ Partial Public Class Verbindungen
             rItem.Height = (rItem.Height * HeightLabel)
             rItem.ButtonAnimation = True
             pItem.Children.Add(rItem)
-            If sPfad = rValue(i) Then
+            If CurrentValue = rValue(i) Then
                 rItem.Status = ItemStatus.On
             Else
                 rItem.Status = ItemStatus.Off

@@ -257,7 +257,7 @@ Partial Public Class Verbindungen
         isUpdate = False
     End Sub
 
-    Private Sub SaveRunAtTimes(P As String, Bt As SensePanelMoreItem, Prof As String)
+    Private Sub SaveRunAtTimes(PNum As String, Bt As SensePanelMoreItem, Schedule As String)
         Dim item As SensePanelTimeItem
         Dim index As Integer
         Dim Txt As String
@@ -273,7 +273,7 @@ Partial Public Class Verbindungen
                 Bt.SecondaryText &= " - " & Txt
             End If
             ' All seven days are saved, 00:00 included, as "HH:mm", e.g. "07:30".
-            LocalSettings.save(rPfad, "ProfRun" & Prof & P & Format(index, "0"), Format(item.Time.Hour, "00") & ":" & Format(item.Time.Minute, "00"))
+            LocalSettings.save(rPfad, "ProfRun" & Schedule & PNum & Format(index, "0"), Format(item.Time.Hour, "00") & ":" & Format(item.Time.Minute, "00"))
         Next
 
         If Bt.SecondaryText > "" Then
