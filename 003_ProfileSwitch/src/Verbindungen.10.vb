@@ -481,19 +481,19 @@ Partial Public Class Verbindungen
 
     End Sub
 
-    Private Sub SetBacklightInfo(ByVal t As String)
-        ' Text is appended to whatever SecondaryText already holds. t is the two-digit profile
+    Private Sub SetBacklightInfo(ByVal PNum As String)
+        ' Text is appended to whatever SecondaryText already holds. PNum is the two-digit profile
         ' suffix.
-        If LocalSettings.loadInt(Tools.rPfad, "ProfBacklightBattChange" & t) > 0 Then
+        If LocalSettings.loadInt(Tools.rPfad, "ProfBacklightBattChange" & PNum) > 0 Then
             BtBacklightSettings.SecondaryText = nBacklightBattChangeShort & " (" _
-            & LocalSettings.loadInt(Tools.rPfad, "ProfBklBattTimeout" & t).ToString _
-            & "/" & LocalSettings.loadInt(Tools.rPfad, "ProfSuspendBattTimeout" & t).ToString & ")"
+            & LocalSettings.loadInt(Tools.rPfad, "ProfBklBattTimeout" & PNum).ToString _
+            & "/" & LocalSettings.loadInt(Tools.rPfad, "ProfSuspendBattTimeout" & PNum).ToString & ")"
         End If
-        If LocalSettings.loadInt(Tools.rPfad, "ProfBacklightAcChange" & t) > 0 Then
+        If LocalSettings.loadInt(Tools.rPfad, "ProfBacklightAcChange" & PNum) > 0 Then
             If BtBacklightSettings.SecondaryText > "" Then BtBacklightSettings.SecondaryText = BtBacklightSettings.SecondaryText & ", "
             BtBacklightSettings.SecondaryText = BtBacklightSettings.SecondaryText & nBacklightAcChangeShort & " (" _
-            & LocalSettings.loadInt(Tools.rPfad, "ProfBklAcTimeout" & t).ToString _
-            & "/" & LocalSettings.loadInt(Tools.rPfad, "ProfSuspendAcTimeout" & t).ToString & ")"
+            & LocalSettings.loadInt(Tools.rPfad, "ProfBklAcTimeout" & PNum).ToString _
+            & "/" & LocalSettings.loadInt(Tools.rPfad, "ProfSuspendAcTimeout" & PNum).ToString & ")"
         End If
     End Sub
 

@@ -25,21 +25,21 @@ Partial Public Class Verbindungen
             Lstart.ShowDialog()
             Lstart.Dispose()
         ElseIf MenuItem2.Text = Lang.nUncheck Then
-            Dim Buttonlist As Object
+            Dim ListItem As Object
 
-            For Each Buttonlist In senseListCtrl.ParentFocusedItem.Children
-                If TypeOf (Buttonlist) Is SensePanelCheckboxItem Then
-                    Dim ThisButton As SensePanelCheckboxItem = Buttonlist
+            For Each ListItem In senseListCtrl.ParentFocusedItem.Children
+                If TypeOf (ListItem) Is SensePanelCheckboxItem Then
+                    Dim ThisButton As SensePanelCheckboxItem = ListItem
                     ThisButton.Status = ItemStatus.Off
                 End If
             Next
         ElseIf MenuItem2.Text = Lang.nDelete Then
 
-            Dim Buttonlist As Object
+            Dim ListItem As Object
 
-            For Each Buttonlist In senseListCtrl.ParentFocusedItem.Children
-                If TypeOf (Buttonlist) Is SensePanelCheckboxItem Then
-                    Dim ThisButton As SensePanelCheckboxItem = Buttonlist
+            For Each ListItem In senseListCtrl.ParentFocusedItem.Children
+                If TypeOf (ListItem) Is SensePanelCheckboxItem Then
+                    Dim ThisButton As SensePanelCheckboxItem = ListItem
                     If ThisButton.Status = ItemStatus.On Then
                         ' Only checked rows are removed; the file name is the row's primary text,
                         ' taken from the application directory.
