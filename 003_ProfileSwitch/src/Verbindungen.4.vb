@@ -248,25 +248,25 @@ Partial Public Class Verbindungen
             ' gives the array index, so 0 becomes -1, matches no profile, and leaves Tag "-1" with
             ' the Ignore text. For example, a stored 3 selects BtProfileName(2) and sets Tag to
             ' "02".
-            Dim ii As Integer = Val(LocalSettings.loadInt(rPfad, "ProfRoamingNow")) - 1
+            Dim SelIndex As Integer = Val(LocalSettings.loadInt(rPfad, "ProfRoamingNow")) - 1
             BtRoamingNow = New SensePanelMoreItem("BtRoamingNow") With {.Enabled = (BtLockRoaming.Status = ItemStatus.Checked),
                                                                         .PrimaryText = nRoamingNow, .Height = .Height * HeightLabel,
                                                                         .ButtonAnimation = True, .Tag = "-1", .SecondaryText = nIgnore}
             For i As Integer = 0 To ProfileMax
                 ' A profile whose name is empty is never selected, even when its index matches.
-                If BtProfileName(i).PrimaryText > "" AndAlso i = ii Then
+                If BtProfileName(i).PrimaryText > "" AndAlso i = SelIndex Then
                     BtRoamingNow.Tag = Format(i, "00")
                     BtRoamingNow.SecondaryText = BtProfileName(i).PrimaryText
                     Exit For
                 End If
             Next
             BtSettingsMore02.Children.Add(BtRoamingNow)
-            ii = Val(LocalSettings.loadInt(rPfad, "ProfRoamingBack")) - 1
+            SelIndex = Val(LocalSettings.loadInt(rPfad, "ProfRoamingBack")) - 1
             BtRoamingBack = New SensePanelMoreItem("BtRoamingBack") With {.Enabled = (BtLockRoaming.Status = ItemStatus.Checked),
                                                                           .PrimaryText = nRoamingBack, .Height = .Height * HeightLabel,
                                                                           .ButtonAnimation = True, .Tag = "-1", .SecondaryText = nIgnore}
             For i As Integer = 0 To ProfileMax
-                If BtProfileName(i).PrimaryText > "" AndAlso i = ii Then
+                If BtProfileName(i).PrimaryText > "" AndAlso i = SelIndex Then
                     BtRoamingBack.Tag = Format(i, "00")
                     BtRoamingBack.SecondaryText = BtProfileName(i).PrimaryText
                     Exit For
@@ -311,12 +311,12 @@ Partial Public Class Verbindungen
 
             ' The cradle and headset profiles use the same one-based scheme as the roaming
             ' profiles: 0 means none and shows Ignore.
-            ii = Val(LocalSettings.loadInt(rPfad, "ProfCradleOn")) - 1
+            SelIndex = Val(LocalSettings.loadInt(rPfad, "ProfCradleOn")) - 1
 
             BtProfCradleOn = New SensePanelMoreItem("BtProfCradleOn") With {.PrimaryText = nProfCradleOn, _
             .Height = .Height * HeightLabel, .Tag = "-1", .SecondaryText = nIgnore}
             For i As Integer = 0 To ProfileMax
-                If BtProfileName(i).PrimaryText > "" AndAlso i = ii Then
+                If BtProfileName(i).PrimaryText > "" AndAlso i = SelIndex Then
                     BtProfCradleOn.Tag = Format(i, "00")
                     BtProfCradleOn.SecondaryText = BtProfileName(i).PrimaryText
                     Exit For
@@ -324,11 +324,11 @@ Partial Public Class Verbindungen
             Next
             BtSettingsMore04.Children.Add(BtProfCradleOn)
 
-            ii = Val(LocalSettings.loadInt(rPfad, "ProfCradleOff")) - 1
+            SelIndex = Val(LocalSettings.loadInt(rPfad, "ProfCradleOff")) - 1
             BtProfCradleOff = New SensePanelMoreItem("BtProfCradleOff") With {.PrimaryText = nProfCradleOff, _
             .Height = .Height * HeightLabel, .Tag = "-1", .SecondaryText = nIgnore}
             For i As Integer = 0 To ProfileMax
-                If BtProfileName(i).PrimaryText > "" AndAlso i = ii Then
+                If BtProfileName(i).PrimaryText > "" AndAlso i = SelIndex Then
                     BtProfCradleOff.Tag = Format(i, "00")
                     BtProfCradleOff.SecondaryText = BtProfileName(i).PrimaryText
                     Exit For
@@ -336,11 +336,11 @@ Partial Public Class Verbindungen
             Next
             BtSettingsMore04.Children.Add(BtProfCradleOff)
 
-            ii = Val(LocalSettings.loadInt(rPfad, "ProfHeadsetOn")) - 1
+            SelIndex = Val(LocalSettings.loadInt(rPfad, "ProfHeadsetOn")) - 1
             BtProfHeadsetOn = New SensePanelMoreItem("BtProfHeadsetOn") With {.PrimaryText = nProfHeadsetOn, _
             .Height = .Height * HeightLabel, .Tag = "-1", .SecondaryText = nIgnore}
             For i As Integer = 0 To ProfileMax
-                If BtProfileName(i).PrimaryText > "" AndAlso i = ii Then
+                If BtProfileName(i).PrimaryText > "" AndAlso i = SelIndex Then
                     BtProfHeadsetOn.Tag = Format(i, "00")
                     BtProfHeadsetOn.SecondaryText = BtProfileName(i).PrimaryText
                     Exit For
@@ -348,11 +348,11 @@ Partial Public Class Verbindungen
             Next
             BtSettingsMore04.Children.Add(BtProfHeadsetOn)
 
-            ii = Val(LocalSettings.loadInt(rPfad, "ProfHeadsetOff")) - 1
+            SelIndex = Val(LocalSettings.loadInt(rPfad, "ProfHeadsetOff")) - 1
             BtProfHeadsetOff = New SensePanelMoreItem("BtProfHeadsetOff") With {.PrimaryText = nProfHeadsetOff, _
             .Height = .Height * HeightLabel, .Tag = "-1", .SecondaryText = nIgnore}
             For i As Integer = 0 To ProfileMax
-                If BtProfileName(i).PrimaryText > "" AndAlso i = ii Then
+                If BtProfileName(i).PrimaryText > "" AndAlso i = SelIndex Then
                     BtProfHeadsetOff.Tag = Format(i, "00")
                     BtProfHeadsetOff.SecondaryText = BtProfileName(i).PrimaryText
                     Exit For
