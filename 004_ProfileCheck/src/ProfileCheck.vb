@@ -580,9 +580,9 @@ Module ProfileCheck
         Volumes(3) = &H99999999 ' or (-1717 986 919)
         Volumes(4) = &HCCCCCCCC ' or (-858 993 460)
         Volumes(5) = &HFFFFFFFF ' or (-1)
-        Dim RunBacklightTimer As Boolean
-        Dim PastBtValue As Integer
-        Dim ActBtValue As Integer
+        Dim ApplyTimeout As Boolean
+        Dim CurrentTimeout As Integer
+        Dim ProfileTimeout As Integer
         Dim closeProgs() As String
         Dim startProgs() As String
         Dim progName As String
@@ -741,33 +741,33 @@ Module ProfileCheck
             Next
         End If
 
-        PastBtValue = 0
-        ActBtValue = 0
-        RunBacklightTimer = False
+        CurrentTimeout = 0
+        ProfileTimeout = 0
+        ApplyTimeout = False
         CanInDecrease = LocalSettings.loadInt(Tools.rPfad, "AutorunCanInDecrease")
         'First check backlight
         If LocalSettings.loadInt(Tools.rPfad, "ProfBacklightBattChange" & t) > 0 Then
-            RunBacklightTimer = IsManually
-            PastBtValue = LocalSettings.loadInt(Registry.CurrentUser.ToString & "\ControlPanel\BackLight", "BatteryTimeout")
-            ActBtValue = LocalSettings.loadInt(Tools.rPfad, "ProfBklBattTimeout" & t)
+            ApplyTimeout = IsManually
+            CurrentTimeout = LocalSettings.loadInt(Registry.CurrentUser.ToString & "\ControlPanel\BackLight", "BatteryTimeout")
+            ProfileTimeout = LocalSettings.loadInt(Tools.rPfad, "ProfBklBattTimeout" & t)
             ' A timeout of 0 means "never", so it becomes 100000 here and compares as the longest
             ' value. It is turned back into 0 before it is saved. Example: current 60 and profile
             ' 30 with CanInDecrease = 1 is a decrease, so it is applied; with 2 it is skipped.
-            If PastBtValue = 0 Then PastBtValue = 100000
-            If ActBtValue = 0 Then ActBtValue = 100000
+            If CurrentTimeout = 0 Then CurrentTimeout = 100000
+            If ProfileTimeout = 0 Then ProfileTimeout = 100000
             ' CanInDecrease holds AutorunCanInDecrease: 1 allows only shorter timeouts, 2 only longer
             ' ones, 3 both. When both values are equal, only a manual switch (the IsManually
             ' default) writes anything.
-            If (PastBtValue > ActBtValue And (CanInDecrease = 1 Or CanInDecrease = 3)) Then
-                RunBacklightTimer = True
-            ElseIf (ActBtValue > PastBtValue And (CanInDecrease = 2 Or CanInDecrease = 3)) Then
-                RunBacklightTimer = True
+            If (CurrentTimeout > ProfileTimeout And (CanInDecrease = 1 Or CanInDecrease = 3)) Then
+                ApplyTimeout = True
+            ElseIf (ProfileTimeout > CurrentTimeout And (CanInDecrease = 2 Or CanInDecrease = 3)) Then
+                ApplyTimeout = True
             End If
-            If RunBacklightTimer Then
-                If ActBtValue = 100000 Then ActBtValue = 0
-                LocalSettings.save(Registry.CurrentUser.ToString & "\ControlPanel\BackLight", "BatteryTimeout", ActBtValue)
-                LocalSettings.save(Registry.CurrentUser.ToString & "\ControlPanel\BackLight", "BatteryTimeoutTemp", ActBtValue)
-                If ActBtValue = 0 Then
+            If ApplyTimeout Then
+                If ProfileTimeout = 100000 Then ProfileTimeout = 0
+                LocalSettings.save(Registry.CurrentUser.ToString & "\ControlPanel\BackLight", "BatteryTimeout", ProfileTimeout)
+                LocalSettings.save(Registry.CurrentUser.ToString & "\ControlPanel\BackLight", "BatteryTimeoutTemp", ProfileTimeout)
+                If ProfileTimeout = 0 Then
                     LocalSettings.save(Registry.CurrentUser.ToString & "\ControlPanel\BackLight", "BatteryTimeoutUnchecked", 30)
                 Else
                     LocalSettings.save(Registry.CurrentUser.ToString & "\ControlPanel\BackLight", "BatteryTimeoutUnchecked", _
@@ -775,20 +775,20 @@ Module ProfileCheck
                 End If
             End If
 
-            RunBacklightTimer = IsManually
-            PastBtValue = LocalSettings.loadInt(Registry.LocalMachine.ToString & "\System\CurrentControlSet\Control\Power\Timeouts", "BattSuspendTimeout")
-            ActBtValue = LocalSettings.loadInt(Tools.rPfad, "ProfSuspendBattTimeout" & t)
-            If PastBtValue = 0 Then PastBtValue = 100000
-            If ActBtValue = 0 Then ActBtValue = 100000
-            If (PastBtValue > ActBtValue And (CanInDecrease = 1 Or CanInDecrease = 3)) Then
-                RunBacklightTimer = True
-            ElseIf (ActBtValue > PastBtValue And (CanInDecrease = 2 Or CanInDecrease = 3)) Then
-                RunBacklightTimer = True
+            ApplyTimeout = IsManually
+            CurrentTimeout = LocalSettings.loadInt(Registry.LocalMachine.ToString & "\System\CurrentControlSet\Control\Power\Timeouts", "BattSuspendTimeout")
+            ProfileTimeout = LocalSettings.loadInt(Tools.rPfad, "ProfSuspendBattTimeout" & t)
+            If CurrentTimeout = 0 Then CurrentTimeout = 100000
+            If ProfileTimeout = 0 Then ProfileTimeout = 100000
+            If (CurrentTimeout > ProfileTimeout And (CanInDecrease = 1 Or CanInDecrease = 3)) Then
+                ApplyTimeout = True
+            ElseIf (ProfileTimeout > CurrentTimeout And (CanInDecrease = 2 Or CanInDecrease = 3)) Then
+                ApplyTimeout = True
             End If
-            If RunBacklightTimer Then
-                If ActBtValue = 100000 Then ActBtValue = 0
-                LocalSettings.save(Registry.LocalMachine.ToString & "\System\CurrentControlSet\Control\Power\Timeouts", "BattSuspendTimeout", ActBtValue)
-                LocalSettings.save(Registry.LocalMachine.ToString & "\System\CurrentControlSet\Control\Power\Timeouts", "BattSuspendTimeoutSave", ActBtValue)
+            If ApplyTimeout Then
+                If ProfileTimeout = 100000 Then ProfileTimeout = 0
+                LocalSettings.save(Registry.LocalMachine.ToString & "\System\CurrentControlSet\Control\Power\Timeouts", "BattSuspendTimeout", ProfileTimeout)
+                LocalSettings.save(Registry.LocalMachine.ToString & "\System\CurrentControlSet\Control\Power\Timeouts", "BattSuspendTimeoutSave", ProfileTimeout)
                 SetPowerManagerChanged()
             End If
         End If
@@ -833,34 +833,34 @@ Module ProfileCheck
             End If
         End If
         If LocalSettings.loadInt(Tools.rPfad, "ProfBacklightAcChange" & t) > 0 Then
-            RunBacklightTimer = IsManually
-            PastBtValue = LocalSettings.loadInt(Registry.CurrentUser.ToString & "\ControlPanel\BackLight", "ACTimeout")
-            ActBtValue = LocalSettings.loadInt(Tools.rPfad, "ProfBklAcTimeout" & t)
-            If PastBtValue = 0 Then PastBtValue = 100000
-            If ActBtValue = 0 Then ActBtValue = 100000
-            If (PastBtValue > ActBtValue And (CanInDecrease = 1 Or CanInDecrease = 3)) Then
-                RunBacklightTimer = True
-            ElseIf (ActBtValue > PastBtValue And (CanInDecrease = 2 Or CanInDecrease = 3)) Then
-                RunBacklightTimer = True
+            ApplyTimeout = IsManually
+            CurrentTimeout = LocalSettings.loadInt(Registry.CurrentUser.ToString & "\ControlPanel\BackLight", "ACTimeout")
+            ProfileTimeout = LocalSettings.loadInt(Tools.rPfad, "ProfBklAcTimeout" & t)
+            If CurrentTimeout = 0 Then CurrentTimeout = 100000
+            If ProfileTimeout = 0 Then ProfileTimeout = 100000
+            If (CurrentTimeout > ProfileTimeout And (CanInDecrease = 1 Or CanInDecrease = 3)) Then
+                ApplyTimeout = True
+            ElseIf (ProfileTimeout > CurrentTimeout And (CanInDecrease = 2 Or CanInDecrease = 3)) Then
+                ApplyTimeout = True
             End If
-            If RunBacklightTimer Then
-                If ActBtValue = 100000 Then ActBtValue = 0
-                LocalSettings.save(Registry.CurrentUser.ToString & "\ControlPanel\BackLight", "ACTimeout", ActBtValue)
+            If ApplyTimeout Then
+                If ProfileTimeout = 100000 Then ProfileTimeout = 0
+                LocalSettings.save(Registry.CurrentUser.ToString & "\ControlPanel\BackLight", "ACTimeout", ProfileTimeout)
             End If
-            RunBacklightTimer = IsManually
-            PastBtValue = LocalSettings.loadInt(Registry.LocalMachine.ToString & "\System\CurrentControlSet\Control\Power\Timeouts", "ACSuspendTimeout")
-            ActBtValue = LocalSettings.loadInt(Tools.rPfad, "ProfSuspendAcTimeout" & t)
-            If PastBtValue = 0 Then PastBtValue = 100000
-            If ActBtValue = 0 Then ActBtValue = 100000
-            If (PastBtValue > ActBtValue And (CanInDecrease = 1 Or CanInDecrease = 3)) Then
-                RunBacklightTimer = True
-            ElseIf (ActBtValue > PastBtValue And (CanInDecrease = 2 Or CanInDecrease = 3)) Then
-                RunBacklightTimer = True
+            ApplyTimeout = IsManually
+            CurrentTimeout = LocalSettings.loadInt(Registry.LocalMachine.ToString & "\System\CurrentControlSet\Control\Power\Timeouts", "ACSuspendTimeout")
+            ProfileTimeout = LocalSettings.loadInt(Tools.rPfad, "ProfSuspendAcTimeout" & t)
+            If CurrentTimeout = 0 Then CurrentTimeout = 100000
+            If ProfileTimeout = 0 Then ProfileTimeout = 100000
+            If (CurrentTimeout > ProfileTimeout And (CanInDecrease = 1 Or CanInDecrease = 3)) Then
+                ApplyTimeout = True
+            ElseIf (ProfileTimeout > CurrentTimeout And (CanInDecrease = 2 Or CanInDecrease = 3)) Then
+                ApplyTimeout = True
             End If
-            If RunBacklightTimer Then
-                If ActBtValue = 100000 Then ActBtValue = 0
-                LocalSettings.save(Registry.LocalMachine.ToString & "\System\CurrentControlSet\Control\Power\Timeouts", "ACSuspendTimeout", ActBtValue)
-                LocalSettings.save(Registry.LocalMachine.ToString & "\System\CurrentControlSet\Control\Power\Timeouts", "ACSuspendTimeoutSave", ActBtValue)
+            If ApplyTimeout Then
+                If ProfileTimeout = 100000 Then ProfileTimeout = 0
+                LocalSettings.save(Registry.LocalMachine.ToString & "\System\CurrentControlSet\Control\Power\Timeouts", "ACSuspendTimeout", ProfileTimeout)
+                LocalSettings.save(Registry.LocalMachine.ToString & "\System\CurrentControlSet\Control\Power\Timeouts", "ACSuspendTimeoutSave", ProfileTimeout)
                 SetPowerManagerChanged()
             End If
         End If
