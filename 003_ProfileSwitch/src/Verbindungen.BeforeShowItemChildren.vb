@@ -1000,11 +1000,11 @@ Partial Public Class Verbindungen
 
             OldSenderName = senseHeaderCtrl.Text
             senseHeaderCtrl.Text = nCloseProgram & " " & Microsoft.VisualBasic.Right$(OldSenderName, 2)
-            Dim PNum2 As String = Format(Convert.ToInt32(Microsoft.VisualBasic.Right$(OldSenderName, 2)) - 1, "00")
+            Dim PNum As String = Format(Convert.ToInt32(Microsoft.VisualBasic.Right$(OldSenderName, 2)) - 1, "00")
 
             ' The saved close list is one comma-separated string of executable names. Empty pieces
             ' from doubled or trailing commas are skipped.
-            Dim tSp2 As String = LocalSettings.loadString(rPfad, "ProfCloseProgName" & PNum2)
+            Dim tSp2 As String = LocalSettings.loadString(rPfad, "ProfCloseProgName" & PNum)
 
             Dim zz As Integer = -1
             Dim tFiles() As String = Nothing
@@ -1054,10 +1054,10 @@ Partial Public Class Verbindungen
             'Zurückwechseln wurde ausgewählt
         ElseIf Sender.Name Like "BtSwitchProfileBack??" Then
 
-            Dim PNum3 As String
+            Dim PNum As String
 
             OldSenderName = senseHeaderCtrl.Text
-            PNum3 = Format(Convert.ToInt32(Microsoft.VisualBasic.Right$(OldSenderName, 2)) - 1, "00")
+            PNum = Format(Convert.ToInt32(Microsoft.VisualBasic.Right$(OldSenderName, 2)) - 1, "00")
             senseHeaderCtrl.Text = nSwitchProfileBack & " " & Microsoft.VisualBasic.Right$(OldSenderName, 2)
 
             BtSwitchTime = New SensePanelTimeItem("BtSwitchTime") : With BtSwitchTime
@@ -1067,9 +1067,9 @@ Partial Public Class Verbindungen
                 BtSwitchProfileBack.Children.Add(BtSwitchTime)
                 ' The hour and minute of the stored switch-back time are shown. If that time does
                 ' not parse, 0:00 is shown.
-                If IsDate(LocalSettings.loadString(rPfad, "ProfSwitchBackTime" & PNum3)) Then
-                    .Time = New Time(DatePart(DateInterval.Hour, CDate(LocalSettings.loadString(rPfad, "ProfSwitchBackTime" & PNum3))), _
-                                     DatePart(DateInterval.Minute, CDate(LocalSettings.loadString(rPfad, "ProfSwitchBackTime" & PNum3))))
+                If IsDate(LocalSettings.loadString(rPfad, "ProfSwitchBackTime" & PNum)) Then
+                    .Time = New Time(DatePart(DateInterval.Hour, CDate(LocalSettings.loadString(rPfad, "ProfSwitchBackTime" & PNum))), _
+                                     DatePart(DateInterval.Minute, CDate(LocalSettings.loadString(rPfad, "ProfSwitchBackTime" & PNum))))
                 Else
                     .Time = New Time(0, 0)
                 End If
@@ -1080,7 +1080,7 @@ Partial Public Class Verbindungen
                 .Height *= HeightLabel
                 ' The switch-back target is a zero-based index. An empty value gives Val 0 and so
                 ' shows the first profile.
-                .Tag = Format(Val(LocalSettings.loadString(rPfad, "ProfSwitchBack" & PNum3)), "00")
+                .Tag = Format(Val(LocalSettings.loadString(rPfad, "ProfSwitchBack" & PNum)), "00")
                 .SecondaryText = BtProfileName(Val(.Tag)).PrimaryText
             End With
             BtSwitchProfileBack.Children.Add(BtSwitchPtProfil)
@@ -1097,26 +1097,26 @@ Partial Public Class Verbindungen
             'Backlight-Button wurde gedrückt
         ElseIf Sender.Name Like "BtBacklightSettings??" Then
 
-            Dim PNum4 As String
+            Dim PNum As String
 
             OldSenderName = senseHeaderCtrl.Text
-            PNum4 = Format(Convert.ToInt32(Microsoft.VisualBasic.Right$(OldSenderName, 2)) - 1, "00")
+            PNum = Format(Convert.ToInt32(Microsoft.VisualBasic.Right$(OldSenderName, 2)) - 1, "00")
 
             Dim tNummer As Integer = 0
 
             senseHeaderCtrl.Text = nBacklightSettings & " " & Microsoft.VisualBasic.Right$(OldSenderName, 2)
 
             'wenn Bildschirm an ist
-            BtBacklightBattChange = New SensePanelOnOffItem("BtBacklightBattChange" & PNum4)
+            BtBacklightBattChange = New SensePanelOnOffItem("BtBacklightBattChange" & PNum)
             ' Each backlight item carries the zero-based profile number in its name. Both on/off
             ' switches share BacklightStatusChange.
             BtBacklightBattChange.PrimaryText = nBacklightBattChange
-            BtBacklightBattChange.Status = SwitchOnOff(LocalSettings.loadInt(rPfad, "ProfBacklightBattChange" & PNum4))
+            BtBacklightBattChange.Status = SwitchOnOff(LocalSettings.loadInt(rPfad, "ProfBacklightBattChange" & PNum))
             AddHandler BtBacklightBattChange.OnStatusChanged, AddressOf BacklightStatusChange
             BtBacklightSettings.Children.Add(BtBacklightBattChange)
 
             'Zeit, bis Bildschirm aus geht, anzeigen 
-            tNummer = LocalSettings.loadInt(rPfad, "ProfBklBattTimeout" & PNum4)
+            tNummer = LocalSettings.loadInt(rPfad, "ProfBklBattTimeout" & PNum)
             ' Timeouts are stored in seconds. 0 means no timeout, under 60 is shown in seconds,
             ' and anything else in whole minutes cut down by Fix: 45 shows as 45 seconds and 90 as
             ' 1 minute.
@@ -1136,7 +1136,7 @@ Partial Public Class Verbindungen
 
 
             'Zeit Bis Gerät Standby geht
-            tNummer = LocalSettings.loadInt(rPfad, "ProfSuspendBattTimeout" & PNum4)
+            tNummer = LocalSettings.loadInt(rPfad, "ProfSuspendBattTimeout" & PNum)
             BtSuspendBattTimeout = New SensePanelMoreItem("BtSuspendBattTimeout") : With BtSuspendBattTimeout
                 .PrimaryText = nSuspendBattTimeout
                 .Tag = tNummer.ToString
@@ -1160,15 +1160,15 @@ Partial Public Class Verbindungen
 
             'wenn Bildschirm an Stromversorgung an ist
 
-            BtBacklightAcChange = New SensePanelOnOffItem("BtBacklightAcChange" & PNum4)
+            BtBacklightAcChange = New SensePanelOnOffItem("BtBacklightAcChange" & PNum)
             BtBacklightAcChange.PrimaryText = nBacklightAcChange
-            BtBacklightAcChange.Status = SwitchOnOff(LocalSettings.loadInt(rPfad, "ProfBacklightAcChange" & PNum4))
+            BtBacklightAcChange.Status = SwitchOnOff(LocalSettings.loadInt(rPfad, "ProfBacklightAcChange" & PNum))
             AddHandler BtBacklightAcChange.OnStatusChanged, AddressOf BacklightStatusChange
             BtBacklightSettings.Children.Add(BtBacklightAcChange)
 
 
             'Zeit, bis Bildschirm aus geht, anzeigen 
-            tNummer = LocalSettings.loadInt(rPfad, "ProfBklAcTimeout" & PNum4)
+            tNummer = LocalSettings.loadInt(rPfad, "ProfBklAcTimeout" & PNum)
             BtBklAcTimeout = New SensePanelMoreItem("BtBklAcTimeout") : With BtBklAcTimeout
                 .PrimaryText = nBklAcTimeout
                 .Tag = tNummer.ToString
@@ -1185,7 +1185,7 @@ Partial Public Class Verbindungen
             BtBacklightSettings.Children.Add(BtBklAcTimeout)
 
             'Zeit Bis Gerät Standby geht
-            tNummer = LocalSettings.loadInt(rPfad, "ProfSuspendAcTimeout" & PNum4)
+            tNummer = LocalSettings.loadInt(rPfad, "ProfSuspendAcTimeout" & PNum)
             BtSuspendAcTimeout = New SensePanelMoreItem("BtSuspendAcTimeout") : With BtSuspendAcTimeout
                 .PrimaryText = nSuspendAcTimeout
                 .Tag = tNummer.ToString
@@ -1214,8 +1214,8 @@ Partial Public Class Verbindungen
             ' digits give the profile number.
             OldSenderName1 = senseHeaderCtrl.Text
             senseHeaderCtrl.Text = nCalAutorun & " " & Microsoft.VisualBasic.Right$(OldSenderName, 2)
-            Dim PNum5 As String = Format(Convert.ToInt32(Microsoft.VisualBasic.Right$(OldSenderName, 2)) - 1, "00")
-            Dim tSp2 As String = LocalSettings.loadString(rPfad, "ProfCalNotAutorun" & PNum5)
+            Dim PNum As String = Format(Convert.ToInt32(Microsoft.VisualBasic.Right$(OldSenderName, 2)) - 1, "00")
+            Dim tSp2 As String = LocalSettings.loadString(rPfad, "ProfCalNotAutorun" & PNum)
             Dim zz As Integer = -1
             Dim tCat As New Appointment
             ' The category names are split at commas and trimmed before sorting, so " Work" and
@@ -1242,8 +1242,8 @@ Partial Public Class Verbindungen
             ' profile number can still be read from OldSenderName.
             OldSenderName1 = senseHeaderCtrl.Text
             senseHeaderCtrl.Text = nCheckAppointment & " " & Microsoft.VisualBasic.Right$(OldSenderName, 2)
-            Dim PNum5 As String = Format(Convert.ToInt32(Microsoft.VisualBasic.Right$(OldSenderName, 2)) - 1, "00")
-            Dim tSp2 As String = LocalSettings.loadString(rPfad, "ProfAppointment" & PNum5)
+            Dim PNum As String = Format(Convert.ToInt32(Microsoft.VisualBasic.Right$(OldSenderName, 2)) - 1, "00")
+            Dim tSp2 As String = LocalSettings.loadString(rPfad, "ProfAppointment" & PNum)
             Dim zz As Integer = -1
             Dim tCat As New Appointment
             Dim tCats() As String = Split(tCat.Properties(Microsoft.WindowsMobile.PocketOutlook.AppointmentProperty.Categories).ToString, ",")
@@ -1392,11 +1392,11 @@ Partial Public Class Verbindungen
             Dim tTags() As String = {"0", "1", "2"}
             ShowRadioChildren(Sender, tNames, tTags)
 
-            Dim PNum5 As String = Format(Val(Microsoft.VisualBasic.Right$(OldSenderName, 2)) - 1, "00")
+            Dim PNum As String = Format(Val(Microsoft.VisualBasic.Right$(OldSenderName, 2)) - 1, "00")
             ' The name given here is what the BtCalNotAutorun branch tests for, even though the
             ' field is BtCalAutorun.
             BtCalAutorun = New SensePanelMoreItem("BtCalNotAutorun") : BtCalAutorun.Height *= HeightLabel
-            Dim tSpList As String = LocalSettings.loadString(rPfad, "ProfCalNotAutorun" & PNum5)
+            Dim tSpList As String = LocalSettings.loadString(rPfad, "ProfCalNotAutorun" & PNum)
             If Len(tSpList) > 0 Then tSpList = Replace(tSpList, ",", ", ")
             BtCalAutorun.SecondaryText = WrapString(tSpList, senseListCtrl.Width - senseListCtrl.Width / 5)
             BtCalAutorun.PrimaryText = nCalAutorun
